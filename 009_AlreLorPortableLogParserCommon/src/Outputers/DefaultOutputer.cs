@@ -1,0 +1,7 @@
+namespace AlreLor.PortableLogParser.Common.Outputers
+{
+    public class DefaultOutputer : OutputerBase
+    {
+
+    }
+}

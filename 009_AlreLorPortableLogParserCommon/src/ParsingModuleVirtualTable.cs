@@ -1,0 +1,56 @@
+using AlreLor.LogParser.InputFormats;
+using System;
+using System.Data.Common;
+using System.Data.SQLite; // nuget
+using System.Linq;
+
+namespace AlreLor.PortableLogParser.Common
+{
+    /// <summary>
+    /// Represents a virtual, read-only, forward-only table
+    /// containing parsed log records.
+    /// </summary>
+    public class ParsingModuleVirtualTable : SQLiteVirtualTable
+    {
+        public ILogParserInputContext Reader = null;
+
+        public ParsingModuleVirtualTable(string[] arguments) : base(arguments)
+        {
+            // Module arguments:
+            //  0: module name (e.g. ParsingModule)
+            //  1: calling database name (e.g. main or other)
+            //  2: table name (e.g. logs)
+            //  3: string from create virtual table statment (location of the
+            //     input data file to parse)
+            //  4: optional input format options
+
+            if (arguments.Length < 4)
+                throw new ArgumentNullException("You must specify arguments in ParsingModule initialization: ParsingModule('from', 'options'). Ex. ParsingModule('c:\\logs\\text.log','-i:W3C'). Find out more in the documentation.");
+
+            string input_param = "-i:EVT";
+            string inputPath = arguments[3];
+            if (arguments.Length > 4) // if there are some cmd line args
+                input_param = arguments[4].Trim();
+
+            // Dequote
+            if (input_param.StartsWith("'"))
+                input_param = input_param.Trim('\'');
+            if (input_param.StartsWith("\""))
+                input_param = input_param.Trim('"');
+
+            // parse the arguments of the virtual table to create the LogParser parser
+            Reader = ParsingReaderFactory.CreateReader(input_param);
+            Reader.OpenInput(inputPath);
+        }
+
+        /// <summary>
+        /// Opens the file and re-runs the searching. Specific for Parsing module.
+        /// </summary>
+        public void Reset()
+        {
+            IResetReader reset = Reader as IResetReader; // instead of this we could create new instance of Reader but that can cause reading problems if the original file is still openned somewhere
+            if (reset != null)
+                reset.Reset();
+        }
+    }
+}
