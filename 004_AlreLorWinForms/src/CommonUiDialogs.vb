@@ -91,7 +91,7 @@ Public Class CommonUiDialogs
     End Property
 
     Public Shared Sub ShowEmailClient(subject As String, body As String)
-        ShowEmailClient("", subject, body, False)
+        ShowEmailClient(New String() {}, subject, body, False)
     End Sub
 
     Public Shared Sub ShowEmailClient(files As String(), subject As String, body As String, Optional bDeleteFilesAfterShareing As Boolean = False)

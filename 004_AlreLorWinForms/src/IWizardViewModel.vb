@@ -1,3 +1,4 @@
+Imports DevExpress.XtraWizard
 Public Interface IWizardViewModel
 
     Sub PageCompleted()

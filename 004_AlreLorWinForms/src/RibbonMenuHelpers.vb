@@ -258,8 +258,7 @@ Public Class RibbonMenuHelpers
     End Sub
 
     ''' <summary>
-    ''' With commands Nothing, the ribbon gets no pages and no page is selected. An empty array
-    ''' fails at Pages(0).
+    ''' With commands Nothing or empty, the ribbon gets no pages and no page is selected.
     ''' </summary>
     Public Shared Function CreateRibbon(parentCtrl As Windows.Forms.Control, Optional commands() As String = Nothing, Optional executor As Action(Of String, ItemClickEventArgs) = Nothing, Optional checkstatechanged As Action(Of String, Boolean, ItemClickEventArgs) = Nothing) As RibbonControl
         Dim RibbonControl1 = New RibbonControl()
@@ -288,7 +287,7 @@ Public Class RibbonMenuHelpers
             End If
 
             'Set first page active
-            RibbonControl1.SelectedPage = RibbonControl1.Pages(0)
+            If RibbonControl1.Pages.Count > 0 Then RibbonControl1.SelectedPage = RibbonControl1.Pages(0)
         End If
 
 

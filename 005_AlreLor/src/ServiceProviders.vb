@@ -78,7 +78,7 @@ Public Class ServiceProviders
     Public Function GetOrCreateDefault(Of Tprovider, TdefaultProviderType As New)() As Tprovider
         SyncLock lock_GetOrCreateDefault
             If Not Providers.ContainsKey(GetType(Tprovider)) Then
-                AddProvider(Of TdefaultProviderType)()
+                AddProvider(Of Tprovider)(DirectCast(CObj(New TdefaultProviderType), Tprovider))
             End If
         End SyncLock
         Return GetProvider(Of Tprovider)()
@@ -91,7 +91,7 @@ Public Class ServiceProviders
                 providerList= new List(Of Object)()
                 Providers.TryAdd(GetType(Tprovider), providerList)
             End If
-            Return DirectCast(providerList, IList(Of Tprovider))
+            Return providerList.Cast(Of Tprovider)().ToList()
         End SyncLock
     End Function
 End Class

@@ -71,8 +71,8 @@ Public Class CustomDotNetPlugin
     Public Property DebugMode As Boolean = True
 
     <Category("2. Advanced")>
-    Public Property Assemblies() As String() = {"system.dll", "System.Core.dll", "system.xml.dll", "system.data.dll",
-                                                "System.ServiceModel.dll", "System.xml.Linq.dll", "System.Data.Linq.dll"}
+    Public Property Assemblies() As String() = {"System.dll", "System.Core.dll", "System.Xml.dll", "System.Data.dll",
+                                                "System.ServiceModel.dll", "System.Xml.Linq.dll", "System.Data.Linq.dll"}
     ''' <summary>
     ''' Used only in SimpleMode, where each entry becomes an Imports or using line ahead of the
     ''' script.
@@ -80,7 +80,7 @@ Public Class CustomDotNetPlugin
     <Category("2. Advanced")>
     Public Property [Imports]() As String() = {"System", "System.Xml", "System.Data", "System.Collections", "System.Collections.Generic", "System.Linq",
                                          "System.Data.Linq", "Microsoft.VisualBasic",
-                                         "AlreLor", "AlreLor.LogParserLizard", "AlreLor.LogParser.InputFormats"}
+                                         "AlreLor", "AlreLor.LogParser.InputFormats"}
 
 
     <Category("2. Advanced")>
@@ -190,9 +190,9 @@ Public Class CustomDotNetPlugin
 
                 ' Counts the generated header lines so compiler line numbers can be mapped
                 ' back to the user's file. Each appended line ends in a line break, so the
-                ' split yields one more part than there are lines. With the default eleven
-                ' Imports plus the namespace and class lines, that is 14 parts and an offset
-                ' of 13.
+                ' split yields one more part than there are lines. With the default ten
+                ' Imports plus the namespace and class lines, that is 13 parts and an offset
+                ' of 12.
                 CodeOffset = codeToRun.ToString.Split(vbCrLf).Length - 1
 
                 codeToRun.AppendLine(code)
@@ -410,7 +410,7 @@ Class Field
         _format = format
     End Sub
 
-    Public Sub New(ByVal name As String, ByVal type As Global.configFieldsFieldType, ByVal format As String)
+    Public Sub New(ByVal name As String, ByVal type As configFieldsFieldType, ByVal format As String)
         _name = name
         ConfigType = type
         _format = format
@@ -441,21 +441,21 @@ Class Field
         End Get
     End Property
 
-    Public WriteOnly Property ConfigType() As Global.configFieldsFieldType
-        Set(ByVal value As Global.configFieldsFieldType)
+    Public WriteOnly Property ConfigType() As configFieldsFieldType
+        Set(ByVal value As configFieldsFieldType)
             ' Values outside these four leave _type unchanged. From the second constructor
             ' that means the FieldType default.
             Select Case value
-                Case Global.configFieldsFieldType.[Integer]
+                Case configFieldsFieldType.[Integer]
                     _type = FieldType.[Integer]
                     Exit Select
-                Case Global.configFieldsFieldType.Real
+                Case configFieldsFieldType.Real
                     _type = FieldType.Real
                     Exit Select
-                Case Global.configFieldsFieldType.[String]
+                Case configFieldsFieldType.[String]
                     _type = FieldType.[String]
                     Exit Select
-                Case Global.configFieldsFieldType.Timestamp
+                Case configFieldsFieldType.Timestamp
                     _type = FieldType.Timestamp
                     Exit Select
             End Select
@@ -505,7 +505,7 @@ Public Class DataFieldConfiguration
     ''' </summary>
     Private nameField As [String] = "DataField" + Guid.NewGuid().ToString("N").Substring(0, 3).ToUpper()
 
-    Private typeField As Global.configFieldsFieldType
+    Private typeField As configFieldsFieldType
 
     Private formatField As [String]
 
@@ -525,7 +525,7 @@ Public Class DataFieldConfiguration
 
     <System.Xml.Serialization.XmlAttribute()>
     <DisplayName("Field Type")>
-    Public Property type() As Global.configFieldsFieldType
+    Public Property type() As configFieldsFieldType
         Get
             Return Me.typeField
         End Get

@@ -127,7 +127,7 @@ Public Class DelimiterInputFormat
             opt = Me.TextRecordConfiguration
         Else
             opt = New RecordTextReaderOptions()
-            opt.RecordType = RecordTextReaderOptions.RecordTextReaderTypeEnum.SingleLineNoContinuationLine
+            opt.RecordType = RecordTextReaderOptions.RecordTextReaderTypeEnum.SingleLineRecord
         End If
 
         ' Error budget counted per failing stream. With 3, the first two failures are

@@ -62,8 +62,8 @@ Public Class GrokRecrodInputFormat
             recordOptions = TextRecordConfiguration
         Else
             recordOptions = New RecordTextReaderOptions
-            recordOptions.RecordType = RecordTextReaderOptions.RecordTextReaderTypeEnum.RegExHeader
-            recordOptions.RecordHeader.MatchingType = StringMatchingConfiguration.MatchingCondition.RegEx
+            recordOptions.RecordType = RecordTextReaderOptions.RecordTextReaderTypeEnum.MultiLineRecord
+            recordOptions.RecordHeader.MatchingType = StringMatchingConfiguration.MatchingCondition.MatchRegularExpression
             recordOptions.RecordHeader.RegExConfiguration = Me.LineRegExConfiguration
 
         End If

@@ -42,10 +42,10 @@ Public Class JsonInputReader
             Exit Sub
         End If
 
-        Me.ValueExtractor = New DictionaryExtractor()
+        Me.ValueExtractor = New DictionaryExtractor(New String() {})
 
         Dim json As New Newtonsoft.Json.JsonSerializer()
-        For Each Str In StreamFactory.GetStreams(From, Recurse)
+        For Each Str As Tuple(Of String, Stream) In StreamFactory.GetStreams(From, Recurse)
             StreamLineNumber = 0
             CurrentStreamName = Str.Item1
             StreamRecordIndex = 0
@@ -77,10 +77,10 @@ Public Class JsonInputReader
     End Sub
     Protected Sub InitValueExtractorFlatten()
 
-        Me.ValueExtractor = New DictionaryExtractor()
+        Me.ValueExtractor = New DictionaryExtractor(New String() {})
 
         Dim json As New Newtonsoft.Json.JsonSerializer()
-        For Each Str In StreamFactory.GetStreams(From, Recurse)
+        For Each Str As Tuple(Of String, Stream) In StreamFactory.GetStreams(From, Recurse)
             StreamLineNumber = 0
             CurrentStreamName = Str.Item1
             StreamRecordIndex = 0
@@ -174,7 +174,7 @@ Public Class JsonInputReader
     Protected Iterator Function GetEntries() As IEnumerable(Of JsonLogEntry)
 
         Dim json As New Newtonsoft.Json.JsonSerializer()
-        For Each Str In StreamFactory.GetStreams(From, Recurse)
+        For Each Str As Tuple(Of String, Stream) In StreamFactory.GetStreams(From, Recurse)
             StreamLineNumber = 0
             CurrentStreamName = Str.Item1
             StreamRecordIndex = 0
@@ -202,7 +202,7 @@ Public Class JsonInputReader
     Protected Iterator Function GetEntriesFlatten() As IEnumerable(Of JsonLogEntry)
 
         Dim json As New Newtonsoft.Json.JsonSerializer()
-        For Each Str In StreamFactory.GetStreams(From, Recurse)
+        For Each Str As Tuple(Of String, Stream) In StreamFactory.GetStreams(From, Recurse)
             StreamLineNumber = 0
             CurrentStreamName = Str.Item1
             StreamRecordIndex = 0

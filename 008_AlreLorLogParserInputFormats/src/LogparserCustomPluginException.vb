@@ -10,18 +10,18 @@ Public Class LogparserCustomPluginException
 
     Public Sub New(message As String)
         MyBase.New(message)
-        Services.CommonServiceProviders.Logger.Error(message, Nothing)
+        CommonServiceProviders.Logger.Error(message, Nothing)
     End Sub
 
     Public Sub New(innerException As Exception)
         ' innerException must not be Nothing, because its message is read here.
         MyBase.New(innerException.Message, innerException)
-        Services.CommonServiceProviders.Logger.Error(innerException.Message, Nothing)
+        CommonServiceProviders.Logger.Error(innerException.Message, Nothing)
     End Sub
 
     Public Sub New(message As String, innerException As Exception)
         MyBase.New(message, innerException)
-        Services.CommonServiceProviders.Logger.Error(message, innerException)
+        CommonServiceProviders.Logger.Error(message, innerException)
     End Sub
 
 

@@ -43,7 +43,7 @@ Partial Public MustInherit Class MultiFileReaderInputContextBase
         Get
             ' Returns Nothing unless advanced configuration is on and the header is matched by
             ' regex.
-            If Me.EnableAdvancedRecordConfiguration AndAlso Me.TextRecordConfiguration.RecordHeader.MatchingType = AlreLor.InputOutput.StringMatchingConfiguration.MatchingCondition.Regex Then
+            If Me.EnableAdvancedRecordConfiguration AndAlso Me.TextRecordConfiguration.RecordHeader.MatchingType = AlreLor.InputOutput.StringMatchingConfiguration.MatchingCondition.MatchRegularExpression Then
                 Return Me.TextRecordConfiguration.RecordHeader.MatchingString
             Else
                 Return Nothing
@@ -54,19 +54,19 @@ Partial Public MustInherit Class MultiFileReaderInputContextBase
             ' together.
             If Not String.IsNullOrWhiteSpace(value) Then
 
-                Me.TextRecordConfiguration.RecordHeader.MatchingType = AlreLor.InputOutput.StringMatchingConfiguration.MatchingCondition.Regex
+                Me.TextRecordConfiguration.RecordHeader.MatchingType = AlreLor.InputOutput.StringMatchingConfiguration.MatchingCondition.MatchRegularExpression
                 Me.TextRecordConfiguration.RecordHeader.MatchingString = value
-                Me.TextRecordConfiguration.RecordType = RecordTextReaderOptions.RecordTextReaderTypeEnum.RegexBasedRecords
+                Me.TextRecordConfiguration.RecordType = RecordTextReaderOptions.RecordTextReaderTypeEnum.MultiLineRecord
                 Me.EnableAdvancedRecordConfiguration = True
             Else
 
                 ' Blanking resets only a non-empty regex header, so a header set up another
                 ' way in the advanced settings is kept.
-                If Me.EnableAdvancedRecordConfiguration AndAlso Me.TextRecordConfiguration.RecordHeader.MatchingType = AlreLor.InputOutput.StringMatchingConfiguration.MatchingCondition.Regex AndAlso Me.TextRecordConfiguration.RecordHeader.MatchingString <> "" Then
+                If Me.EnableAdvancedRecordConfiguration AndAlso Me.TextRecordConfiguration.RecordHeader.MatchingType = AlreLor.InputOutput.StringMatchingConfiguration.MatchingCondition.MatchRegularExpression AndAlso Me.TextRecordConfiguration.RecordHeader.MatchingString <> "" Then
 
                     Me.TextRecordConfiguration.RecordHeader.MatchingType = AlreLor.InputOutput.StringMatchingConfiguration.MatchingCondition.None
                     Me.TextRecordConfiguration.RecordHeader.MatchingString = ""
-                    Me.TextRecordConfiguration.RecordType = RecordTextReaderOptions.RecordTextReaderTypeEnum.BasicTextRecords
+                    Me.TextRecordConfiguration.RecordType = RecordTextReaderOptions.RecordTextReaderTypeEnum.SingleLineRecord
                     Me.EnableAdvancedRecordConfiguration = False
                 End If
             End If

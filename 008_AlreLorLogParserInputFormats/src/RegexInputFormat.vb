@@ -111,7 +111,7 @@ Public Class RegexInputFormat
             _reader = New MultiFileReader(from, TextLinesToSkip, CodePage, Recurse, False)
         Catch ex As Exception
             ' The user sees the error, and it is still rethrown to the caller.
-            MessageBox.Show($"OpenInput error: {ex.Message}", "Regular Expression Input Format Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            System.Windows.Forms.MessageBox.Show($"OpenInput error: {ex.Message}", "Regular Expression Input Format Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Throw ex
         End Try
     End Sub
@@ -135,7 +135,7 @@ Public Class RegexInputFormat
             ' With IgnoreErrors the exception is swallowed and False is returned, which ends
             ' reading as if the input were exhausted.
             If Not IgnoreErrors Then
-                MessageBox.Show($"Record read error in line {_reader.CurrentLineNum} of file {_reader.CurrentFilename}: {ex.Message}", "Regular Expression Input Format Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                System.Windows.Forms.MessageBox.Show($"Record read error in line {_reader.CurrentLineNum} of file {_reader.CurrentFilename}: {ex.Message}", "Regular Expression Input Format Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Throw
             End If
         End Try

@@ -115,7 +115,7 @@ Public Class TextFileFullInput
 
             _reader = New MultiFileReader(from, TextLinesToSkip, CodePage, Recurse, False)
         Catch ex As Exception
-            MessageBox.Show($"OpenInput error: {ex.Message}", "Regular Expression Input Format Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+            System.Windows.Forms.MessageBox.Show($"OpenInput error: {ex.Message}", "Regular Expression Input Format Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
             Throw ex
         End Try
     End Sub
@@ -148,7 +148,7 @@ Public Class TextFileFullInput
             ' With IgnoreErrors the exception is swallowed and False is returned, which ends
             ' reading.
             If Not IgnoreErrors Then
-                MessageBox.Show($"Record read error in line {_reader.CurrentLineNum} of file {_reader.CurrentFilename}: {ex.Message}", "Regular Expression Input Format Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                System.Windows.Forms.MessageBox.Show($"Record read error in line {_reader.CurrentLineNum} of file {_reader.CurrentFilename}: {ex.Message}", "Regular Expression Input Format Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Throw
             End If
         End Try

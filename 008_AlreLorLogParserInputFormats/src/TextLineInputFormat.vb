@@ -39,7 +39,7 @@ Public Class TextWordInputFormat
 
     Protected Overrides Function GetFieldTypeImplementation(index As Integer) As Integer
         If index = 0 Then
-            Return FieldTypeEnum.Text
+            Return FieldType.String
         Else
             Return MyBase.GetFieldTypeImplementation(index - 1)
         End If
@@ -73,7 +73,7 @@ Public Class TextWordInputFormat
             recordOptions = TextRecordConfiguration
         Else
             recordOptions = New RecordTextReaderOptions
-            recordOptions.RecordType = InputOutput.RecordTextReaderOptions.RecordTextReaderTypeEnum.FixedLines
+            recordOptions.RecordType = InputOutput.RecordTextReaderOptions.RecordTextReaderTypeEnum.SingleLineRecord
         End If
 
         ' The count is decremented before the check, so a value of N skips N-1 failing streams and
@@ -157,7 +157,7 @@ Public Class TextLineInputFormat
 
     Protected Overrides Function GetFieldTypeImplementation(index As Integer) As Integer
         If index = 0 Then
-            Return FieldTypeEnum.Text
+            Return FieldType.String
         Else
             Return MyBase.GetFieldTypeImplementation(index - 1)
         End If
@@ -191,7 +191,7 @@ Public Class TextLineInputFormat
             recordOptions = TextRecordConfiguration
         Else
             recordOptions = New RecordTextReaderOptions
-            recordOptions.RecordType = InputOutput.RecordTextReaderOptions.RecordTextReaderTypeEnum.FixedLines
+            recordOptions.RecordType = InputOutput.RecordTextReaderOptions.RecordTextReaderTypeEnum.SingleLineRecord
         End If
 
         ' A value of N skips N-1 failing streams, and the Nth failure rethrows.
@@ -238,7 +238,7 @@ Public Class TextLineInputFormat
             recordOptions = TextRecordConfiguration
         Else
             recordOptions = New RecordTextReaderOptions
-            recordOptions.RecordType = InputOutput.RecordTextReaderOptions.RecordTextReaderTypeEnum.FixedLines
+            recordOptions.RecordType = InputOutput.RecordTextReaderOptions.RecordTextReaderTypeEnum.SingleLineRecord
         End If
 
         Dim errorCount As Integer = ErrorsToIgonre

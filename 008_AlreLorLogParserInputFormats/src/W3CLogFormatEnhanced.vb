@@ -497,7 +497,7 @@ Public Class W3CLogFormatEnhanced
             options = Me.TextRecordConfiguration
         Else
             options = New RecordTextReaderOptions
-            options.RecordType = RecordTextReaderOptions.RecordTextReaderTypeEnum.SingleLine
+            options.RecordType = RecordTextReaderOptions.RecordTextReaderTypeEnum.SingleLineRecord
         End If
         Dim errorsLeft As Integer = Me.ErrorsToIgonre
 

@@ -101,10 +101,10 @@ namespace AlreLor.PortableLogParser.Common
                     newObject = new ExcelOutoputer();
                     break;
                 case OutputTypes.TXT:
-                    newObject = new ExcelOutoputer();
+                    newObject = new TableTextOutput();
                     break;
                 case OutputTypes.TXTLIST:
-                    newObject = new ExcelOutoputer();
+                    newObject = new ListTextOutoput();
                     break;
             }
 

@@ -1,5 +1,6 @@
 using AlreLor.LogParser.InputFormats;
 using System;
+using System.Collections.Generic;
 using System.Data.SQLite; // nuget
 using System.Text;
 
@@ -17,6 +18,30 @@ namespace AlreLor.PortableLogParser.Common
             : base("ParsingModule")
         {
 
+        }
+
+        private static readonly HashSet<ParsingModule> s_modulesInUse = new HashSet<ParsingModule>();
+        private int m_tablesInUse = 0;
+
+        /// <summary>
+        /// A command or adapter left undisposed keeps the database open after its connection has
+        /// closed and dropped the module, and SQLite calls the module again when the command is
+        /// finalized. So a module with tables stays referenced here until SQLite has disconnected them
+        /// (it is let go at the next table creation, after SQLite is done with it).
+        /// </summary>
+        private void TableInUse(bool added)
+        {
+            lock (s_modulesInUse)
+            {
+                if (added)
+                {
+                    s_modulesInUse.RemoveWhere(x => x.m_tablesInUse <= 0);
+                    m_tablesInUse++;
+                    s_modulesInUse.Add(this);
+                }
+                else
+                    m_tablesInUse--;
+            }
         }
 
         public override SQLiteErrorCode Begin(SQLiteVirtualTable table)
@@ -60,16 +85,16 @@ namespace AlreLor.PortableLogParser.Common
 
             switch ((FieldType)InputReader.GetFieldType(index))
             {
-                case FieldType.INTEGER:
+                case FieldType.Integer:
                     if (oField is Int64)
                         context.SetInt64((Int64)oField);
                     else
                         context.SetInt(Convert.ToInt32(oField));
                     break;
-                case FieldType.REAL:
+                case FieldType.Real:
                     context.SetDouble(Convert.ToDouble(oField));
                     break;
-                case FieldType.DATETIME:
+                case FieldType.Timestamp:
                     context.SetString(((DateTime)oField).ToString("o"));
                     break;
                 default:
@@ -102,13 +127,13 @@ namespace AlreLor.PortableLogParser.Common
 
                     switch ((FieldType)inputReader.GetFieldType(i))
                     {
-                        case FieldType.INTEGER:
+                        case FieldType.Integer:
                             returnValue.Append(" INTEGER");
                             break;
-                        case FieldType.REAL:
+                        case FieldType.Real:
                             returnValue.Append(" REAL");
                             break;
-                        case FieldType.DATETIME:
+                        case FieldType.Timestamp:
                             returnValue.Append(" DATETIME");
                             break;
                         default:
@@ -134,11 +159,22 @@ namespace AlreLor.PortableLogParser.Common
             if (DeclareTable(connection, sql, ref error) == SQLiteErrorCode.Ok)
             {
                 table = m_table;
+                TableInUse(true);
                 return SQLiteErrorCode.Ok;
             }
 
             m_table = null;
             return SQLiteErrorCode.Error;
+        }
+
+        public override SQLiteErrorCode Filter(SQLiteVirtualTableCursor cursor, int indexNumber, string indexString, SQLiteValue[] values)
+        {
+            ParsingModuleVirtualCursor lpCursor = cursor as ParsingModuleVirtualCursor;
+            if (lpCursor == null)
+                return CursorTypeMismatchError(cursor, typeof(ParsingModuleVirtualCursor));
+
+            lpCursor.Restart();
+            return SQLiteErrorCode.Ok;
         }
 
         public override SQLiteErrorCode Open(SQLiteVirtualTable table, ref SQLiteVirtualTableCursor cursor)
@@ -151,11 +187,13 @@ namespace AlreLor.PortableLogParser.Common
 
         public override SQLiteErrorCode Connect(SQLiteConnection connection, IntPtr pClientData, string[] arguments, ref SQLiteVirtualTable table, ref string error)
         {
+            m_table = new ParsingModuleVirtualTable(arguments);
             // declare the target table using a SQL CREATE TABLE statement
             string sql = GetSqlForDeclareTable();
             if (DeclareTable(connection, sql, ref error) == SQLiteErrorCode.Ok)
             {
-                table = new SQLiteVirtualTable(arguments);
+                table = m_table;
+                TableInUse(true);
                 return SQLiteErrorCode.Ok;
             }
 
@@ -165,6 +203,7 @@ namespace AlreLor.PortableLogParser.Common
         public override SQLiteErrorCode Disconnect(SQLiteVirtualTable table)
         {
             table.Dispose();
+            TableInUse(false);
             return SQLiteErrorCode.Ok;
         }
 
@@ -180,6 +219,7 @@ namespace AlreLor.PortableLogParser.Common
         public override SQLiteErrorCode Destroy(SQLiteVirtualTable table)
         {
             table.Dispose();
+            TableInUse(false);
             return SQLiteErrorCode.Ok;
         }
 

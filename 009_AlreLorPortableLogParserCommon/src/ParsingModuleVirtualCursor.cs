@@ -18,7 +18,7 @@ namespace AlreLor.PortableLogParser.Common
         /// <param name="table"></param>
         public ParsingModuleVirtualCursor(ParsingModuleVirtualTable table) : base(table)
         {
-            m_reader = table.Reader;
+            m_reader = table.OpenReader();
             MoveNext();
         }
 
@@ -41,6 +41,24 @@ namespace AlreLor.PortableLogParser.Common
                 NextRowIndex(); // advance row index
 
             return !endOfEnumerator;
+        }
+
+        private bool m_filtered = false;
+
+        /// <summary>
+        /// Starts the scan again from the first record; SQLite asks for that each time it re-runs
+        /// the cursor (xFilter), e.g. for every outer row of a join. The first request finds the
+        /// cursor already on its first record.
+        /// </summary>
+        public virtual void Restart()
+        {
+            if (m_filtered)
+            {
+                Close();
+                m_reader = ((ParsingModuleVirtualTable)Table).OpenReader();
+                MoveNext();
+            }
+            m_filtered = true;
         }
 
         /// <summary>

@@ -13,6 +13,9 @@ namespace AlreLor.PortableLogParser.Common
     public class ParsingModuleVirtualTable : SQLiteVirtualTable
     {
         public ILogParserInputContext Reader = null;
+        private readonly string m_inputParam;
+        private readonly string m_inputPath;
+        private bool m_readerTaken = false;
 
         public ParsingModuleVirtualTable(string[] arguments) : base(arguments)
         {
@@ -41,6 +44,24 @@ namespace AlreLor.PortableLogParser.Common
             // parse the arguments of the virtual table to create the LogParser parser
             Reader = ParsingReaderFactory.CreateReader(input_param);
             Reader.OpenInput(inputPath);
+            m_inputParam = input_param;
+            m_inputPath = inputPath;
+        }
+
+        /// <summary>
+        /// Gives each cursor a reader of its own: the first one gets the reader opened above, the
+        /// next ones a new reader over the same input, so self-joins and repeated SELECTs read all rows.
+        /// </summary>
+        public ILogParserInputContext OpenReader()
+        {
+            if (!m_readerTaken)
+            {
+                m_readerTaken = true;
+                return Reader;
+            }
+            var reader = ParsingReaderFactory.CreateReader(m_inputParam);
+            reader.OpenInput(m_inputPath);
+            return reader;
         }
 
         /// <summary>
@@ -49,7 +70,7 @@ namespace AlreLor.PortableLogParser.Common
         public void Reset()
         {
             IResetReader reset = Reader as IResetReader; // instead of this we could create new instance of Reader but that can cause reading problems if the original file is still openned somewhere
-            if (reset != null)
+            if (reset != null && !m_readerTaken)
                 reset.Reset();
         }
     }

@@ -245,7 +245,7 @@ namespace AlreLor.PortableLogParser.Common
         /// <returns></returns>
         public object CreateReader()
         {
-            return ParsingReaderFactory.CreateReader("-i:" + InputType + " " + DataSourceOptions?.Replace("'", "''").Replace("\"", "\"\"") + "'");
+            return ParsingReaderFactory.CreateReader("-i:" + InputType + " " + DataSourceOptions?.Replace("'", "''").Replace("\"", "\"\""));
         }
 
     }

@@ -144,14 +144,14 @@ Namespace Services
 
         End Sub
 
-        Public Sub ShowAlertInformation(info As String, image As Image, action As Action)
+        Public Sub ShowAlertInformation(info As String, image As Image, action As Action) Implements IAlertNotfications.ShowAlertInformation
             If GlobalProperties.MessageBoxes.SuppressMessageBoxes Then
                 Return
             End If
             ShowAlertInformation(GlobalProperties.AppContext.ApplicationName & " - Info", info, image, 10, action)
         End Sub
 
-        Public Sub ShowAlertInformation(info As String, action As Action)
+        Public Sub ShowAlertInformation(info As String, action As Action) Implements IAlertNotfications.ShowAlertInformation
             If GlobalProperties.MessageBoxes.SuppressMessageBoxes Then
                 Return
             End If
@@ -159,28 +159,28 @@ Namespace Services
         End Sub
 
 
-        Public Sub ShowAlertInformationInfo(info As String, action As Action)
+        Public Sub ShowAlertInformationInfo(info As String, action As Action) Implements IAlertNotfications.ShowAlertInformationInfo
             If GlobalProperties.MessageBoxes.SuppressMessageBoxes Then
                 Return
             End If
             ShowAlertInformation(GlobalProperties.AppContext.ApplicationName & " - Info", info, GlobalProperties.GlobalImages.GetImage32x32("info"), 10, action)
         End Sub
 
-        Public Sub ShowAlertInformationInfo(info As String, delayInSeconds As Integer, action As Action)
+        Public Sub ShowAlertInformationInfo(info As String, delayInSeconds As Integer, action As Action) Implements IAlertNotfications.ShowAlertInformationInfo
             If GlobalProperties.MessageBoxes.SuppressMessageBoxes Then
                 Return
             End If
             ShowAlertInformation(GlobalProperties.AppContext.ApplicationName & " - Info", info, GlobalProperties.GlobalImages.GetImage32x32("info"), delayInSeconds, action)
         End Sub
 
-        Public Sub ShowAlertInformationHelp(info As String, action As Action)
+        Public Sub ShowAlertInformationHelp(info As String, action As Action) Implements IAlertNotfications.ShowAlertInformationHelp
             If GlobalProperties.MessageBoxes.SuppressMessageBoxes Then
                 Return
             End If
             ShowAlertInformation(GlobalProperties.AppContext.ApplicationName & " - Help", info, GlobalProperties.GlobalImages.GetImage32x32("help"), 10, action)
         End Sub
 
-        Public Sub ShowAlertInformationHelp(info As String, delayInSeconds As Integer, action As Action)
+        Public Sub ShowAlertInformationHelp(info As String, delayInSeconds As Integer, action As Action) Implements IAlertNotfications.ShowAlertInformationHelp
             If GlobalProperties.MessageBoxes.SuppressMessageBoxes Then
                 Return
             End If

@@ -33,6 +33,16 @@ Namespace DataSourceClasses
             [RELATION_ON_SAME_COLUMNS]
             [JOIN_ON_FIRST_COLUMN]
             [JOIN_ON_SAME_COLUMNS]
+            [UNION]
+            [UNION_ALL]
+            [INTERSECT]
+            [INTERSECT_ALL]
+            [EXCEPT]
+            [EXCEPT_ALL]
+            [APPENT_TO_FIRST_ROW]
+            [UNIONALL] = UNION_ALL
+            [INTERSECTALL] = INTERSECT_ALL
+            [EXCEPTALL] = EXCEPT_ALL
 
         End Enum
 
@@ -105,8 +115,8 @@ Namespace DataSourceClasses
                             Dim restOfLine As String = ms(0)?.Groups("restofline")?.Value
                             If (Not String.IsNullOrWhiteSpace(restOfLine)) Then
                                 'restOfLine starts Operator ?
-                                If co = QuerySplittersEnum.GO AndAlso Array.IndexOf(splitters, restOfLine.Trim.ToUpper) >= 0 Then
-                                    co = [Enum].Parse(GetType(QuerySplittersEnum), restOfLine)
+                                If co = QuerySplittersEnum.GO AndAlso Array.IndexOf(splitters, restOfLine.Substring(CommentString.Length).Trim.ToUpper) >= 0 Then
+                                    co = [Enum].Parse(GetType(QuerySplittersEnum), restOfLine.Substring(CommentString.Length).Trim.ToUpper)
                                 Else
                                     ' The trailing comment of a separator line becomes the first
                                     ' text of the next split.
@@ -125,7 +135,7 @@ Namespace DataSourceClasses
                         Dim kwrd As String = matchLpl(0).Groups("kwrd").Value.ToString.ToUpper.Replace("_", "").Replace(" ", "")
                         Dim val As String = matchLpl(0).Groups("val").Value.ToString
                         'Add to query as well (For LPL Replacements)
-                        sb.AppendLine(l.Trim({vbCr, vbLf}))
+                        sb.AppendLine(l.Trim(ControlChars.Cr, ControlChars.Lf))
 
                         ' Keywords arrive without spaces or underscores, so "LPL_PROPS", "LPL
                         ' PROPS" and "LplProps" all reach LPLPROPS.
@@ -152,7 +162,7 @@ Namespace DataSourceClasses
 
                     Else
                         'No LPL property on this line
-                        sb.AppendLine(l.Trim({vbCr, vbLf}))
+                        sb.AppendLine(l.Trim(ControlChars.Cr, ControlChars.Lf))
                     End If
                 End If
             Next
@@ -216,6 +226,12 @@ Namespace DataSourceClasses
 
                     Case QueryHelpers.QuerySplittersEnum.LPL_INTERSECT
                         Return DataTableOperations.Intersect(t1, t2)
+
+                    Case QueryHelpers.QuerySplittersEnum.UNION, QueryHelpers.QuerySplittersEnum.UNION_ALL,
+                         QueryHelpers.QuerySplittersEnum.INTERSECT, QueryHelpers.QuerySplittersEnum.INTERSECT_ALL,
+                         QueryHelpers.QuerySplittersEnum.EXCEPT, QueryHelpers.QuerySplittersEnum.EXCEPT_ALL,
+                         QueryHelpers.QuerySplittersEnum.APPENT_TO_FIRST_ROW
+                        Return TableSetOperations.Apply(t1, t2, oper)
 
                     Case QueryHelpers.QuerySplittersEnum.LPL_PRODUCT
                         Return DataTableOperations.Product(t1, t2)
@@ -428,9 +444,7 @@ Namespace DataSourceClasses
 
                 'CreateQueryProperties Command Property Args if found 
                 If Not String.IsNullOrWhiteSpace(LplProps) Then QueryProperies = New CommandLineArguments(LplProps)
-                ' When batch properties are given, QueryProperies is built from them after the
-                ' query properties.
-                If Not String.IsNullOrWhiteSpace(BatchProps) Then QueryProperies = New CommandLineArguments(BatchProps)
+                If Not String.IsNullOrWhiteSpace(BatchProps) Then BatchProperies = New CommandLineArguments(BatchProps)
 
 
             End Sub

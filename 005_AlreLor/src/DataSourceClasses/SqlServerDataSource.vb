@@ -53,11 +53,11 @@ Namespace DataSourceClasses
                                 vbLf & "Class: " & e.Errors(i).Class.ToString() &
                                 vbLf & "Server: " & e.Errors(i).Server
                             ' Numbers below 17 and the listed numbers go to the debug log with
-                            ' only server and message. All others are shown to the user with full
-                            ' details.
+                            ' only server and message, other messages of a class below 17 with
+                            ' full details. All others are shown to the user with full details.
                             If e.Errors(i).Number < 17 OrElse MiscExtensions.IsIn(e.Errors(i).Number, ignoredNumbers) Then
                                 CommonServiceProviders.Logger.Debug(String.Format("SQL Server message from '{0}': ", e.Errors(i).Server) & e.Errors(i).Message, Nothing)
-                            ElseIf e.Errors(i).Number < 17 Then
+                            ElseIf e.Errors(i).Class < 17 Then
                                 CommonServiceProviders.Logger.Debug(message, Nothing)
                             Else
                                 CommonServiceProviders.MessageBox.ShowError(message, "")

@@ -156,6 +156,7 @@ Namespace Extensions
             Return StringHelpers.TruncateForDisplay(text, maxlength, addEllipsis)
         End Function
 
+        <Extension()>
         Public Function ToPlainString(secureStr As Security.SecureString) As String
             ' NetworkCredential copies the secure content into an ordinary managed string.
             Return New System.Net.NetworkCredential(String.Empty, secureStr).Password
@@ -164,6 +165,7 @@ Namespace Extensions
         ''' <summary>
         ''' The returned SecureString is not made read-only, so callers can still change it.
         ''' </summary>
+        <Extension()>
         Public Function ToSecureString(plainStr As String) As Security.SecureString
             Dim secureStr As New Security.SecureString
             secureStr.Clear()

@@ -11,6 +11,9 @@ Public Interface ILogger
         Warning = 4
         [Error] = 5
         Fatal = 6
+        Information = Info
+        Alert = 7
+        None = 8
     End Enum
 
     Overloads Sub Write(ByVal type As MessageType,

@@ -28,7 +28,7 @@ Public Class TextHelpers
     ''' Processes certain commands for file imports... (re commenting, import file, etc)
     ''' </summary>
     Public Shared Function ProcessImportText(input As String, comment As String) As String
-        Dim inputLines() As String = input.Split(ControlChars.Cr)
+        Dim inputLines() As String = input.Split({vbCrLf, vbCr, vbLf}, StringSplitOptions.None)
 
         Dim fileContents As New Text.StringBuilder
 

@@ -32,9 +32,9 @@ Public Class VBEvalProvider
     Public Shared Function GetDefaultCompilerParameters() As CompilerParameters
         Dim params As Object = New CompilerParameters()
 
-        AddRefferenceAssemly(params, "system.dll")
-        AddRefferenceAssemly(params, "system.xml.dll")
-        AddRefferenceAssemly(params, "system.data.dll")
+        AddRefferenceAssemly(params, "System.dll")
+        AddRefferenceAssemly(params, "System.Xml.dll")
+        AddRefferenceAssemly(params, "System.Data.dll")
         AddRefferenceAssemly(params, "System.Core.dll")
         AddRefferenceAssemly(params, "System.Windows.Forms.dll")
         AddRefferenceAssemly(params, "Microsoft.VisualBasic.dll")
@@ -168,7 +168,7 @@ Public Class VBEvalProvider
     ''' </summary>
     ''' 'parameters'; the only parameter supported is an array of strings holding the parameters that were passed in from the command line or if this was called from a datasource the datasource; 
     ''' <returns>Object</returns>
-    Public Function Eval(vbCode As String, parameters As Object()) As Object
+    Public Function Eval(vbCode As String, ParamArray parameters As Object()) As Object
 
 
 #Region " Implementation "

@@ -99,7 +99,7 @@ namespace AlreLor.InputOutput
         {
             get
             {
-                return this.source.EndOfStream;
+                return this.queue.Count == 0 && this.source.EndOfStream;
             }
         }
 
@@ -351,7 +351,7 @@ namespace AlreLor.InputOutput
                         bool match = true;
                         for (int i = 1; i < Options.LineSeparatorChars.Length; i++)
                         {
-                            if (Options.LineSeparatorChars[i] != Peek(i)) { match = false; break; }
+                            if (Options.LineSeparatorChars[i] != Peek(i + 1)) { match = false; break; }
                         }
                         if (match) break;
                     }
@@ -363,7 +363,7 @@ namespace AlreLor.InputOutput
 
         private int ReadInternal()
         {
-            if (useDefaultCharReadFromStreamReader == false && this.queue.Count > 0)
+            if (this.queue.Count > 0)
                 return this.queue.Dequeue();
             return source.Read();
         }
@@ -471,7 +471,9 @@ namespace AlreLor.InputOutput
                     var sb = new System.Text.StringBuilder();
                     while (!EndOfStream)
                     {
-                        var cd = (char)Read();
+                        var ci = Read();
+                        if (ci == -1) break;
+                        var cd = (char)ci;
                         if (Options.LineSeparatorChars[0] == cd)
                         {
                             bool match = true;
@@ -614,7 +616,7 @@ namespace AlreLor.InputOutput
                 var endIndex = nextLine.IndexOf(commentEnd, Options.StringComparisonType);
                 if (endIndex >= 0)
                 {
-                    nextLine = nextLine.Remove(0, endIndex + Options.MultilineCommentEnd.Length);
+                    nextLine = nextLine.Remove(0, endIndex + commentEnd.Length);
                     lineStr += nextLine;
                     break;
                 }

@@ -8,7 +8,7 @@ namespace AlreLor.InputOutput
 		{
 			string LFolder = Path.GetDirectoryName(filePath);
 			string LFileName = Path.GetFileNameWithoutExtension(filePath);
-			string LFileExt = Path.GetExtension(filePath);
+			string LFileExt = Path.GetExtension(filePath).TrimStart('.');
 			if (string.IsNullOrWhiteSpace(destinationFolder))
 				destinationFolder = LFolder;
 			int LCopyNumber = 1;

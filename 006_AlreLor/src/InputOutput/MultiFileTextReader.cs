@@ -120,6 +120,7 @@ namespace AlreLor.InputOutput
                 }
             }
             var retval = _currentReader.ReadLine();
+            if (retval == null) return ReadLine();
             _TotalLines++;
             _TotalChars += retval.Length;
             return retval;

@@ -84,7 +84,7 @@ namespace AlreLor.InputOutput
                     result.AddRange(Directory.GetFiles(dirDown, searchPattern));
                     if (recurse >= 0)
                     {
-                        if (dirDown.Replace(initial, "").Split(new[] {'\\'}).Length - 1 >= recurse)
+                        if (dirDown.Replace(initial, "").Split(new[] {'\\', '/'}).Length - 1 >= recurse)
                         {
                             continue;
                         }

@@ -204,7 +204,7 @@ namespace AlreLor.InputOutput
                     break;
                 }
                 // check if the line starts a new record
-                if (Options.RecordHeader?.MatchingType != StringMatchingConfiguration.MatchingCondition.None && Options.RecordHeader.IsMatch(s))
+                if (Options.RecordHeader?.IsMatch(s) == true)
                 // Yes, we are matching header configurations (start of record) and this is a head to the new record? (is valid line)
                 {
                     if (!firstLine)
@@ -254,7 +254,7 @@ namespace AlreLor.InputOutput
                 else 
                 // no, this is not a new record, It's just a normal record that belongs to the record we are reading
                 {
-                    if (Options.RecordFooter?.MatchingType != StringMatchingConfiguration.MatchingCondition.None && Options.RecordFooter.IsMatch(s))
+                    if (Options.RecordFooter?.IsMatch(s) == true)
                     // Yes, we are matching header configurations (end of record) and this is a this record is end line and we are done
                     {
                         if (Options.IncludeRecordFooterLine)

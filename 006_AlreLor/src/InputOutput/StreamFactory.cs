@@ -228,7 +228,7 @@ namespace AlreLor.InputOutput
 			}
 			catch (Exception ex)
 			{
-				throw new IOException("Error opening stream: " + ex.Message + " - [URI: " + fullpath + "]");
+				throw new IOException("Error opening stream: " + ex.Message + " - [URI: " + fullpath + "]", ex);
 			}
 		}
 

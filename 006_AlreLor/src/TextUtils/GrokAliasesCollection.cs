@@ -6,7 +6,7 @@ namespace AlreLor.TextUtils
 	public class GrokAliasesCollection
 	{
 		private static GrokAliasesCollection m_Current;
-		public List<GrokAlias> GrokAliases { get; set; }
+		public List<GrokAlias> GrokAliases { get; set; } = new List<GrokAlias>();
 
 		public GrokAliasResolver Resolver { get; set; }
 		public Regex GetRegex(string pattern)

@@ -30,7 +30,7 @@ namespace AlreLor.Utilities
         /// <returns>
         /// The string value represented by source.
         /// </returns>
-        public static string StringFromCSharpLiteral(string source)
+        public static string StringFromCSharpLiteral(this string source)
         {
             // Null and empty input are returned unchanged rather than rejected.
             if (string.IsNullOrEmpty(source))
@@ -275,7 +275,7 @@ namespace AlreLor.Utilities
         /// <returns>
         /// The character value represented by source.
         /// </returns>
-        public static char CharFromCSharpLiteral(string source)
+        public static char CharFromCSharpLiteral(this string source)
         {
             // Empty or null input yields the null character instead of throwing.
             if (string.IsNullOrEmpty(source))
@@ -299,7 +299,7 @@ namespace AlreLor.Utilities
         /// <param name="source">An unescaped C# string</param>
         /// <param name="quoted">Optionally the string can be quoted with double quotes</param>
         /// <returns>C# Escaped verbatim string</returns>
-        public static string ToEscapedCSharpLiteral(string source, bool quoted = false)
+        public static string ToEscapedCSharpLiteral(this string source, bool quoted = false)
         {
             // Capacity allows for the two optional quotes; escapes can still grow the builder
             // beyond it.

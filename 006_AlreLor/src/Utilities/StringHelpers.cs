@@ -912,7 +912,7 @@ namespace AlreLor.Utilities
         /// </summary>
         /// <param name="hexString">Hex String (like 343934AF01)</param>
         /// <returns>Binary Value as Byte Array</returns>
-        public static byte[] FromHexString(string hexString)
+        public static byte[] FromHexString(this string hexString)
         {
             // clean up any [0x] or 0x or x ahead of the string
             if (hexString.StartsWith(@"[0x]")) hexString = hexString.Substring(4);

@@ -72,6 +72,7 @@ namespace AlreLor.PortableLogParser.Common.Outputers
         {
             spreadsheet.WorkbookPart.Workbook.Save();
             spreadsheet.Save();
+            spreadsheet.Dispose();
         }
 
         /// <summary>
@@ -88,13 +89,13 @@ namespace AlreLor.PortableLogParser.Common.Outputers
             sheet = new Sheet()
             {
                 Id = spreadsheet.WorkbookPart.GetIdOfPart(worksheetPart),
-                SheetId = (uint)resultIndex,
+                SheetId = (uint)resultIndex + 1,
                 Name = tableName
             };
             sheets.Append(new OpenXmlElement[] { sheet });
 
             // create worksheet
-            writer = OpenXmlWriter.Create(worksheetPart, UTF8Encoding.ASCII);
+            writer = OpenXmlWriter.Create(worksheetPart, Encoding.UTF8);
             writer.WriteStartElement(new DocumentFormat.OpenXml.Spreadsheet.Worksheet());
 
             // process columns

@@ -136,7 +136,7 @@ Namespace Services.RunningApplication
 			Catch ex As Exception
 				CommonServiceProviders.Logger.Fatal("Unknown Error in Application Exception Handlers: " & warn & vbNewLine & exc.ToString, ex)
 				If (DebugMode()) Then
-					CommonServiceProviders.Logger.Fatal("FOR DEBUG: ERROR IN APPLICATIOON EXCEPTION HANDLER: " & ex.ToString & vbNewLine & warn & vbNewLine & Err.ToString, Nothing)
+					CommonServiceProviders.Logger.Fatal("FOR DEBUG: ERROR IN APPLICATIOON EXCEPTION HANDLER: " & ex.ToString & vbNewLine & warn & vbNewLine & warn.ToString, Nothing)
 					Throw
 				End If
 			End Try
@@ -170,7 +170,7 @@ Namespace Services.RunningApplication
 			Catch ex As Exception
 				CommonServiceProviders.Logger.Fatal("Unknown Error in Application Exception Handlers: " & msgDebug & vbNewLine & exc.ToString, ex)
 				If (DebugMode()) Then 'Hide important debug error within Release/live version
-					CommonServiceProviders.Logger.Fatal("FOR DEBUG: ERROR IN APPLICATIOON EXCEPTION HANDLER: " & ex.ToString & vbNewLine & msgDebug & vbNewLine & Err.ToString, Nothing)
+					CommonServiceProviders.Logger.Fatal("FOR DEBUG: ERROR IN APPLICATIOON EXCEPTION HANDLER: " & ex.ToString & vbNewLine & msgDebug & vbNewLine & msgDebug.ToString, Nothing)
 					Throw
 				End If
 			End Try

@@ -51,6 +51,8 @@ Public Interface IAppContext
     ''' Gets/sets the command line arguments
     ''' </summary>
     Property CommandLine As Global.AlreLor.RunningApplication.CommandLineArguments
-    
+
+    Property Extensions As IAppContextEx
+
 End Interface
 End Namespace

@@ -18,6 +18,13 @@ Public Interface ILicenseHelpersService
         Free = 4
         FreeForEducationalOrGovUse = 5
         FreeForPersonalUse = 6
+        Trial = 7
+        StandardTrial = 8
+        Full = 9
+        Ls = 10
+        LicensePersonal = 11
+        BetaTester = 12
+        USB = 13
     End Enum
 
     ''' <summary>

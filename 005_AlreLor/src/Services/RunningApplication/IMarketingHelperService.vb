@@ -22,6 +22,23 @@ Public Interface IMarketingHelperService
         ProductURL = 11
         Slogan = 12
         Description = 13
+        Purchase = 14
+        BUY = 15
+        BuyNow = 16
+        TweetAboutApp = 17
+        TweetFollowUs = 18
+        ActivateProduct = 19
+        StoreStandardSlogan = 20
+        ApplicationSlogan = 21
+        AppDescription = 22
+        DescriptionLong1 = 23
+        WebSite = 24
+        CompanySite = 25
+        AlreLorHomePage = 26
+        OfficialWebsiteHomePage = 27
+        KnowledgeBase = 28
+        FacebookShare = 29
+        LinkedInShare = 30
     End Enum
 
     Function GetUrl(ByVal helperType As MarketingHelperType) As String

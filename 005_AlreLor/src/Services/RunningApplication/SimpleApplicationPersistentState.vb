@@ -51,6 +51,7 @@ Namespace Services.RunningApplication
 				If (StateObjects Is Nothing) Then Return
 				Dim sserial As String = SerializationHelpers.DumpObject(StateObjects)
 				sserial = Cryptography.Symmetric.QuickEncrypt(sserial)
+				Helpers.CreateFolderRecursive(Path.GetDirectoryName(AppStatePath))
 				File.WriteAllText(AppStatePath, sserial)
 			Catch ex As Exception
 #If DEBUG Then

@@ -45,5 +45,8 @@ Public Interface IGlobalImagesCollectionService
     ''' <param name="newNames">New names (keys) for image name</param>
     ''' <param name="name">A name of target image in the range</param>
     Sub MapName(ByVal newNames As String(), ByVal name As String)
+
+    Function CombineImagesForToolbarButtons16x16(ByVal name1 As String, ByVal name2 As String) As Image
+    Function CombineImagesForToolbarButtons32x32(ByVal name1 As String, ByVal name2 As String) As Image
 End Interface
 End Namespace

@@ -96,9 +96,7 @@ namespace AlreLor.InputOutput.ValueExtractors
                 m_FieldNamesToActiveVeMap = new int[m_FieldNames.Length];
                 for (int i = 0; i < m_FieldNamesToActiveVeMap.Length; i++)
                 {
-                    if (i >= m_ActiveVE.GetFieldCount())
-                        m_FieldNamesToActiveVeMap[i] = -1;
-                    else m_FieldNamesToActiveVeMap[i] = m_ActiveVE.GetFieldIndex(m_FieldNames[i]);
+                    m_FieldNamesToActiveVeMap[i] = m_ActiveVE.GetFieldIndex(m_FieldNames[i]);
                 }
                 return true;
             }

@@ -110,4 +110,9 @@ namespace AlreLor.PortableLogParser.Common.SQLiteExtensions.Functions
             }
         }
     }
+
+    [SQLiteFunction(Name = "EXTRACT_SUFFIX", Arguments = 2, FuncType = FunctionType.Scalar)]
+    public class EXTRACT_SUFFIX2 : EXTRACT_SUFFIX
+    {
+    }
 }

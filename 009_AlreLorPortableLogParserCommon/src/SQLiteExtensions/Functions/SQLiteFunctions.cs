@@ -478,6 +478,10 @@ namespace AlreLor.PortableLogParser.Common.SQLiteExtensions.Functions
             return string.IsNullOrEmpty(ret) ? null : ret;
         }
     }
+    [SQLiteFunctionAttribute(Name = "EXTRACT_PREFIX", Arguments = 2, FuncType = FunctionType.Scalar)]
+    public class EXTRACT_PREFIX2 : EXTRACT_PREFIX
+    {
+    }
 
 
     #endregion

@@ -1,0 +1,10 @@
+/*
+ * The assembly's own namespace, which C# callers import.
+ */
+namespace AlreLor.ApplicationBuildingBlocksCS
+{
+    public static class AssemblyName
+    {
+        public const string Name = "AlreLor.ApplicationBuildingBlocksCS";
+    }
+}

@@ -1,0 +1,355 @@
+// Stand-in for DevExpress.XtraPivotGrid: a pivot of the data source by row, column and data fields, shown in a DataGridView.
+using System;
+using System.Collections.Generic;
+using System.Collections.ObjectModel;
+using System.ComponentModel;
+using System.Data;
+using System.Drawing;
+using System.Drawing.Imaging;
+using System.IO;
+using System.Linq;
+using System.Text;
+using System.Windows.Forms;
+using System.Xml.Linq;
+using DevExpress.DashboardCommon.Native;
+
+namespace DevExpress.XtraPivotGrid
+{
+    public enum PivotArea { RowArea, ColumnArea, FilterArea, DataArea }
+    public enum PivotRowTotalsLocation { Near, Far, Tree }
+    public enum PivotTotalsLocation { Near, Far }
+    public enum PivotSummaryType { Count, Sum, Min, Max, Average }
+
+    public class PivotGridFieldOptions
+    {
+        public bool ShowUnboundExpressionMenu { get; set; }
+    }
+
+    public class PivotGridField : Component
+    {
+        public PivotGridField() { }
+        public PivotGridField(string fieldName, PivotArea area) { FieldName = fieldName; Area = area; }
+        public string Name { get; set; }
+        public string FieldName { get; set; }
+        public string Caption { get; set; }
+        public PivotArea Area { get; set; }
+        public int AreaIndex { get; set; } = -1;
+        public bool Visible { get; set; } = true;
+        public PivotSummaryType SummaryType { get; set; } = PivotSummaryType.Sum;
+        public DevExpress.Data.UnboundColumnType UnboundType { get; set; }
+        public string UnboundExpression { get; set; }
+        public string UnboundFieldName { get; set; }
+        public PivotGridFieldOptions Options { get; } = new PivotGridFieldOptions();
+        public object Tag { get; set; }
+        internal string DisplayName => string.IsNullOrEmpty(Caption) ? FieldName : Caption;
+        public override string ToString() => DisplayName;
+    }
+
+    public class PivotGridFieldCollection : Collection<PivotGridField>
+    {
+        readonly PivotGridControl m_Owner;
+        internal PivotGridFieldCollection(PivotGridControl owner) { m_Owner = owner; }
+        /// <summary>The field with that field name, name or caption, or Nothing.</summary>
+        public PivotGridField this[string name] => this.FirstOrDefault(f => f.FieldName == name) ?? this.FirstOrDefault(f => f.Name == name || f.Caption == name);
+        public PivotGridField Add(string fieldName, PivotArea area) { var f = new PivotGridField(fieldName, area); Add(f); return f; }
+        public void AddRange(PivotGridField[] fields) { foreach (var f in fields) Add(f); }
+        protected override void InsertItem(int index, PivotGridField item) { base.InsertItem(index, item); m_Owner.RefreshData(); }
+        protected override void RemoveItem(int index) { base.RemoveItem(index); m_Owner.RefreshData(); }
+        protected override void ClearItems() { base.ClearItems(); m_Owner.RefreshData(); }
+    }
+
+    public class PivotGridOptionsView
+    {
+        public PivotTotalsLocation ColumnTotalsLocation { get; set; } = PivotTotalsLocation.Far;
+        public PivotRowTotalsLocation RowTotalsLocation { get; set; } = PivotRowTotalsLocation.Far;
+        public bool ShowColumnGrandTotals { get; set; } = true;
+        public bool ShowColumnTotals { get; set; } = true;
+        public bool ShowRowGrandTotals { get; set; } = true;
+        public bool ShowRowTotals { get; set; } = true;
+        public bool ShowHorzLines { get; set; } = true;
+        public bool ShowVertLines { get; set; } = true;
+    }
+
+    public class PivotGridOptionsBehavior { public bool CopyToClipboardWithFieldValues { get; set; } }
+    public class PivotGridOptionsData { public bool CaseSensitive { get; set; } = true; }
+
+    public class PivotGridCells
+    {
+        readonly PivotGridControl m_Owner;
+        internal PivotGridCells(PivotGridControl owner) { m_Owner = owner; }
+        public int ColumnCount => m_Owner.Result?.Columns.Count ?? 0;
+        public int RowCount => m_Owner.Result?.Rows.Count ?? 0;
+
+        /// <summary>Copies the selected cells as tab-separated text, with the field values (headers) if the option says so.</summary>
+        public void CopySelectionToClipboard()
+        {
+            var text = m_Owner.SelectionText();
+            if (!string.IsNullOrEmpty(text)) Clipboard.SetText(text);
+        }
+    }
+
+    /// <summary>A pivot table: rows grouped by the row fields, one column per column-field value and data field.</summary>
+    public class PivotGridControl : UserControl
+    {
+        internal readonly DataGridView Grid = new DataGridView
+        {
+            Dock = DockStyle.Fill, ReadOnly = true, AllowUserToAddRows = false, AllowUserToDeleteRows = false,
+            SelectionMode = DataGridViewSelectionMode.CellSelect, RowHeadersVisible = false, BackgroundColor = SystemColors.Window
+        };
+        object m_DataSource;
+        int m_UpdateCount;
+
+        public PivotGridControl()
+        {
+            Fields = new PivotGridFieldCollection(this);
+            Cells = new PivotGridCells(this);
+            Controls.Add(Grid);
+        }
+
+        public PivotGridFieldCollection Fields { get; }
+        public PivotGridCells Cells { get; }
+        public PivotGridOptionsView OptionsView { get; } = new PivotGridOptionsView();
+        public PivotGridOptionsBehavior OptionsBehavior { get; } = new PivotGridOptionsBehavior();
+        public PivotGridOptionsData OptionsData { get; } = new PivotGridOptionsData();
+        public string DataMember { get; set; }
+        public object DataSource { get => m_DataSource; set { m_DataSource = value; RefreshData(); } }
+        /// <summary>The computed pivot shown in the grid.</summary>
+        internal DataTable Result { get; private set; }
+
+        public void BeginUpdate() => m_UpdateCount++;
+        public void EndUpdate() { if (m_UpdateCount > 0 && --m_UpdateCount == 0) RefreshData(); }
+
+        /// <summary>Puts a field for every column of the data source in the filter area.</summary>
+        public void RetrieveFields()
+        {
+            var t = SourceTable();
+            if (t == null) return;
+            BeginUpdate();
+            Fields.Clear();
+            foreach (DataColumn c in t.Columns) Fields.Add(new PivotGridField(c.ColumnName, PivotArea.FilterArea) { Caption = c.Caption });
+            EndUpdate();
+        }
+
+        public void RefreshData()
+        {
+            if (m_UpdateCount > 0) return;
+            Result = Compute();
+            Grid.DataSource = Result;
+            Grid.CellBorderStyle = OptionsView.ShowHorzLines && OptionsView.ShowVertLines ? DataGridViewCellBorderStyle.Single
+                : OptionsView.ShowHorzLines ? DataGridViewCellBorderStyle.SingleHorizontal
+                : OptionsView.ShowVertLines ? DataGridViewCellBorderStyle.SingleVertical : DataGridViewCellBorderStyle.None;
+        }
+
+        DataTable SourceTable()
+        {
+            var t = m_DataSource is DataSet ds && !string.IsNullOrEmpty(DataMember) && ds.Tables.Contains(DataMember) ? ds.Tables[DataMember]
+                : DevExpress.DashboardCommon.DataSourceHelper.GetTable(m_DataSource, DataMember);
+            if (t == null) return null;
+            t = t.Copy();
+            foreach (var f in Fields.Where(f => !string.IsNullOrEmpty(f.UnboundExpression) && !t.Columns.Contains(f.FieldName ?? "")))
+            {
+                try { t.Columns.Add(f.FieldName, typeof(decimal) == UnboundClr(f) ? typeof(decimal) : typeof(object), f.UnboundExpression); }
+                catch (Exception) { t.Columns.Add(f.FieldName, typeof(object)); }
+            }
+            return t;
+        }
+
+        static Type UnboundClr(PivotGridField f) => f.UnboundType == DevExpress.Data.UnboundColumnType.Decimal ? typeof(decimal) : typeof(object);
+
+        IEnumerable<PivotGridField> InArea(PivotArea area) =>
+            Fields.Where(f => f.Visible && f.Area == area).OrderBy(f => f.AreaIndex < 0 ? int.MaxValue : f.AreaIndex);
+
+        DataTable Compute()
+        {
+            var result = new DataTable("Pivot");
+            var src = SourceTable();
+            if (src == null) return result;
+            var cmp = OptionsData.CaseSensitive ? StringComparer.Ordinal : StringComparer.OrdinalIgnoreCase;
+            var rowFields = InArea(PivotArea.RowArea).Where(f => src.Columns.Contains(f.FieldName ?? "")).ToList();
+            var colFields = InArea(PivotArea.ColumnArea).Where(f => src.Columns.Contains(f.FieldName ?? "")).ToList();
+            var dataFields = InArea(PivotArea.DataArea).Where(f => src.Columns.Contains(f.FieldName ?? "")).ToList();
+            var rows = src.Rows.Cast<DataRow>().ToList();
+            string Key(DataRow r, List<PivotGridField> fs) => string.Join(" | ", fs.Select(f => Convert.ToString(r[f.FieldName])));
+
+            var colKeys = colFields.Count == 0 ? new List<string> { "" } : rows.Select(r => Key(r, colFields)).Distinct(cmp).OrderBy(k => k, cmp).ToList();
+            var rowGroups = rows.GroupBy(r => Key(r, rowFields), cmp).OrderBy(g => g.Key, cmp).ToList();
+
+            foreach (var f in rowFields) result.Columns.Add(Unique(result, f.DisplayName), typeof(string));
+            var valueColumns = new List<Tuple<string, PivotGridField, string>>();
+            void AddValueColumn(string colKey, PivotGridField df, string caption)
+            {
+                var name = Unique(result, caption);
+                result.Columns.Add(name, typeof(object));
+                valueColumns.Add(Tuple.Create(colKey, df, name));
+            }
+            var measures = dataFields.Count > 0 ? dataFields.Cast<PivotGridField>().ToList() : new List<PivotGridField> { null };
+            foreach (var ck in colKeys)
+                foreach (var df in measures)
+                    AddValueColumn(ck, df, string.Join(" - ", new[] { ck, df?.DisplayName ?? (ck == "" ? "Count" : "") }.Where(s => s != "")));
+            if (colFields.Count > 0 && OptionsView.ShowColumnGrandTotals)
+                foreach (var df in measures) AddValueColumn(null, df, "Grand Total" + (df == null ? "" : " - " + df.DisplayName));
+
+            object Summary(IEnumerable<DataRow> rs, PivotGridField df)
+            {
+                if (df == null || df.SummaryType == PivotSummaryType.Count) return rs.Count(r => df == null || !(r[df.FieldName] is DBNull));
+                var values = rs.Select(r => r[df.FieldName]).Where(v => !(v is DBNull)).Select(v => { try { return (decimal?)Convert.ToDecimal(v); } catch (Exception) { return null; } })
+                    .Where(v => v.HasValue).Select(v => v.Value).ToList();
+                if (values.Count == 0) return DBNull.Value;
+                switch (df.SummaryType)
+                {
+                    case PivotSummaryType.Min: return values.Min();
+                    case PivotSummaryType.Max: return values.Max();
+                    case PivotSummaryType.Average: return values.Average();
+                    default: return values.Sum();
+                }
+            }
+
+            void AddRow(IEnumerable<DataRow> rs, string[] labels)
+            {
+                var list = rs.ToList();
+                var values = new List<object>(labels);
+                foreach (var vc in valueColumns)
+                {
+                    var part = vc.Item1 == null || colFields.Count == 0 ? list : list.Where(r => cmp.Equals(Key(r, colFields), vc.Item1)).ToList();
+                    values.Add(part.Count == 0 ? DBNull.Value : Summary(part, vc.Item2));
+                }
+                result.Rows.Add(values.ToArray());
+            }
+
+            foreach (var g in rowGroups)
+                AddRow(g, rowFields.Select(f => Convert.ToString(g.First()[f.FieldName])).ToArray());
+            if (OptionsView.ShowRowGrandTotals && rowFields.Count > 0)
+                AddRow(rows, rowFields.Select((f, i) => i == 0 ? "Grand Total" : "").ToArray());
+            return result;
+        }
+
+        static string Unique(DataTable t, string name)
+        {
+            name = string.IsNullOrEmpty(name) ? "Column" : name;
+            string u = name; int n = 1;
+            while (t.Columns.Contains(u)) u = name + " (" + (++n) + ")";
+            return u;
+        }
+
+        internal string SelectionText()
+        {
+            var cells = Grid.SelectedCells.Cast<DataGridViewCell>().ToList();
+            if (cells.Count == 0) return "";
+            var cols = cells.Select(c => c.ColumnIndex).Distinct().OrderBy(i => i).ToList();
+            var rws = cells.Select(c => c.RowIndex).Distinct().OrderBy(i => i).ToList();
+            var sb = new StringBuilder();
+            if (OptionsBehavior.CopyToClipboardWithFieldValues)
+                sb.AppendLine(string.Join("\t", cols.Select(c => Grid.Columns[c].HeaderText)));
+            foreach (var r in rws)
+                sb.AppendLine(string.Join("\t", cols.Select(c => cells.Any(x => x.RowIndex == r && x.ColumnIndex == c) ? Convert.ToString(Grid.Rows[r].Cells[c].FormattedValue) : "")));
+            return sb.ToString();
+        }
+
+        public void SaveLayoutToXml(string path) { using (var fs = File.Create(path)) SaveLayoutToXml(fs); }
+        public void SaveLayoutToStream(Stream stream) => SaveLayoutToXml(stream);
+
+        /// <summary>Writes the fields and view options.</summary>
+        public void SaveLayoutToXml(Stream stream)
+        {
+            var v = OptionsView;
+            new XDocument(new XElement("PivotGridLayout",
+                new XElement("OptionsView", new XAttribute("ColumnTotalsLocation", v.ColumnTotalsLocation), new XAttribute("RowTotalsLocation", v.RowTotalsLocation),
+                    new XAttribute("ShowColumnGrandTotals", v.ShowColumnGrandTotals), new XAttribute("ShowColumnTotals", v.ShowColumnTotals),
+                    new XAttribute("ShowRowGrandTotals", v.ShowRowGrandTotals), new XAttribute("ShowRowTotals", v.ShowRowTotals),
+                    new XAttribute("ShowHorzLines", v.ShowHorzLines), new XAttribute("ShowVertLines", v.ShowVertLines),
+                    new XAttribute("CaseSensitive", OptionsData.CaseSensitive)),
+                new XElement("Fields", Fields.Select(f => new XElement("Field",
+                    new XAttribute("Name", f.Name ?? ""), new XAttribute("FieldName", f.FieldName ?? ""), new XAttribute("Caption", f.Caption ?? ""),
+                    new XAttribute("Area", f.Area), new XAttribute("AreaIndex", f.AreaIndex), new XAttribute("Visible", f.Visible),
+                    new XAttribute("SummaryType", f.SummaryType), new XAttribute("UnboundType", f.UnboundType),
+                    new XAttribute("UnboundExpression", f.UnboundExpression ?? ""),
+                    new XAttribute("ShowUnboundExpressionMenu", f.Options.ShowUnboundExpressionMenu)))))).Save(stream);
+        }
+
+        public void RestoreLayoutFromXml(string path) { using (var fs = File.OpenRead(path)) RestoreLayoutFromXml(fs); }
+        public void RestoreLayoutFromStream(Stream stream) => RestoreLayoutFromXml(stream);
+
+        /// <summary>Replaces the fields and view options with those saved.</summary>
+        public void RestoreLayoutFromXml(Stream stream)
+        {
+            var root = XDocument.Load(stream).Root;
+            if (root?.Name.LocalName != "PivotGridLayout") throw new InvalidDataException("The file is not a pivot grid layout.");
+            T E<T>(XElement e, string n, T d) where T : struct => Enum.TryParse((string)e.Attribute(n), out T x) ? x : d;
+            BeginUpdate();
+            try
+            {
+                var v = root.Element("OptionsView");
+                if (v != null)
+                {
+                    OptionsView.ColumnTotalsLocation = E(v, "ColumnTotalsLocation", PivotTotalsLocation.Far);
+                    OptionsView.RowTotalsLocation = E(v, "RowTotalsLocation", PivotRowTotalsLocation.Far);
+                    OptionsView.ShowColumnGrandTotals = (bool?)v.Attribute("ShowColumnGrandTotals") ?? true;
+                    OptionsView.ShowColumnTotals = (bool?)v.Attribute("ShowColumnTotals") ?? true;
+                    OptionsView.ShowRowGrandTotals = (bool?)v.Attribute("ShowRowGrandTotals") ?? true;
+                    OptionsView.ShowRowTotals = (bool?)v.Attribute("ShowRowTotals") ?? true;
+                    OptionsView.ShowHorzLines = (bool?)v.Attribute("ShowHorzLines") ?? true;
+                    OptionsView.ShowVertLines = (bool?)v.Attribute("ShowVertLines") ?? true;
+                    OptionsData.CaseSensitive = (bool?)v.Attribute("CaseSensitive") ?? true;
+                }
+                Fields.Clear();
+                foreach (var f in root.Element("Fields")?.Elements("Field") ?? Enumerable.Empty<XElement>())
+                {
+                    var field = new PivotGridField((string)f.Attribute("FieldName"), E(f, "Area", PivotArea.FilterArea))
+                    {
+                        Name = (string)f.Attribute("Name"), Caption = (string)f.Attribute("Caption"),
+                        AreaIndex = (int?)f.Attribute("AreaIndex") ?? -1, Visible = (bool?)f.Attribute("Visible") ?? true,
+                        SummaryType = E(f, "SummaryType", PivotSummaryType.Sum),
+                        UnboundType = E(f, "UnboundType", default(DevExpress.Data.UnboundColumnType)),
+                        UnboundExpression = string.IsNullOrEmpty((string)f.Attribute("UnboundExpression")) ? null : (string)f.Attribute("UnboundExpression"),
+                    };
+                    field.Options.ShowUnboundExpressionMenu = (bool?)f.Attribute("ShowUnboundExpressionMenu") ?? false;
+                    Fields.Add(field);
+                }
+            }
+            finally { EndUpdate(); }
+        }
+
+        /// <summary>A dialog to edit the field's expression as text, with the source columns to pick from.</summary>
+        public bool ShowUnboundExpressionEditor(PivotGridField field)
+        {
+            using (var form = new Form { Text = "Expression Editor - " + field.DisplayName, Width = 520, Height = 320, StartPosition = FormStartPosition.CenterParent })
+            {
+                var text = new TextBox { Multiline = true, Dock = DockStyle.Fill, Text = field.UnboundExpression ?? "" };
+                var list = new ListBox { Dock = DockStyle.Right, Width = 160 };
+                var t = SourceTable();
+                if (t != null) foreach (DataColumn c in t.Columns) if (c.ColumnName != field.FieldName) list.Items.Add(c.ColumnName);
+                list.DoubleClick += (s, e) => { if (list.SelectedItem != null) text.SelectedText = "[" + list.SelectedItem + "]"; };
+                var buttons = new FlowLayoutPanel { Dock = DockStyle.Bottom, FlowDirection = FlowDirection.RightToLeft, Height = 34 };
+                var ok = new Button { Text = "OK", DialogResult = DialogResult.OK };
+                var cancel = new Button { Text = "Cancel", DialogResult = DialogResult.Cancel };
+                buttons.Controls.AddRange(new Control[] { cancel, ok });
+                form.Controls.AddRange(new Control[] { text, list, buttons });
+                form.AcceptButton = ok; form.CancelButton = cancel;
+                if (form.ShowDialog(FindForm()) != DialogResult.OK) return false;
+                field.UnboundExpression = text.Text;
+                RefreshData();
+                return true;
+            }
+        }
+
+        DataTable ExportTable() { if (Result == null) RefreshData(); return Result; }
+        public void ExportToCsv(string path) => TableExport.Csv(ExportTable(), path);
+        public void ExportToText(string path) => TableExport.Text(ExportTable(), path);
+        public void ExportToHtml(string path) => TableExport.Html(ExportTable(), path);
+        public void ExportToMht(string path) => TableExport.Mht(ExportTable(), path);
+        public void ExportToRtf(string path) => TableExport.Rtf(ExportTable(), path);
+        public void ExportToXls(string path) => TableExport.Xls(ExportTable(), path);
+        public void ExportToXlsx(string path) => TableExport.Xlsx(ExportTable(), path);
+        public void ExportToPdf(string path) => TableExport.PdfText(ExportTable(), path, Path.GetFileNameWithoutExtension(path));
+
+        public void ExportToImage(string path)
+        {
+            int w = Math.Max(Width, 200), h = Math.Max(Height, 100);
+            using (var bmp = new Bitmap(w, h))
+            {
+                DrawToBitmap(bmp, new Rectangle(0, 0, w, h));
+                bmp.Save(path, ImageFormat.Png);
+            }
+        }
+    }
+}
