@@ -114,7 +114,7 @@ Public Class frmAbout
         Me.Close()
     End Sub
 
-    Private Sub RichEditControl1_HyperlinkClick(sender As Object, e As HyperlinkClickEventArgs) Handles RichEditControl1.HyperlinkClick
+    Private Sub RichEditControl1_HyperlinkClick(sender As Object, e As DevExpress.XtraRichEdit.HyperlinkClickEventArgs) Handles RichEditControl1.HyperlinkClick
         Try
             e.Handled = True
             If e.Hyperlink.NavigateUri = "file://open-source-software" Then

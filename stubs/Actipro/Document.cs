@@ -22,6 +22,7 @@ namespace ActiproSoftware.SyntaxEditor
         private bool _modified, _readOnly, _lexicalParsingEnabled = true;
         private List<int> _lineStarts = new List<int> { 0 };
         private TokenCollection _tokens;
+        private bool _settingText;
 
         public Document()
         {
@@ -47,7 +48,9 @@ namespace ActiproSoftware.SyntaxEditor
             get => _text;
             set
             {
-                Modify(0, _text.Length, value, DocumentModificationType.Replace, true, false);
+                _settingText = true;
+                try { Modify(0, _text.Length, value, DocumentModificationType.Replace, true, false); }
+                finally { _settingText = false; }
                 UndoRedo.Clear();
                 Modified = false;
             }
@@ -244,7 +247,7 @@ namespace ActiproSoftware.SyntaxEditor
             offset = Math.Max(0, Math.Min(offset, _text.Length));
             length = Math.Max(0, Math.Min(length, _text.Length - offset));
             string removed = _text.Substring(offset, length);
-            var e = new DocumentModificationEventArgs(this, type, offset, removed, text, programmatic, undoRedo);
+            var e = new DocumentModificationEventArgs(this, type, offset, removed, text, programmatic, undoRedo) { IsTextReset = _settingText };
             TextChangingInternal?.Invoke(this, e);
             _text = _text.Substring(0, offset) + text + _text.Substring(offset + length);
             if (!undoRedo) UndoRedo.Record(offset, removed, text, typing);
@@ -266,12 +269,21 @@ namespace ActiproSoftware.SyntaxEditor
 
         internal IList<int> LineStarts => _lineStarts;
 
+        private SyntaxLanguage _tokensLanguage;
+
+        /// <summary>Lexes the text again: from near the change when the language is the one of the current tokens, else all of it.</summary>
         internal void Reparse(DocumentModificationEventArgs e)
         {
             var lang = _lexicalParsingEnabled ? _language : SyntaxLanguage.PlainText;
             List<TokenBase> list;
-            try { list = lang.Tokenize(_text); }
-            catch (Exception) { list = SyntaxLanguage.PlainText.Tokenize(_text); }
+            try
+            {
+                if (e != null && _tokens != null && ReferenceEquals(lang, _tokensLanguage))
+                    list = lang.Tokenize(_text, _tokens, e.Offset, e.DeletedText.Length, e.InsertedText.Length);
+                else list = lang.Tokenize(_text);
+            }
+            catch (Exception) { lang = SyntaxLanguage.PlainText; list = lang.Tokenize(_text); }
+            _tokensLanguage = lang;
             _tokens = new TokenCollection(this, list);
             Outlining.Rebuild(_language, list, e ?? new DocumentModificationEventArgs(this, DocumentModificationType.Replace, 0, "", "", true, false));
             ParsedInternal?.Invoke(this, EventArgs.Empty);
@@ -463,7 +475,7 @@ namespace ActiproSoftware.SyntaxEditor
         public GrammarErrorSpanIndicator() : base("GrammarError") { }
     }
 
-    /// <summary>Marks of a text span set (Mark All, same-word highlighting); the editor underlines them.</summary>
+    /// <summary>Marks of text spans (Mark All, same-word highlighting). The editor underlines those of the Mark All layer ("FindReplaceMarkAll"); the others are only kept.</summary>
     public class SpanIndicatorLayer
     {
         private readonly List<SpanIndicator> _indicators = new List<SpanIndicator>();

@@ -41,6 +41,8 @@ namespace ActiproSoftware.SyntaxEditor
         public string InsertedText { get; }
         public bool IsProgrammaticTextReplacement { get; }
         public bool IsUndoRedo { get; }
+        /// <summary>The whole text was set (Text property, LoadFile).</summary>
+        internal bool IsTextReset { get; set; }
     }
 
     public class UndoRedoStateChangedEventArgs : EventArgs

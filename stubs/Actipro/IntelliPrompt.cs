@@ -69,7 +69,7 @@ namespace ActiproSoftware.SyntaxEditor
     public class IntelliPromptMemberList : Collection<IntelliPromptMemberListItem>
     {
         private readonly SyntaxEditor _editor;
-        private ListBox _box;
+        private PopupListBox _box;
         private int _rangeStart, _rangeEnd;
         private bool _visible;
 
@@ -221,7 +221,7 @@ namespace ActiproSoftware.SyntaxEditor
             if (host == null || !_editor.IsHandleCreated) return;
             if (_box == null)
             {
-                _box = new ListBox { IntegralHeight = false, TabStop = false, Width = 260, Height = 170 };
+                _box = new PopupListBox { IntegralHeight = false, TabStop = false, Width = 260, Height = 170 };
                 _box.Font = _editor.Font;
                 _box.MouseDoubleClick += (s, e) => { if (_box.SelectedIndex >= 0) { Select(_box.SelectedIndex); Complete(); _editor.Focus(); } };
                 _box.SelectedIndexChanged += (s, e) => { if (_box.SelectedIndex >= 0 && _box.SelectedIndex < Count && this[_box.SelectedIndex] != SelectedItem) Select(_box.SelectedIndex); };
@@ -239,6 +239,12 @@ namespace ActiproSoftware.SyntaxEditor
             _box.Visible = true;
             _box.BringToFront();
         }
+    }
+
+    /// <summary>A list box that never takes the focus from the editor.</summary>
+    internal class PopupListBox : ListBox
+    {
+        public PopupListBox() { SetStyle(ControlStyles.Selectable, false); }
     }
 
     /// <summary>Function signature tip shown while typing the arguments of a call.</summary>

@@ -169,7 +169,8 @@ namespace ActiproSoftware.SyntaxEditor
         internal void RaiseViewMouseHover(SyntaxEditor s, EditorViewMouseEventArgs e) => OnSyntaxEditorViewMouseHover(s, e);
 
         /// <summary>Tokens of the text, lexed from the default lexical state.</summary>
-        internal virtual List<TokenBase> Tokenize(string text) => DynamicLexer.Lex(this, text);
+        internal virtual List<TokenBase> Tokenize(string text, IList<TokenBase> old = null, int offset = 0, int removed = 0, int inserted = 0)
+            => DynamicLexer.Lex(this, text, old, offset, removed, inserted);
 
         private static SyntaxLanguage _plainText;
         /// <summary>The language of a document with no language: whitespace, line ends and other text.</summary>

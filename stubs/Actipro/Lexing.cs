@@ -49,6 +49,8 @@ namespace ActiproSoftware.SyntaxEditor
         public ILexicalState LexicalState { get; }
         public HighlightingStyle HighlightingStyle { get; }
         public bool IsDocumentEnd => Key == "DocumentEndToken";
+        /// <summary>The lexer's state stack where the token starts (lets a change be lexed again from a nearby token).</summary>
+        internal object LexStack;
         public override string ToString() => Key + "[" + StartOffset + "-" + EndOffset + "]";
     }
 
@@ -181,7 +183,8 @@ namespace ActiproSoftware.SyntaxEditor
     /// <summary>
     /// Lexer of the dynamic languages. At each position it tries, in the innermost state, the end of the scope
     /// that entered it, the start scopes of its child states and its pattern groups, and takes the longest match
-    /// (ties in that order, groups in their order). Unmatched text becomes the state's default token.
+    /// (ties in that order, groups in their order). Unmatched text becomes the state's default token. After an edit
+    /// only the stretch from just before the change until the tokens are back in step is lexed again.
     /// </summary>
     internal static class DynamicLexer
     {
@@ -189,6 +192,18 @@ namespace ActiproSoftware.SyntaxEditor
         {
             public ILexicalState State;
             public DynamicLexicalScope Scope;
+            public Frame Parent;
+        }
+
+        private static bool SameStack(Frame a, Frame b)
+        {
+            while (a != null && b != null)
+            {
+                if (!ReferenceEquals(a, b) && (a.State != b.State || a.Scope != b.Scope)) return false;
+                if (ReferenceEquals(a, b)) return true;
+                a = a.Parent; b = b.Parent;
+            }
+            return a == null && b == null;
         }
 
         /// <summary>Longer texts get the plain tokens (lines, whitespace, words) instead of the language's.</summary>
@@ -196,25 +211,58 @@ namespace ActiproSoftware.SyntaxEditor
 
         private static ILexicalState Source(ILexicalState s) => s.LexicalStateTransitionLexicalState ?? s;
 
-        internal static List<TokenBase> Lex(SyntaxLanguage lang, string text)
+        /// <summary>
+        /// Tokens of the text. With the tokens of the text before a change (offset, removed and inserted lengths), lexing
+        /// starts again a little before the change and stops once it is back in step with the old tokens after it.
+        /// </summary>
+        internal static List<TokenBase> Lex(SyntaxLanguage lang, string text, IList<TokenBase> old = null, int changeOffset = 0, int removed = 0, int inserted = 0)
         {
             var root = lang.DefaultLexicalState;
             if (root == null || text.Length > MaxLexLength || ReferenceEquals(lang, SyntaxLanguage.PlainText)) return PlainLex(lang, root, text);
             var tokens = new List<TokenBase>();
-            var stack = new List<Frame> { new Frame { State = root } };
-            int pos = 0, defStart = -1;
+            var stack = new Frame { State = root };
+            int pos = 0, defStart = -1, delta = inserted - removed, syncFrom = int.MaxValue, j = 0;
             ILexicalState defState = null;
+            Frame defStack = null;
+
+            if (old != null && old.Count > 0)
+            {
+                int k = 0;
+                while (k < old.Count - 1 && old[k].EndOffset <= changeOffset - 16) k++;
+                k = Math.Max(0, k - 1);
+                if (old[k].LexStack is Frame f)
+                {
+                    for (int i = 0; i < k; i++) tokens.Add(old[i]);
+                    pos = old[k].StartOffset; stack = f; j = k;
+                    syncFrom = changeOffset + inserted + 8;
+                }
+            }
+
+            void Add(TokenBase t, Frame st) { t.LexStack = st; tokens.Add(t); }
 
             void Flush(int end)
             {
                 if (defStart >= 0 && end > defStart)
-                    tokens.Add(new TokenBase(defState.DefaultTokenKey ?? "DefaultToken", defStart, end, defState.Language ?? lang, defState, defState.DefaultHighlightingStyle));
+                    Add(new TokenBase(defState.DefaultTokenKey ?? "DefaultToken", defStart, end, defState.Language ?? lang, defState, defState.DefaultHighlightingStyle), defStack);
                 defStart = -1;
             }
 
             while (pos < text.Length)
             {
-                var frame = stack[stack.Count - 1];
+                if (defStart < 0 && pos >= syncFrom)
+                {
+                    while (j < old.Count && old[j].StartOffset + delta < pos) j++;
+                    if (j < old.Count && old[j].StartOffset + delta == pos && !old[j].IsDocumentEnd && SameStack((Frame)old[j].LexStack, stack))
+                    {
+                        for (; j < old.Count; j++)
+                        {
+                            var o = old[j];
+                            tokens.Add(new TokenBase(o.Key, o.StartOffset + delta, o.EndOffset + delta, o.Language, o.LexicalState, o.HighlightingStyle) { LexStack = o.LexStack });
+                        }
+                        return tokens;
+                    }
+                }
+                var frame = stack;
                 var src = Source(frame.State);
                 int bestLen = -1, kind = 0; // 1 end, 2 enter, 3 group
                 LexicalPatternGroup bestGroup = null; ILexicalState bestState = null; DynamicLexicalScope bestScope = null;
@@ -243,32 +291,33 @@ namespace ActiproSoftware.SyntaxEditor
                     Flush(pos);
                     var st = frame.State;
                     if (bestLen > 0)
-                        tokens.Add(new TokenBase(bestGroup.TokenKey ?? st.DefaultTokenKey ?? "DefaultToken", pos, pos + bestLen, st.Language ?? lang, st, bestGroup.Style ?? st.DefaultHighlightingStyle));
-                    if (stack.Count > 1) stack.RemoveAt(stack.Count - 1);
+                        Add(new TokenBase(bestGroup.TokenKey ?? st.DefaultTokenKey ?? "DefaultToken", pos, pos + bestLen, st.Language ?? lang, st, bestGroup.Style ?? st.DefaultHighlightingStyle), stack);
+                    if (stack.Parent != null) stack = stack.Parent;
                     pos += bestLen;
                 }
                 else if (kind == 2)
                 {
                     Flush(pos);
-                    stack.Add(new Frame { State = bestState, Scope = bestScope });
-                    tokens.Add(new TokenBase(bestGroup.TokenKey ?? bestState.DefaultTokenKey ?? "DefaultToken", pos, pos + bestLen, bestState.Language ?? lang, bestState, bestGroup.Style ?? bestState.DefaultHighlightingStyle));
+                    var before = stack;
+                    stack = new Frame { State = bestState, Scope = bestScope, Parent = stack };
+                    Add(new TokenBase(bestGroup.TokenKey ?? bestState.DefaultTokenKey ?? "DefaultToken", pos, pos + bestLen, bestState.Language ?? lang, bestState, bestGroup.Style ?? bestState.DefaultHighlightingStyle), before);
                     pos += bestLen;
                 }
                 else if (kind == 3)
                 {
                     Flush(pos);
-                    tokens.Add(new TokenBase(bestGroup.TokenKey ?? src.DefaultTokenKey ?? "DefaultToken", pos, pos + bestLen, src.Language ?? lang, src, bestGroup.Style ?? src.DefaultHighlightingStyle));
+                    Add(new TokenBase(bestGroup.TokenKey ?? src.DefaultTokenKey ?? "DefaultToken", pos, pos + bestLen, src.Language ?? lang, src, bestGroup.Style ?? src.DefaultHighlightingStyle), stack);
                     pos += bestLen;
                 }
                 else
                 {
-                    if (defStart < 0 || defState != src) { Flush(pos); defStart = pos; defState = src; }
+                    if (defStart < 0 || defState != src) { Flush(pos); defStart = pos; defState = src; defStack = stack; }
                     pos++;
                 }
             }
             Flush(pos);
-            var last = Source(stack[stack.Count - 1].State);
-            tokens.Add(new TokenBase("DocumentEndToken", text.Length, text.Length, last.Language ?? lang, last, null));
+            var last = Source(stack.State);
+            Add(new TokenBase("DocumentEndToken", text.Length, text.Length, last.Language ?? lang, last, null), stack);
             return tokens;
         }
 

@@ -11,14 +11,14 @@ namespace ActiproSoftware.SyntaxEditor
     /// <summary>
     /// Text editor over a RichTextBox. Typing goes into the Document (the text model, with its own undo); the
     /// document's tokens give the colours, written back as RTF a moment after the last change. Keys: Ctrl+Z/Ctrl+Y undo/redo,
-    /// Ctrl+Space completion (the language's IntelliPromptCompleteWord), Ctrl+Shift+Space parameter info,
+    /// Ctrl+Space completion (the language's IntelliPromptCompleteWord), Ctrl+Shift+Space parameter info, Ctrl+I quick info,
     /// Alt+Shift+F10 clicks a smart tag, Insert toggles overwrite; in the member list Up/Down/Enter/Tab/Escape.
     /// </summary>
     [ToolboxItem(true)]
     public class SyntaxEditor : RichTextBox
     {
         /// <summary>Texts longer than this are shown without colours.</summary>
-        internal const int MaxHighlightLength = 150000;
+        internal const int MaxHighlightLength = 65536;
 
         private static ImageList _reflectionImageList;
         private Document _document;
@@ -33,6 +33,7 @@ namespace ActiproSoftware.SyntaxEditor
         public SyntaxEditor()
         {
             AcceptsTab = true;
+            ShortcutsEnabled = false;
             DetectUrls = false;
             HideSelection = false;
             base.WordWrap = false;
@@ -179,14 +180,15 @@ namespace ActiproSoftware.SyntaxEditor
 
         private void Doc_TextChanged(object sender, DocumentModificationEventArgs e)
         {
-            if (base.Text != _document.Text)
+            if (TextLength != _document.Length || base.Text != _document.Text)
             {
                 int caret = SelectionStart, len = SelectionLength;
                 int end = e.Offset + e.InsertedText.Length, delta = e.InsertedText.Length - e.DeletedText.Length;
-                if (e.IsUndoRedo) { caret = end; len = 0; }
+                if (e.IsTextReset) { caret = 0; len = 0; }
+                else if (e.IsUndoRedo) { caret = end; len = 0; }
                 else if (caret >= e.Offset + e.DeletedText.Length) caret += delta;
                 else if (caret > e.Offset) { caret = end; len = 0; }
-                PushText(caret, len);
+                if (!ReplaceInPlace(e, caret, len)) PushText(caret, len);
             }
             IntelliPrompt.MemberList.OnDocumentModified(e);
             IntelliPrompt.SmartTag.OnDocumentModified();
@@ -211,6 +213,26 @@ namespace ActiproSoftware.SyntaxEditor
                 _runs = _colored ? BuildRuns() : null; _runsLength = _document.Length; _marksVersion = _colored ? MarksVersion() : -1;
                 int c = Math.Max(0, Math.Min(caret, TextLength));
                 Select(c, Math.Max(0, Math.Min(length, TextLength - c)));
+            }
+            finally { _syncing = false; }
+        }
+
+        /// <summary>Applies a small change to the box text where it happened (the colours follow a moment later).</summary>
+        private bool ReplaceInPlace(DocumentModificationEventArgs e, int caret, int length)
+        {
+            if (!IsHandleCreated || !_colored || e.DeletedText.Length + e.InsertedText.Length > 5000) return false;
+            if (TextLength != _document.Length - e.InsertedText.Length + e.DeletedText.Length) return false;
+            _syncing = true;
+            try
+            {
+                Select(e.Offset, e.DeletedText.Length);
+                if (SelectedText != e.DeletedText) return false;
+                SelectedText = e.InsertedText;
+                if (base.Text != _document.Text) return false;
+                int c = Math.Max(0, Math.Min(caret, TextLength));
+                Select(c, Math.Max(0, Math.Min(length, TextLength - c)));
+                ScheduleRecolor();
+                return true;
             }
             finally { _syncing = false; }
         }
@@ -320,6 +342,7 @@ namespace ActiproSoftware.SyntaxEditor
         {
             var fill = base.ReadOnly && _useDisabled ? RendererResolved.TextAreaDisabledBackgroundFill : RendererResolved.TextAreaBackgroundFill;
             if (fill is Drawing.SolidColorBackgroundFill s && !s.Color.IsEmpty) BackColor = s.Color;
+            ScheduleRecolor();
         }
 
         protected override void OnHandleCreated(EventArgs e)
@@ -329,7 +352,7 @@ namespace ActiproSoftware.SyntaxEditor
             ApplyRendererColors();
         }
 
-        protected override void OnFontChanged(EventArgs e) { base.OnFontChanged(e); ScheduleRecolor(); }
+        protected override void OnFontChanged(EventArgs e) { base.OnFontChanged(e); _runs = null; ScheduleRecolor(); }
         protected override void OnForeColorChanged(EventArgs e) { base.OnForeColorChanged(e); ScheduleRecolor(); }
 
         // ----- view → document -----
@@ -409,7 +432,11 @@ namespace ActiproSoftware.SyntaxEditor
                 case Keys.Control | Keys.V: case Keys.Shift | Keys.Insert: SelectedView.PasteFromClipboard(); return true;
                 case Keys.Control | Keys.C: case Keys.Control | Keys.Insert: SelectedView.CopyToClipboard(); return true;
                 case Keys.Control | Keys.X: case Keys.Shift | Keys.Delete: SelectedView.CutToClipboard(); return true;
+                case Keys.Control | Keys.A: SelectedView.Selection.SelectAll(); return true;
                 case Keys.Insert: OverwriteMode = !OverwriteMode; return true;
+                case Keys.Control | Keys.I:
+                    if (_document.Language.IntelliPromptQuickInfoSupported) SafeCall(() => _document.Language.ShowIntelliPromptQuickInfo(this));
+                    return true;
                 case Keys.Alt | Keys.Shift | Keys.F10: IntelliPrompt.SmartTag.Click(Caret.Offset); return true;
                 case Keys.Shift | Keys.F10: case Keys.Apps: RequestContextMenu(GetPositionFromCharIndex(Math.Min(Caret.Offset, TextLength))); return true;
                 case Keys.Control | Keys.Shift | Keys.Space:
@@ -552,7 +579,7 @@ namespace ActiproSoftware.SyntaxEditor
         protected override void OnLeave(EventArgs e)
         {
             base.OnLeave(e);
-            if (IntelliPrompt.MemberList.Visible && !(FindForm()?.ActiveControl is ListBox)) IntelliPrompt.MemberList.Abort();
+            if (IntelliPrompt.MemberList.Visible) IntelliPrompt.MemberList.Abort();
             IntelliPrompt.ParameterInfo.Hide();
             IntelliPrompt.QuickInfo.Hide();
         }

@@ -162,7 +162,8 @@ namespace YAXLib
                 if (p.GetIndexParameters().Length > 0 || p.IsDefined(typeof(YAXDontSerializeAttribute), true)) continue;
                 var marked = p.IsDefined(typeof(YAXSerializableFieldAttribute), true);
                 var getter = p.GetGetMethod(marked);
-                if (getter == null || p.GetSetMethod(true) == null) continue;
+                // A marked read-only property is written, and read back into the object it returns.
+                if (getter == null || (p.GetSetMethod(true) == null && !marked)) continue;
                 if (!marked && !getter.IsPublic) continue;
                 yield return p;
             }
@@ -179,7 +180,7 @@ namespace YAXLib
 
         private static void SetMember(MemberInfo m, object o, object v)
         {
-            if (m is PropertyInfo p) p.SetValue(o, v, null);
+            if (m is PropertyInfo p) p.GetSetMethod(true).Invoke(o, new[] { v });
             else ((FieldInfo)m).SetValue(o, v);
         }
 
@@ -329,6 +330,11 @@ namespace YAXLib
                     if (!IsSimple(mt))
                     {
                         try { current = GetMember(m, target); } catch (Exception) { current = null; }
+                    }
+                    if (m is PropertyInfo rp && rp.GetSetMethod(true) == null)
+                    {
+                        if (current != null && !IsSimple(current.GetType())) ReadValue(c, current.GetType(), current, depth + 1);
+                        continue;
                     }
                     var v = ReadValue(c, mt, current, depth + 1);
                     if (v == null && mt.IsValueType && Nullable.GetUnderlyingType(mt) == null) continue;

@@ -45,10 +45,12 @@ namespace AlreLor.ApplicationBuildingBlocksCS.Tests
         }
 
         [Fact]
-        public void ReadLine_CustomSeparatorHasNoCharacterAfterTheEnd()
+        public void ReadLine_CustomSeparatorKeepsTheLastLineWhole()
         {
             var options = new AdvancedTextReaderOptions { LineSeparator = "|;", EndOfLineComment = "#" };
             Assert.Equal(new[] { "a1", "a2" }, Lines(Reader("a1|;a2#note", options)));
+            // a partial three-character separator at the end stays part of the last line
+            Assert.Equal(new[] { "a", "b<|x" }, Lines(Reader("a<|>b<|x", new AdvancedTextReaderOptions { LineSeparator = "<|>" })));
         }
 
         [Fact]

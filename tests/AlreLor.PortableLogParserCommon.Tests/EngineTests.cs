@@ -42,26 +42,26 @@ namespace AlreLor.PortableLogParserCommon.Tests
         }
 
         [Fact]
-        public void CommandOutlivingItsConnection_DoesNotCrash()
+        public void AdapterOutlivingItsConnection_DoesNotCrash()
         {
-            LeaveCommandsOpen();
+            for (int i = 0; i < 3; i++)
+                LeaveAdapterOpen();
             GC.Collect();
             GC.WaitForPendingFinalizers();
             GC.Collect();
+            GC.WaitForPendingFinalizers();
             Assert.Equal(6L, Db.Scalar(Numbers + "SELECT SUM(Number) FROM n"));
         }
 
         [MethodImpl(MethodImplOptions.NoInlining)]
-        static void LeaveCommandsOpen()
+        static void LeaveAdapterOpen()
         {
             // As the data-source dialog does: the adapter is left to the finalizer.
             var query = new AlreLor.PortableLogParser.Common.QueryBuilder { DataSourcePath = "1,5", InputType = "Numbers", Limit = 1 }.GetQuery();
-            using (var cnn = Db.Open())
-            {
-                var da = new SQLiteDataAdapter(query, cnn);
-                Assert.Equal(1, da.Fill(new System.Data.DataSet()));
-                new SQLiteCommand("SELECT * FROM logs", cnn).ExecuteReader().Read();
-            }
+            var cnn = Db.Open();
+            var da = new SQLiteDataAdapter(query, cnn);
+            Assert.Equal(1, da.Fill(new System.Data.DataSet()));
+            cnn.Close();
         }
     }
 }

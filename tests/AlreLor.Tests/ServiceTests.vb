@@ -11,7 +11,54 @@ Public Class SampleService
     Public Property Name As String = "default" Implements ISampleService.Name
 End Class
 
+''' <summary>
+''' Application state kept in memory.
+''' </summary>
+Public Class MemoryState
+    Implements IApplicationState
+    Public ReadOnly Values As New Dictionary(Of String, Object)
+    Public Sub SaveApplicationState() Implements IApplicationState.SaveApplicationState
+    End Sub
+    Public Sub SetValue(key As String, value As Object) Implements IApplicationState.SetValue
+        Values(key) = value
+    End Sub
+    Public Sub RemoveValue(key As String) Implements IApplicationState.RemoveValue
+        Values.Remove(key)
+    End Sub
+    Public Function GetValue(Of T As New)(key As String) As T Implements IApplicationState.GetValue
+        Return If(Values.ContainsKey(key), CType(Values(key), T), New T)
+    End Function
+    Public Function GetValue(Of T)(key As String, defaultValue As T) As T Implements IApplicationState.GetValue
+        Return If(Values.ContainsKey(key), CType(Values(key), T), defaultValue)
+    End Function
+    Public Function GetValue(key As String, defaultValue As Object) As Object Implements IApplicationState.GetValue
+        Return If(Values.ContainsKey(key), Values(key), defaultValue)
+    End Function
+    Public Function GetValue(key As String) As Object Implements IApplicationState.GetValue
+        Return GetValue(key, Nothing)
+    End Function
+End Class
+
 Public Class ServiceTests
+
+    <Fact>
+    Public Sub TrialRunsFromTheFirstRunOfTheMajorVersion()
+        SetUpServices()
+        ServiceProviders.Instance.SetProvider(Of ILicenseHelpersService)(New LicenseHelpersService(ILicenseHelpersService.LicenseTypeEnum.Full))
+        Dim state As New MemoryState()
+        ServiceProviders.Instance.SetProvider(Of IApplicationState)(state)
+
+        Dim fresh As New AppContextExBase() With {.TrialPeriod = 20}
+        Assert.True(fresh.DateFirstRun.IsFirstRun)
+        Assert.False(fresh.IsTrialExpired)
+        Assert.True(state.Values.ContainsKey("DateFirstRun_1"))
+
+        state.Values("DateFirstRun_1") = DateTime.Now.AddDays(-21).ToString("o", Globalization.CultureInfo.InvariantCulture)
+        Dim later As New AppContextExBase() With {.TrialPeriod = 20}
+        Assert.False(later.DateFirstRun.IsFirstRun)
+        Assert.True(later.IsTrialExpired)
+        Assert.True(later.IsTrialTypeExpired(ILicenseHelpersService.LicenseTypeEnum.Full))
+    End Sub
 
     <Fact>
     Public Sub ServiceRegistryKeepsProvidersByType()

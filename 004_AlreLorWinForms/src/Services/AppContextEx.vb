@@ -7,7 +7,7 @@ Imports AlreLor.ApplicationBuildingBlocksVB.BusinessLogic
 Imports AlreLor.CommonServiceProviders
 Imports AlreLor.CommonServiceProviders.RunningApplication
 Imports AlreLor.Services.UI
-Imports AlreLor.Services.UI.IUserAndPasswordProvider
+Imports UserAndPasswordModel = AlreLor.Services.UI.IUserAndPasswordProvider.UserAndPasswordModel
 Imports AlreLor.ServiceProviders
 Imports AlreLor.Services.Logging
 Imports AlreLor.Utilities

@@ -136,7 +136,7 @@ Namespace Services
             frm?.Focus()
         End Sub
 
-        Public Overloads Sub OpenForm(userctrl As UserControl, Optional bAlwaysAsSDI As Boolean = False, Optional bShowWaitForm As Boolean = True) Implements IApplicationFormsService.OpenForm
+        Public Sub OpenForm(userctrl As UserControl, Optional bAlwaysAsSDI As Boolean = False, Optional bShowWaitForm As Boolean = True) Implements IApplicationFormsService.OpenForm
             ' The window caption is the control's Name rather than its Text.
             Dim frm As New XtraForm With {.Text = userctrl.Name}
             userctrl.Dock = DockStyle.Fill

@@ -434,18 +434,31 @@ namespace DevExpress.DashboardWin
 
         public void ExportToPdf(string filePath) => ExportToPdf(filePath, null);
 
-        /// <summary>A one-page PDF holding the dashboard picture.</summary>
         public void ExportToPdf(string filePath, DevExpress.XtraPrinting.PdfExportOptions options)
         {
-            using (var bmp = RenderBitmap())
-                Pdf.WriteImage(filePath, options?.DocumentOptions?.Title ?? m_Dashboard?.Title.Text, bmp);
+            using (var fs = File.Create(filePath)) ExportToPdf(fs, options);
         }
 
+        /// <summary>A one-page PDF (through PDFsharp) holding the dashboard picture, with the options' title, author and application.</summary>
         public void ExportToPdf(Stream stream, DevExpress.XtraPrinting.PdfExportOptions options)
         {
-            var tmp = Path.GetTempFileName();
-            try { ExportToPdf(tmp, options); var bytes = File.ReadAllBytes(tmp); stream.Write(bytes, 0, bytes.Length); }
-            finally { File.Delete(tmp); }
+            using (var bmp = RenderBitmap())
+            using (var png = new MemoryStream())
+            {
+                bmp.Save(png, ImageFormat.Png);
+                png.Position = 0;
+                var doc = new PdfSharp.Pdf.PdfDocument();
+                doc.Info.Title = options?.DocumentOptions?.Title ?? m_Dashboard?.Title.Text ?? "";
+                if (!string.IsNullOrEmpty(options?.DocumentOptions?.Author)) doc.Info.Author = options.DocumentOptions.Author;
+                if (!string.IsNullOrEmpty(options?.DocumentOptions?.Application)) doc.Info.Creator = options.DocumentOptions.Application;
+                var page = doc.AddPage();
+                page.Width = PdfSharp.Drawing.XUnit.FromPoint(bmp.Width);
+                page.Height = PdfSharp.Drawing.XUnit.FromPoint(bmp.Height);
+                using (var g = PdfSharp.Drawing.XGraphics.FromPdfPage(page))
+                using (var img = PdfSharp.Drawing.XImage.FromStream(png))
+                    g.DrawImage(img, 0, 0, bmp.Width, bmp.Height);
+                doc.Save(stream, false);
+            }
         }
 
         /// <summary>A preview window with the dashboard picture.</summary>

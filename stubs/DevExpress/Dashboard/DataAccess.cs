@@ -6,7 +6,6 @@ using System.ComponentModel;
 using System.Data;
 using System.Data.Common;
 using System.IO;
-using System.IO.Compression;
 using System.Linq;
 using System.Text;
 using System.Windows.Forms;
@@ -265,25 +264,43 @@ namespace DevExpress.DataAccess.Excel
         /// <summary>An empty table with the columns of the last fill (also kept in the dashboard XML).</summary>
         internal DataTable Schema { get; set; }
 
+        /// <summary>Reads the file: a sheet of an xlsx workbook (through the export engine's Open XML reader) or a delimited text file.</summary>
         public void Fill()
         {
             var ext = Path.GetExtension(FileName ?? "").ToLowerInvariant();
-            List<string[]> rows = ext == ".xlsx" ? XlsxReader.ReadSheet(FileName, SourceOptions.WorksheetName)
-                : ext == ".xls" ? throw new NotSupportedException("Binary .xls workbooks cannot be read; save the file as .xlsx or .csv.")
-                : ReadText(FileName, string.IsNullOrEmpty(SourceOptions.ValueSeparator) ? (ext == ".tsv" ? '\t' : ',') : SourceOptions.ValueSeparator[0]);
-            if (SourceOptions.SkipEmptyRows) rows = rows.Where(r => r.Any(c => !string.IsNullOrWhiteSpace(c))).ToList();
+            List<object[]> rows;
+            if (ext == ".xlsx")
+            {
+                List<DevExpress.XtraPrinting.SheetModel> sheets;
+                using (var fs = File.OpenRead(FileName)) sheets = DevExpress.XtraPrinting.TableWriters.ReadWorkbook(fs);
+                var sheet = sheets.FirstOrDefault(x => string.Equals(x.Name, SourceOptions.WorksheetName, StringComparison.OrdinalIgnoreCase)) ?? sheets.FirstOrDefault();
+                rows = sheet?.Rows ?? new List<object[]>();
+            }
+            else if (ext == ".xls") throw new NotSupportedException("Binary .xls workbooks cannot be read; save the file as .xlsx or .csv.");
+            else rows = ReadText(FileName, string.IsNullOrEmpty(SourceOptions.ValueSeparator) ? (ext == ".tsv" ? '\t' : ',') : SourceOptions.ValueSeparator[0])
+                    .Select(r => r.Cast<object>().ToArray()).ToList();
+            bool Empty(object v) => v == null || (v is string str && string.IsNullOrWhiteSpace(str));
+            if (SourceOptions.SkipEmptyRows) rows = rows.Where(r => r.Any(c => !Empty(c))).ToList();
             var table = new DataTable(Path.GetFileNameWithoutExtension(FileName));
             int width = rows.Count == 0 ? 0 : rows.Max(r => r.Length);
-            string[] header = SourceOptions.UseFirstRowAsHeader && rows.Count > 0 ? rows[0] : new string[0];
+            var header = SourceOptions.UseFirstRowAsHeader && rows.Count > 0 ? rows[0] : new object[0];
+            var body = rows.Skip(SourceOptions.UseFirstRowAsHeader ? 1 : 0).ToList();
             for (int i = 0; i < width; i++)
             {
-                string name = i < header.Length && !string.IsNullOrWhiteSpace(header[i]) ? header[i].Trim() : "Column" + (i + 1);
+                string name = i < header.Length && !Empty(header[i]) ? Convert.ToString(header[i]).Trim() : "Column" + (i + 1);
                 string unique = name; int n = 1;
                 while (table.Columns.Contains(unique)) unique = name + "_" + (++n);
-                table.Columns.Add(unique, typeof(string));
+                // A column keeps the cells' type when every cell has the same one, else it holds text.
+                var types = body.Select(r => i < r.Length ? r[i] : null).Where(v => !Empty(v)).Select(v => v.GetType()).Distinct().ToList();
+                table.Columns.Add(unique, types.Count == 1 ? types[0] : typeof(string));
             }
-            foreach (var r in rows.Skip(SourceOptions.UseFirstRowAsHeader ? 1 : 0))
-                table.Rows.Add(Enumerable.Range(0, width).Select(i => i < r.Length ? (object)r[i] : DBNull.Value).ToArray());
+            foreach (var r in body)
+                table.Rows.Add(Enumerable.Range(0, width).Select(i =>
+                {
+                    object v = i < r.Length ? r[i] : null;
+                    if (Empty(v) && !(v is string && table.Columns[i].DataType == typeof(string))) return DBNull.Value;
+                    return table.Columns[i].DataType == typeof(string) ? Convert.ToString(v) : v;
+                }).ToArray());
             Result = table;
         }
 
@@ -312,54 +329,6 @@ namespace DevExpress.DataAccess.Excel
             }
             if (cell.Length > 0 || row.Count > 0) { row.Add(cell.ToString()); result.Add(row.ToArray()); }
             return result;
-        }
-    }
-
-    /// <summary>Reads the cell texts of one sheet of an xlsx package.</summary>
-    internal static class XlsxReader
-    {
-        static readonly XNamespace S = "http://schemas.openxmlformats.org/spreadsheetml/2006/main";
-        static readonly XNamespace R = "http://schemas.openxmlformats.org/officeDocument/2006/relationships";
-
-        public static List<string[]> ReadSheet(string path, string sheetName)
-        {
-            using (var zip = ZipFile.OpenRead(path))
-            {
-                XDocument Load(string name) { var e = zip.GetEntry(name); if (e == null) return null; using (var s = e.Open()) return XDocument.Load(s); }
-                var shared = Load("xl/sharedStrings.xml")?.Root.Elements(S + "si").Select(si => string.Concat(si.Descendants(S + "t").Select(t => t.Value))).ToList() ?? new List<string>();
-                var workbook = Load("xl/workbook.xml");
-                var sheets = workbook.Root.Element(S + "sheets").Elements(S + "sheet").ToList();
-                var sheet = sheets.FirstOrDefault(x => string.Equals((string)x.Attribute("name"), sheetName, StringComparison.OrdinalIgnoreCase)) ?? sheets.First();
-                var rid = (string)sheet.Attribute(R + "id");
-                var rels = Load("xl/_rels/workbook.xml.rels");
-                var target = rels.Root.Elements().First(x => (string)x.Attribute("Id") == rid).Attribute("Target").Value.TrimStart('/');
-                if (!target.StartsWith("xl/")) target = "xl/" + target;
-                var data = Load(target);
-                var result = new List<string[]>();
-                foreach (var row in data.Descendants(S + "row"))
-                {
-                    var cells = new List<string>();
-                    foreach (var c in row.Elements(S + "c"))
-                    {
-                        int col = ColumnIndex((string)c.Attribute("r"), cells.Count);
-                        while (cells.Count < col) cells.Add("");
-                        string t = (string)c.Attribute("t"), v = (string)c.Element(S + "v");
-                        string text = t == "s" && int.TryParse(v, out int idx) && idx < shared.Count ? shared[idx]
-                            : t == "inlineStr" ? string.Concat(c.Descendants(S + "t").Select(x => x.Value)) : v ?? "";
-                        cells.Add(text);
-                    }
-                    result.Add(cells.ToArray());
-                }
-                return result;
-            }
-        }
-
-        static int ColumnIndex(string reference, int fallback)
-        {
-            if (string.IsNullOrEmpty(reference)) return fallback;
-            int n = 0;
-            foreach (char ch in reference) { if (!char.IsLetter(ch)) break; n = n * 26 + (char.ToUpperInvariant(ch) - 'A' + 1); }
-            return n == 0 ? fallback : n - 1;
         }
     }
 }

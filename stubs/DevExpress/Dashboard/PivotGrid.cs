@@ -11,7 +11,6 @@ using System.Linq;
 using System.Text;
 using System.Windows.Forms;
 using System.Xml.Linq;
-using DevExpress.DashboardCommon.Native;
 
 namespace DevExpress.XtraPivotGrid
 {
@@ -332,15 +331,37 @@ namespace DevExpress.XtraPivotGrid
             }
         }
 
-        DataTable ExportTable() { if (Result == null) RefreshData(); return Result; }
-        public void ExportToCsv(string path) => TableExport.Csv(ExportTable(), path);
-        public void ExportToText(string path) => TableExport.Text(ExportTable(), path);
-        public void ExportToHtml(string path) => TableExport.Html(ExportTable(), path);
-        public void ExportToMht(string path) => TableExport.Mht(ExportTable(), path);
-        public void ExportToRtf(string path) => TableExport.Rtf(ExportTable(), path);
-        public void ExportToXls(string path) => TableExport.Xls(ExportTable(), path);
-        public void ExportToXlsx(string path) => TableExport.Xlsx(ExportTable(), path);
-        public void ExportToPdf(string path) => TableExport.PdfText(ExportTable(), path, Path.GetFileNameWithoutExtension(path));
+        /// <summary>The pivot as the export engine's table (headers, typed values and display texts).</summary>
+        DevExpress.XtraPrinting.ExportTable ExportTable()
+        {
+            if (Result == null) RefreshData();
+            var t = new DevExpress.XtraPrinting.ExportTable { Title = Result.TableName };
+            foreach (DataColumn c in Result.Columns) { t.Headers.Add(c.Caption); t.Types.Add(c.DataType); }
+            foreach (DataRow r in Result.Rows)
+            {
+                t.Values.Add(r.ItemArray.Select(v => v is DBNull ? null : v).ToArray());
+                t.Texts.Add(r.ItemArray.Select(v => v is DBNull ? "" : Convert.ToString(v)).ToArray());
+            }
+            return t;
+        }
+
+        DevExpress.XtraPrinting.DocumentContent ExportDocument() => new DevExpress.XtraPrinting.DocumentContent(ExportTable());
+        string ExportTitle => FindForm()?.Text ?? "Pivot Grid";
+
+        public void ExportToCsv(string path) => DevExpress.XtraPrinting.TableWriters.WriteText(ExportTable(), path, new DevExpress.XtraPrinting.CsvExportOptions());
+        public void ExportToText(string path) => DevExpress.XtraPrinting.TableWriters.WriteText(ExportTable(), path, new DevExpress.XtraPrinting.TextExportOptions());
+        public void ExportToHtml(string path) => File.WriteAllText(path, DevExpress.XtraPrinting.TableWriters.Html(ExportDocument(), ExportTitle), new UTF8Encoding(false));
+        public void ExportToMht(string path) => DevExpress.XtraPrinting.TableWriters.WriteMht(ExportDocument(), path, ExportTitle);
+        public void ExportToRtf(string path) => File.WriteAllText(path, DevExpress.XtraPrinting.TableWriters.Rtf(ExportDocument()), Encoding.ASCII);
+        /// <summary>Written as an Office Open XML workbook, as the grid's xls export does.</summary>
+        public void ExportToXls(string path) => ExportToXlsx(path);
+        public void ExportToXlsx(string path)
+        {
+            using (var fs = File.Create(path))
+                DevExpress.XtraPrinting.TableWriters.WriteXlsx(new[] { ExportTable() }, fs, new DevExpress.XtraPrinting.XlDocumentOptions());
+        }
+        public void ExportToPdf(string path) =>
+            DevExpress.XtraPrinting.TableWriters.WritePdf(ExportDocument(), path, new DevExpress.XtraPrinting.PdfDocumentOptions());
 
         public void ExportToImage(string path)
         {

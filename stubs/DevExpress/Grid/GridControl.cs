@@ -466,7 +466,7 @@ namespace DevExpress.XtraGrid.Columns
         protected override void OnRemoveComplete(int index, object value) { ((GridColumn)value).Collection = null; }
         protected override void OnClear() { foreach (GridColumn c in List) c.Collection = null; }
         protected override void OnClearComplete() => View?.RefreshData();
-        public new IEnumerator<GridColumn> GetEnumerator() { foreach (GridColumn c in List.Cast<GridColumn>().ToList()) yield return c; }
+        public new IEnumerator<GridColumn> GetEnumerator() { foreach (GridColumn c in InnerList.ToArray()) yield return c; }
         private static string MakeName(string s) => new string((s ?? "").Where(ch => char.IsLetterOrDigit(ch) || ch == '_').ToArray());
         private string UniqueName(string baseName)
         {

@@ -841,7 +841,7 @@ namespace DevExpress.XtraGrid.Views.Base
                     new XAttribute("ColumnEditName", c.ColumnEditName ?? ""),
                     new XAttribute("BackColor", ColorText(c.AppearanceCell.BackColor)), new XAttribute("ForeColor", ColorText(c.AppearanceCell.ForeColor))));
             root.Add(cols);
-            root.Add(new XElement("Filter", view.FreeFilterString ?? ""));
+            root.Add(new XElement("Filter", view.ActiveFilterString ?? ""));
             var conds = new XElement("FormatConditions");
             foreach (StyleFormatCondition f in view.FormatConditions)
                 conds.Add(new XElement("Condition",

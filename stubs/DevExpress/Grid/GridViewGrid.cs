@@ -300,6 +300,7 @@ namespace DevExpress.XtraGrid.Views.Grid
             return (e.Annotations ?? new List<GridScrollAnnotationInfo>()).Where(a => IsValidRowHandle(a.RowHandle)).OrderBy(a => a.RowHandle).ToList();
         }
         public void RefreshScrollAnnotations() => LayoutChanged();
+        public void RefreshScrollAnnotations(DevExpress.XtraEditors.Annotations.ScrollAnnotationKind kind) => LayoutChanged();
         public void MoveToNextScrollAnnotation(DevExpress.XtraEditors.Annotations.ScrollAnnotationKind kind)
         {
             var next = GetScrollAnnotations().FirstOrDefault(a => a.RowHandle > FocusedRowHandle);

@@ -307,8 +307,10 @@ namespace DevExpress.XtraWizard
     }
     public class BaseWelcomeWizardPage : BaseWizardPage
     {
-        protected readonly Label Body = new Label { Dock = DockStyle.Top, AutoSize = false, Height = 120, Padding = new Padding(8) };
-        public BaseWelcomeWizardPage() { Controls.Add(Body); }
+        protected readonly Label Body = new Label { Dock = DockStyle.Top, AutoSize = false, Height = 160, Padding = new Padding(8) };
+        private readonly Label _title = new Label { Dock = DockStyle.Top, Height = 36, Font = new Font(Control.DefaultFont.FontFamily, 12f, FontStyle.Bold), Padding = new Padding(8, 8, 0, 0) };
+        public BaseWelcomeWizardPage() { Controls.Add(Body); Controls.Add(_title); }
+        public override string Text { get => base.Text; set { base.Text = value; _title.Text = value; } }
         public string ProceedText { get; set; } = "";
     }
     public class WelcomeWizardPage : BaseWelcomeWizardPage

@@ -197,7 +197,8 @@ namespace DevExpress.XtraTreeList
             else if (nodeData is System.Data.DataRow dr) { foreach (var c in Columns) if (dr.Table.Columns.Contains(c.FieldName)) node.SetValueSilently(c, dr[c.FieldName]); }
             else if (nodeData != null && Columns.Count > 0) node.SetValueSilently(Columns.VisibleOrdered().FirstOrDefault() ?? Columns[0], nodeData);
             (parentNode?.Nodes ?? Nodes).AddInternal(node);
-            if (OptionsNavigation.AutoFocusNewNode) FocusedNode = node;
+            // A tree with nodes always has a focused node: the first one added, unless new nodes take the focus.
+            if (OptionsNavigation.AutoFocusNewNode || _focused == null) FocusedNode = node;
             return node;
         }
         internal abstract class DataRowLike { public abstract object Get(string field); }
@@ -307,11 +308,11 @@ namespace DevExpress.XtraTreeList
         internal bool RaiseBeforeCheck(TreeListNode n, CheckState prev, CheckState state) { var e = new CheckNodeEventArgs(n, prev, state); BeforeCheckNode?.Invoke(this, e); return e.CanCheck; }
         internal void RaiseNodeChanged(TreeListNode n) => NodeChanged?.Invoke(this, new NodeEventArgs(n));
         internal bool RaiseBeforeExpand(TreeListNode n) { var e = new BeforeExpandEventArgs(n); BeforeExpand?.Invoke(this, e); return e.CanExpand; }
-        internal void OnNodeRemoved(TreeListNode n)
+        internal void OnNodeRemoved(TreeListNode n, TreeListNode next)
         {
             bool focusedGone = _focused != null && (_focused == n || _focused.IsDescendantOf(n));
             Selection.RemoveSilently(n);
-            if (focusedGone) { _focused = null; FocusedNode = null; }
+            if (focusedGone) FocusedNode = next;
         }
 
         /// <summary>The text a cell shows: the value formatted by the column, then passed through CustomColumnDisplayText.</summary>
@@ -342,9 +343,25 @@ namespace DevExpress.XtraTreeList
             finally { _syncing = false; }
             _header.Invalidate();
         }
+        /// <summary>The nodes in shown order: by the sorted column's value when a column has a sort order.</summary>
+        private IEnumerable<TreeListNode> Ordered(TreeListNodes nodes)
+        {
+            var sc = Columns.Where(c => c.SortOrder != SortOrder.None).OrderBy(c => c.SortIndex < 0 ? int.MaxValue : c.SortIndex).FirstOrDefault();
+            if (sc == null) return nodes;
+            var cmp = Comparer<object>.Create(CompareValues);
+            return sc.SortOrder == SortOrder.Descending ? nodes.OrderByDescending(n => n.GetValue(sc), cmp) : nodes.OrderBy(n => n.GetValue(sc), cmp);
+        }
+        private static int CompareValues(object a, object b)
+        {
+            if (a == null || a == DBNull.Value) return b == null || b == DBNull.Value ? 0 : -1;
+            if (b == null || b == DBNull.Value) return 1;
+            if (a.GetType() == b.GetType() && a is IComparable ca) return ca.CompareTo(b);
+            return string.Compare(Convert.ToString(a, CultureInfo.CurrentCulture), Convert.ToString(b, CultureInfo.CurrentCulture), StringComparison.CurrentCulture);
+        }
+        internal bool IsSorted => Columns.Any(c => c.SortOrder != SortOrder.None);
         private void AddViews(TreeNodeCollection target, TreeListNodes nodes)
         {
-            foreach (var n in nodes)
+            foreach (var n in Ordered(nodes))
             {
                 n.View = null;
                 if (_findText.Length > 0 && !n.MatchesFind(_findText)) continue;
@@ -357,7 +374,7 @@ namespace DevExpress.XtraTreeList
         }
         internal void AddView(TreeListNode n)
         {
-            if (_update > 0 || _findText.Length > 0) { if (_update == 0) RebuildView(); return; }
+            if (_update > 0 || _findText.Length > 0 || IsSorted) { if (_update == 0) RebuildView(); return; }
             TreeNodeCollection target = n.ParentNode == null ? _tv.Nodes : n.ParentNode.View?.Nodes;
             if (target == null) return;
             _syncing = true;
@@ -375,6 +392,18 @@ namespace DevExpress.XtraTreeList
             if (_syncing || !(e.Node.Tag is TreeListNode n)) return;
             if (!RaiseBeforeExpand(n)) { e.Cancel = true; return; }
             if (n.Nodes.Count == 0 && !n.HasChildren) e.Cancel = true;
+        }
+        internal void SetViewExpanded(TreeListNode n, bool expanded)
+        {
+            if (n.View == null) return;
+            bool was = _syncing;
+            _syncing = true;
+            try
+            {
+                if (expanded && n.Nodes.Count > 0) foreach (TreeNode d in n.View.Nodes.Cast<TreeNode>().Where(t => t.Tag == null).ToList()) d.Remove();
+                if (expanded) n.View.Expand(); else n.View.Collapse();
+            }
+            finally { _syncing = was; }
         }
         internal string RowText(TreeListNode n)
         {
@@ -447,8 +476,10 @@ namespace DevExpress.XtraTreeList.Nodes
         internal void RemoveInternal(TreeListNode n) { _list.Remove(n); }
         public void Remove(TreeListNode node)
         {
-            if (!_list.Remove(node)) return;
-            _tl.OnNodeRemoved(node);
+            int i = _list.IndexOf(node);
+            if (i < 0) return;
+            _list.RemoveAt(i);
+            _tl.OnNodeRemoved(node, i < _list.Count ? _list[i] : i > 0 ? _list[i - 1] : _owner);
             node.View?.Remove();
             node.View = null;
             _owner?.RefreshExpander();
@@ -456,7 +487,7 @@ namespace DevExpress.XtraTreeList.Nodes
         public void RemoveAt(int index) => Remove(_list[index]);
         public void Clear()
         {
-            foreach (var n in _list.ToList()) { _tl.OnNodeRemoved(n); n.View?.Remove(); n.View = null; }
+            foreach (var n in _list.ToList()) { _tl.OnNodeRemoved(n, _owner); n.View?.Remove(); n.View = null; }
             _list.Clear();
             if (_owner == null) _tl.RebuildView();
         }
@@ -492,7 +523,7 @@ namespace DevExpress.XtraTreeList.Nodes
                 if (value == _expanded) return;
                 if (value && !TreeList.RaiseBeforeExpand(this)) return;
                 _expanded = value;
-                if (View != null) { if (value) View.Expand(); else View.Collapse(); }
+                TreeList.SetViewExpanded(this, value);
             }
         }
         internal void SetExpandedSilently(bool v) => _expanded = v;
@@ -608,7 +639,8 @@ namespace DevExpress.XtraTreeList.Columns
         public TreeListOptionsColumn OptionsColumn { get; } = new TreeListOptionsColumn();
         public TreeListOptionsColumnFilter OptionsFilter { get; } = new TreeListOptionsColumnFilter();
         public object SortMode { get; set; }
-        public SortOrder SortOrder { get; set; }
+        public SortOrder SortOrder { get => _sort; set { _sort = value; TreeListInternal?.RebuildView(); } }
+        private SortOrder _sort;
         public int SortIndex { get; set; } = -1;
         public Type UnboundType { get; set; }
         public object Tag { get; set; }

@@ -83,6 +83,8 @@ namespace DevExpress.XtraBars
         private object _tag;
         private string _hint;
         internal readonly List<ToolStripItem> Views = new List<ToolStripItem>();
+        /// <summary>The ToolStrip items currently showing this item.</summary>
+        public IReadOnlyList<ToolStripItem> ToolStripItems => Views.AsReadOnly();
         internal readonly List<BarItemLink> OwnLinks = new List<BarItemLink>();
         public BarItem() { ImageOptions.Changed += (s, e) => UpdateViews(); }
         public BarItem(BarManager manager) : this() { manager?.Items.Add(this); }
@@ -175,7 +177,9 @@ namespace DevExpress.XtraBars
             v.Image = ViewImage(v.TextImageRelation == TextImageRelation.ImageAboveText);
             v.ToolTipText = SuperTip?.ToString() is string st && st.Length > 0 ? st : (_hint ?? Description ?? Caption);
             if (v is ToolStripMenuItem mi && ItemShortcut.IsExist) mi.ShortcutKeyDisplayString = ItemShortcut.DisplayString;
-            if (v is ToolStripButton || v is ToolStripDropDownItem) v.DisplayStyle = v.Image != null && !(v.Owner is ToolStripDropDownMenu) && string.IsNullOrEmpty(Caption) ? ToolStripItemDisplayStyle.Image : ToolStripItemDisplayStyle.ImageAndText;
+            // Tool bars of a BarManager show only the glyph of items that have one; menus and ribbons show both.
+            bool imageOnly = v.Image != null && !(v.Owner is ToolStripDropDownMenu) && (string.IsNullOrEmpty(Caption) || v.Owner?.Tag is Bar);
+            if (v is ToolStripButton || v is ToolStripDropDownItem) v.DisplayStyle = imageOnly ? ToolStripItemDisplayStyle.Image : ToolStripItemDisplayStyle.ImageAndText;
         }
         internal void NotifyStructureChanged() { foreach (var l in OwnLinks) l.Holder?.OnLinksChanged(); }
     }
@@ -618,7 +622,9 @@ namespace DevExpress.XtraBars
             Strip.SuspendLayout();
             foreach (ToolStripItem i in Strip.Items.Cast<ToolStripItem>().ToList()) i.Dispose();
             Strip.Items.Clear();
+            Strip.Tag = this;
             BarRender.Fill(Strip.Items, ItemLinks, false);
+            foreach (var l in ItemLinks) l.Item?.UpdateViews();
             Strip.ResumeLayout();
         }
     }
@@ -736,7 +742,7 @@ namespace DevExpress.XtraBars
         {
             foreach (var dc in DockControls)
             {
-                var strips = dc.Controls.OfType<ToolStrip>().Where(t => t.Visible).ToList();
+                var strips = Bars.Where(b => b.Visible && b.Strip != null && b.Strip.Parent == dc).Select(b => b.Strip).ToList();
                 if (dc.DockStyle == BarDockStyle.Left || dc.DockStyle == BarDockStyle.Right) dc.Width = strips.Sum(t => t.Width);
                 else dc.Height = strips.Sum(t => t.Height);
             }

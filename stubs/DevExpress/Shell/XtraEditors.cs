@@ -184,7 +184,8 @@ namespace DevExpress.XtraEditors
         public void Select(int start, int length) => TextBox.Select(start, length);
         public void DeselectAll() => TextBox.DeselectAll();
         public void ScrollToCaret() => TextBox.ScrollToCaret();
-        public int MaskBoxSelectionStart => TextBox.SelectionStart;
+        /// <summary>The text box inside the editor.</summary>
+        public TextBox MaskBox => TextBox;
     }
 
     public class MemoEdit : TextEdit
@@ -272,10 +273,11 @@ namespace DevExpress.XtraEditors
         private void SyncFromSelection() { var v = ValueAt(Combo.SelectedIndex); if (Combo.SelectedIndex >= 0) base.EditValue = v; }
         protected override void ShowEditValue(object value)
         {
-            int idx = IndexOfValue(value);
+            int idx = IndexOfValue(value), old = Combo.SelectedIndex;
             _refreshing = true;
             try { if (idx >= 0) Combo.SelectedIndex = idx; else { Combo.SelectedIndex = -1; if (Combo.DropDownStyle == ComboBoxStyle.DropDown) Combo.Text = _props.GetDisplayText(value); } }
             finally { _refreshing = false; }
+            if (old != Combo.SelectedIndex) OnSelectedIndexChanged(EventArgs.Empty);
         }
         protected override object ParseText(string text) { int idx = Combo.SelectedIndex; return idx >= 0 && ValueAt(idx) != null && Convert.ToString(ValueAt(idx)) == text ? ValueAt(idx) : (object)text; }
         public int SelectedIndex
@@ -472,9 +474,19 @@ namespace DevExpress.XtraEditors
         private string _toolTip;
         public LabelControl() { AutoSize = true; Appearance.Changed += (s, e) => Appearance.ApplyTo(this); }
         public AppearanceObject Appearance { get; } = new AppearanceObject();
-        public bool AllowHtmlString { get; set; }
+        public bool AllowHtmlString { get => _html; set { _html = value; Text = _raw; } }
+        private bool _html;
         public DefaultBoolean AllowHtmlStringDefault { get; set; }
-        public new LabelAutoSizeMode AutoSizeMode { get => _asm; set { _asm = value; AutoSize = value != LabelAutoSizeMode.None; } }
+        public new LabelAutoSizeMode AutoSizeMode { get => _asm; set { _asm = value; AutoSize = value == LabelAutoSizeMode.Default || value == LabelAutoSizeMode.Horizontal; FitHeight(); } }
+        /// <summary>With vertical auto-size the text wraps at the current width and the height follows it.</summary>
+        private void FitHeight()
+        {
+            if (_asm != LabelAutoSizeMode.Vertical || Width <= 0) return;
+            int h = TextRenderer.MeasureText(base.Text.Length == 0 ? " " : base.Text, Font, new Size(Math.Max(1, Width - Padding.Horizontal), int.MaxValue), TextFormatFlags.WordBreak).Height + Padding.Vertical;
+            if (h > 0 && h != Height) Height = h;
+        }
+        protected override void OnSizeChanged(EventArgs e) { base.OnSizeChanged(e); FitHeight(); }
+        protected override void OnTextChanged(EventArgs e) { base.OnTextChanged(e); FitHeight(); }
         private LabelAutoSizeMode _asm;
         public new BorderStyles BorderStyle { get; set; }
         public string ToolTip { get => _toolTip; set { _toolTip = value; _tt.SetToolTip(this, value); } }
