@@ -3,7 +3,7 @@
  */
 namespace AlreLor.ApplicationBuildingBlocksCS
 {
-    public static class AssemblyName
+    public static class BuildingBlocksAssembly
     {
         public const string Name = "AlreLor.ApplicationBuildingBlocksCS";
     }

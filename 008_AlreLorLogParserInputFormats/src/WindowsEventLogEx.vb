@@ -229,6 +229,8 @@ Public Class WindowsEventLogEx
 
     Private Iterator Function GetEntries() As IEnumerable(Of EventRecordEx)
         Dim fromEntities = _fromSeparatorRegex.Split(Me.From.Trim().Trim("'"c))
+        ' As with EVTXP, "(all logs)" skips the logs that can't be read.
+        Dim skipErrors = IgnoreErrors OrElse fromEntities.Any(Function(x) String.Compare(x.Trim().Trim(""""c, "'"c), "(all logs)", True) = 0)
         For Each cname In GetComputers()
             Dim folder = GetLogsFolder(cname)
             Dim files As New List(Of String)
@@ -252,7 +254,7 @@ Public Class WindowsEventLogEx
                     records = New evtx.EventLog(fs).GetEventRecords().GetEnumerator()
                 Catch ex As Exception
                     fs?.Dispose()
-                    If Not IgnoreErrors Then Throw
+                    If Not skipErrors Then Throw
                     Continue For
                 End Try
                 Dim logName = FileToLogName(file)
@@ -262,7 +264,7 @@ Public Class WindowsEventLogEx
                         Try
                             hasNext = records.MoveNext()
                         Catch ex As Exception
-                            If Not IgnoreErrors Then Throw
+                            If Not skipErrors Then Throw
                             hasNext = False
                         End Try
                         If Not hasNext Then Exit Do

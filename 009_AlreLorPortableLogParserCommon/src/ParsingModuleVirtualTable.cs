@@ -31,13 +31,13 @@ namespace AlreLor.PortableLogParser.Common
                 throw new ArgumentNullException("You must specify arguments in ParsingModule initialization: ParsingModule('from', 'options'). Ex. ParsingModule('c:\\logs\\text.log','-i:W3C'). Find out more in the documentation.");
 
             string input_param = "-i:EVT";
-            string inputPath = arguments[3];
+            string inputPath = arguments[3].Replace("''", "'"); // SQLite passes the quotes of a module argument as written
             if (arguments.Length > 4) // if there are some cmd line args
                 input_param = arguments[4].Trim();
 
             // Dequote
             if (input_param.StartsWith("'"))
-                input_param = input_param.Trim('\'');
+                input_param = input_param.Trim('\'').Replace("''", "'");
             if (input_param.StartsWith("\""))
                 input_param = input_param.Trim('"');
 

@@ -32,8 +32,18 @@ namespace ActiproSoftware.SyntaxEditor
 
         internal string Signature => string.Join("\u0001", FindText, MatchCase, MatchWholeWord, SearchUp, SearchType, SearchInSelection);
 
+        private Regex _regex;
+        private string _regexSignature;
+
         /// <summary>The options as a .NET regular expression.</summary>
         internal Regex ToRegex()
+        {
+            if (_regex != null && _regexSignature == Signature) return _regex;
+            _regexSignature = Signature;
+            return _regex = BuildRegex();
+        }
+
+        private Regex BuildRegex()
         {
             string find = FindText ?? "";
             string pattern;
@@ -103,6 +113,14 @@ namespace ActiproSoftware.SyntaxEditor
         private readonly Document _doc;
         internal DocumentFindReplace(Document doc) { _doc = doc; }
 
+        private static Match First(Regex regex, string text, int start, int end)
+        {
+            if (start > text.Length) return null;
+            for (var m = regex.Match(text, start); m.Success && m.Index < end; m = m.NextMatch())
+                if (m.Length > 0 && m.Index + m.Length <= end) return m;
+            return null;
+        }
+
         internal static List<Match> Matches(Regex regex, string text, int start, int end)
         {
             var list = new List<Match>();
@@ -115,16 +133,18 @@ namespace ActiproSoftware.SyntaxEditor
         {
             var result = new FindReplaceResultSet();
             if (string.IsNullOrEmpty(options.FindText)) return result;
-            var all = Matches(options.ToRegex(), _doc.Text, rangeStart, rangeEnd);
-            if (all.Count == 0) return result;
+            var regex = options.ToRegex();
             Match hit = null;
             if (!options.SearchUp)
             {
-                hit = all.Find(m => m.Index >= offset);
-                if (hit == null) { hit = all[0]; result.PastDocumentEnd = true; }
+                hit = First(regex, _doc.Text, Math.Max(offset, rangeStart), rangeEnd);
+                if (hit == null) { hit = First(regex, _doc.Text, rangeStart, rangeEnd); result.PastDocumentEnd = hit != null; }
+                if (hit == null) return result;
             }
             else
             {
+                var all = Matches(regex, _doc.Text, rangeStart, rangeEnd);
+                if (all.Count == 0) return result;
                 hit = all.FindLast(m => m.Index + m.Length <= offset);
                 if (hit == null) { hit = all[all.Count - 1]; result.PastDocumentEnd = true; }
             }

@@ -129,8 +129,7 @@ namespace ActiproSoftware.SyntaxEditor
         {
             string pre = _editor.Document.GetSubstring(offset, length);
             var hits = this.Where(i => Matches(i, pre)).ToList();
-            var exact = hits.Where(i => string.Equals(i.Text, pre, CaseSensitiveMatch ? StringComparison.Ordinal : StringComparison.OrdinalIgnoreCase)).ToList();
-            if (hits.Count == 1 || (exact.Count == 1 && hits.Count == 1))
+            if (hits.Count == 1)
             {
                 _editor.Document.ReplaceText(DocumentModificationType.Replace, offset, length, hits[0].Text);
                 _editor.Caret.Offset = offset + hits[0].Text.Length;

@@ -262,6 +262,7 @@ namespace ActiproSoftware.SyntaxEditor
 
         private System.Collections.Generic.List<Run> _runs;
         private int _runsLength = -1, _marksVersion = -1;
+        private readonly System.Collections.Generic.Dictionary<FontStyle, Font> _styleFonts = new System.Collections.Generic.Dictionary<FontStyle, Font>();
 
         /// <summary>Coloured stretches of the text, adjacent tokens of one look merged.</summary>
         private System.Collections.Generic.List<Run> BuildRuns()
@@ -327,7 +328,11 @@ namespace ActiproSoftware.SyntaxEditor
                 var r = runs[i];
                 Select(r.Start, r.End - r.Start);
                 SelectionColor = Color.FromArgb(r.Argb);
-                if (SelectionFont == null || SelectionFont.Style != r.Style) SelectionFont = new Font(Font, r.Style);
+                if (SelectionFont == null || SelectionFont.Style != r.Style)
+                {
+                    if (!_styleFonts.TryGetValue(r.Style, out var font) || font.Name != Font.Name || font.Size != Font.Size) _styleFonts[r.Style] = font = new Font(Font, r.Style);
+                    SelectionFont = font;
+                }
             }
             return true;
         }
@@ -348,7 +353,7 @@ namespace ActiproSoftware.SyntaxEditor
         protected override void OnHandleCreated(EventArgs e)
         {
             base.OnHandleCreated(e);
-            PushText(0);
+            PushText(SelectionStart, SelectionLength);
             ApplyRendererColors();
         }
 

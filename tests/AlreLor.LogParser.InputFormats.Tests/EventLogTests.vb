@@ -34,7 +34,10 @@ Public Class EventLogTests
         Assert.Equal("Text: started", dt.Rows(0)("Message"))
         Assert.Equal(New DateTime(2026, 1, 1, 9, 0, 0), CDate(dt.Rows(1)("TimeCreated")))
 
+        ' "(all logs)" skips a log that can't be read; naming that log fails.
+        IO.File.WriteAllText(Path.Combine(dir, "Broken.evtx"), "not an event log")
         Assert.Equal(4, Query("(all logs)", $"-i:EVT -LogsFolder:""{dir}""").Rows.Count)
+        Assert.ThrowsAny(Of Exception)(Function() Query("Broken", $"-i:EVT -LogsFolder:""{dir}"""))
         Dim critical = Query(Path.Combine(dir, "*Operational.evtx"), "-i:EVT", "SELECT EventTypeName, LogName FROM t")
         Assert.Equal("Critical", critical.Rows.Cast(Of DataRow).Single()("EventTypeName"))
         Assert.Equal("Microsoft-Windows-Test/Operational", critical.Rows(0)("LogName"))

@@ -31,7 +31,7 @@ Public Class TextFormatTests
 
     <Fact>
     Public Sub TextLine_OneRowPerLine()
-        Dim dt = Query(WriteFile("a.log", "first" & vbLf & "second line" & vbLf & "third" & vbLf), "-i:TextLine")
+        Dim dt = Query(WriteFile("it's.log", "first" & vbLf & "second line" & vbLf & "third" & vbLf), "-i:TextLine")
         Assert.Equal(New Object() {"first", "second line", "third"}, Column(dt, "Text"))
     End Sub
 

@@ -135,9 +135,27 @@ namespace DevExpress.XtraGrid
         // ---- display ----
         internal GridDisplay Display => _display;
         internal void UpdateDisplay(BaseView view) { if (view == _mainView) _display.Rebuild(); }
+        /// <summary>Rebuilds the display once on the UI thread after the list changed (rows may come in from another thread).</summary>
+        internal void RequestDisplayUpdate(BaseView view)
+        {
+            if (view != _mainView) return;
+            if (!_display.IsHandleCreated) { if (!InvokeRequired) _display.Rebuild(); return; }
+            if (_rebuildPending) return;
+            _rebuildPending = true;
+            try { _display.BeginInvoke((Action)(() => { _rebuildPending = false; _display.Rebuild(); })); }
+            catch (InvalidOperationException) { _rebuildPending = false; }
+        }
+        private volatile bool _rebuildPending;
         internal void SyncSelectionToDisplay(ColumnView view) { if (view == _mainView) _display.PushSelection(); }
         internal void SyncFocusToDisplay(ColumnView view) { if (view == _mainView) _display.PushFocus(); }
-        internal GridHitInfo CalcHitInfo(GridView view, Point pt) => view == _mainView ? _display.HitInfo(view, pt) : new GridHitInfo(view, pt);
+        /// <summary>Hit info for a point in this control's coordinates.</summary>
+        internal GridHitInfo CalcHitInfo(GridView view, Point pt)
+        {
+            if (view != _mainView) return new GridHitInfo(view, pt);
+            var hi = _display.HitInfo(view, new Point(pt.X - _display.Left, pt.Y - _display.Top));
+            hi.HitPoint = pt;
+            return hi;
+        }
         internal void ShowFindPanel(ColumnView view, FindControl panel)
         {
             if (panel == null || view != _mainView) return;
@@ -308,7 +326,7 @@ namespace DevExpress.XtraGrid.Columns
 
         public GridColumn() { }
         public ColumnView View => Collection?.View;
-        public string FieldName { get => _fieldName; set { _fieldName = value ?? ""; View?.RefreshData(); } }
+        public string FieldName { get => _fieldName; set { _fieldName = value ?? ""; Collection?.ResetFieldCache(); View?.RefreshData(); } }
         public string Name { get => _name; set => _name = value ?? ""; }
         public string Caption { get => _caption; set { _caption = value ?? ""; View?.LayoutChanged(); } }
         public string CustomizationCaption { get; set; } = "";
@@ -440,7 +458,23 @@ namespace DevExpress.XtraGrid.Columns
         public GridColumn this[int index] => (GridColumn)List[index];
         /// <summary>A column by name, else by field name; Nothing when there is none.</summary>
         public GridColumn this[string fieldName] => ColumnByName(fieldName) ?? ColumnByFieldName(fieldName);
-        public GridColumn ColumnByFieldName(string fieldName) => this.FirstOrDefault(c => string.Equals(c.FieldName, fieldName, StringComparison.Ordinal)) ?? this.FirstOrDefault(c => string.Equals(c.FieldName, fieldName, StringComparison.OrdinalIgnoreCase));
+        private Dictionary<string, GridColumn> _byField;
+        internal void ResetFieldCache() => _byField = null;
+        /// <summary>The column showing a field (exact name first, then ignoring case); Nothing when there is none.</summary>
+        public GridColumn ColumnByFieldName(string fieldName)
+        {
+            if (fieldName == null) return null;
+            var map = _byField;
+            if (map == null)
+            {
+                map = new Dictionary<string, GridColumn>(StringComparer.Ordinal);
+                foreach (GridColumn c in InnerList) if (!map.ContainsKey(c.FieldName)) map[c.FieldName] = c;
+                _byField = map;
+            }
+            if (map.TryGetValue(fieldName, out var col)) return col;
+            foreach (GridColumn c in InnerList) if (string.Equals(c.FieldName, fieldName, StringComparison.OrdinalIgnoreCase)) return c;
+            return null;
+        }
         public GridColumn ColumnByName(string name) => this.FirstOrDefault(c => string.Equals(c.Name, name, StringComparison.Ordinal));
         public GridColumn AddField(string fieldName)
         {
@@ -453,6 +487,7 @@ namespace DevExpress.XtraGrid.Columns
         public GridColumn AddVisible(string fieldName, string caption) { var c = AddField(fieldName); c.Caption = caption; return c; }
         public int Add(GridColumn column)
         {
+            _byField = null;
             column.Collection = this;
             int i = List.Add(column);
             if (column.Visible && column.VisibleIndex < 0) column.VisibleIndexInternal = this.Where(c => c != column && c.Visible).Select(c => c.VisibleIndex).DefaultIfEmpty(-1).Max() + 1;
@@ -463,8 +498,8 @@ namespace DevExpress.XtraGrid.Columns
         public void Remove(GridColumn column) { List.Remove(column); View?.RefreshData(); }
         public bool Contains(GridColumn column) => List.Contains(column);
         public int IndexOf(GridColumn column) => List.IndexOf(column);
-        protected override void OnRemoveComplete(int index, object value) { ((GridColumn)value).Collection = null; }
-        protected override void OnClear() { foreach (GridColumn c in List) c.Collection = null; }
+        protected override void OnRemoveComplete(int index, object value) { _byField = null; ((GridColumn)value).Collection = null; }
+        protected override void OnClear() { _byField = null; foreach (GridColumn c in InnerList) c.Collection = null; }
         protected override void OnClearComplete() => View?.RefreshData();
         public new IEnumerator<GridColumn> GetEnumerator() { foreach (GridColumn c in InnerList.ToArray()) yield return c; }
         private static string MakeName(string s) => new string((s ?? "").Where(ch => char.IsLetterOrDigit(ch) || ch == '_').ToArray());

@@ -263,7 +263,7 @@ namespace DevExpress.XtraGrid.Views.Base
             if (e.ListChangedType == ListChangedType.PropertyDescriptorAdded || e.ListChangedType == ListChangedType.PropertyDescriptorDeleted || e.ListChangedType == ListChangedType.PropertyDescriptorChanged)
                 _props = ListBindingHelper.GetListItemProperties(_list);
             _rows = null;
-            if (!IsLocked) GridControl?.UpdateDisplay(this);
+            if (!IsLocked) GridControl?.RequestDisplayUpdate(this);
         }
         /// <summary>The list rows come from (a DataView for tables).</summary>
         public object DataSource => _list;
@@ -447,6 +447,12 @@ namespace DevExpress.XtraGrid.Views.Base
                 int prev = _focusedRow;
                 if (prev == nv) return;
                 _focusedRow = nv;
+                if (!(this is GridView gv && gv.OptionsSelection.MultiSelect))
+                {
+                    _selectedRows.Clear(); _selectedCells.Clear();
+                    if (nv >= 0) _selectedRows.Add(nv);
+                    GridControl?.SyncSelectionToDisplay(this);
+                }
                 GridControl?.SyncFocusToDisplay(this);
                 FocusedRowChanged?.Invoke(this, new FocusedRowChangedEventArgs(prev, nv));
             }
@@ -585,9 +591,7 @@ namespace DevExpress.XtraGrid.Views.Base
         }
         private void OnFilterChanged()
         {
-            _rows = null;
-            _selectedRows.Clear(); _selectedCells.Clear();
-            if (RowCount > 0) { _focusedRow = 0; } else _focusedRow = InvalidRowHandle;
+            ResetRowsAndFocus();
             LayoutChanged();
             ColumnFilterChanged?.Invoke(this, EventArgs.Empty);
         }
@@ -638,9 +642,7 @@ namespace DevExpress.XtraGrid.Views.Base
             if (FindPanel != null && FindPanel.FindFilterText != v) FindPanel.SetText(v);
             if (v == _findText) return;
             _findText = v;
-            _rows = null;
-            _selectedRows.Clear(); _selectedCells.Clear();
-            _focusedRow = RowCount > 0 ? 0 : InvalidRowHandle;
+            ResetRowsAndFocus();
             LayoutChanged();
         }
         public bool IsFindPanelVisible => _findPanelVisible;
@@ -743,7 +745,15 @@ namespace DevExpress.XtraGrid.Views.Base
         internal virtual void SaveOptions(XElement e) { }
         internal virtual void RestoreOptions(XElement e) { }
         internal string FreeFilterString { get => _freeFilter; set { _freeFilter = value ?? ""; _filterCriteria = CriteriaOperator.Parse(_freeFilter); } }
-        internal void RestoreFilter(string filter) { _autoFilters.Clear(); FreeFilterString = filter; _rows = null; _focusedRow = RowCount > 0 ? 0 : InvalidRowHandle; }
+        internal void RestoreFilter(string filter) { _autoFilters.Clear(); FreeFilterString = filter; ResetRowsAndFocus(); }
+        /// <summary>After the rows change: the first row is focused and selected.</summary>
+        private void ResetRowsAndFocus()
+        {
+            _rows = null;
+            _selectedRows.Clear(); _selectedCells.Clear();
+            _focusedRow = RowCount > 0 ? 0 : InvalidRowHandle;
+            if (_focusedRow == 0) _selectedRows.Add(0);
+        }
 
         // ---------------- exports ----------------
         internal override ExportTable GetExportTable(bool useValues)

@@ -80,8 +80,8 @@ namespace DevExpress.XtraBars.Docking
                 VisibilityChanged?.Invoke(this, new VisibilityChangedEventArgs(this, value));
             }
         }
-        public void Show() => Visibility = DockVisibility.Visible;
-        public void Hide() => Visibility = DockVisibility.Hidden;
+        public new void Show() => Visibility = DockVisibility.Visible;
+        public new void Hide() => Visibility = DockVisibility.Hidden;
         public void Close() => Visibility = DockVisibility.Hidden;
         public void HideImmediately() => Visibility = DockVisibility.Hidden;
         public event VisibilityChangedEventHandler VisibilityChanged;

@@ -76,7 +76,7 @@ namespace DevExpress.XtraTab
         public XtraTabPageCollection TabPages { get; }
         public TabHeaderLocation HeaderLocation { get => _loc; set { _loc = value; _strip.Dock = value == TabHeaderLocation.Bottom ? DockStyle.Bottom : DockStyle.Top; } }
         public DefaultBoolean ShowTabHeader { get => _showHeader; set { _showHeader = value; UpdateHeaders(); } }
-        public new BorderStyles BorderStyle { get; set; }
+        public BorderStyles BorderStyle { get; set; }
         public BorderStyles BorderStylePage { get; set; }
         public ClosePageButtonShowMode ClosePageButtonShowMode { get; set; }
         public bool MultiLine { get; set; }

@@ -63,7 +63,6 @@ namespace DevExpress.XtraBars.Ribbon
     {
         internal RibbonBarManager(RibbonControl ribbon) { Ribbon = ribbon; }
         public RibbonControl Ribbon { get; }
-        internal override void RaiseItemClick(ItemClickEventArgs e) { base.RaiseItemClick(e); }
     }
 
     public class RibbonPageGroup : Component, ILinksOwner

@@ -193,7 +193,6 @@ namespace DevExpress.XtraTreeList
             var node = new TreeListNode(this, parentNode);
             node.Tag = tag;
             if (nodeData is object[] arr) { for (int i = 0; i < arr.Length && i < Columns.Count; i++) node.SetValueSilently(Columns[i], arr[i]); }
-            else if (nodeData is DataRowLike row) { foreach (var c in Columns) node.SetValueSilently(c, row.Get(c.FieldName)); }
             else if (nodeData is System.Data.DataRow dr) { foreach (var c in Columns) if (dr.Table.Columns.Contains(c.FieldName)) node.SetValueSilently(c, dr[c.FieldName]); }
             else if (nodeData != null && Columns.Count > 0) node.SetValueSilently(Columns.VisibleOrdered().FirstOrDefault() ?? Columns[0], nodeData);
             (parentNode?.Nodes ?? Nodes).AddInternal(node);
@@ -201,7 +200,6 @@ namespace DevExpress.XtraTreeList
             if (OptionsNavigation.AutoFocusNewNode || _focused == null) FocusedNode = node;
             return node;
         }
-        internal abstract class DataRowLike { public abstract object Get(string field); }
         public TreeListNode AppendNode(object nodeData, int parentNodeId) => AppendNode(nodeData, FindNodeByID(parentNodeId));
         public void DeleteNode(TreeListNode node)
         {

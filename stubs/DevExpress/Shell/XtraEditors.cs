@@ -477,7 +477,7 @@ namespace DevExpress.XtraEditors
         public bool AllowHtmlString { get => _html; set { _html = value; Text = _raw; } }
         private bool _html;
         public DefaultBoolean AllowHtmlStringDefault { get; set; }
-        public new LabelAutoSizeMode AutoSizeMode { get => _asm; set { _asm = value; AutoSize = value == LabelAutoSizeMode.Default || value == LabelAutoSizeMode.Horizontal; FitHeight(); } }
+        public LabelAutoSizeMode AutoSizeMode { get => _asm; set { _asm = value; AutoSize = value == LabelAutoSizeMode.Default || value == LabelAutoSizeMode.Horizontal; FitHeight(); } }
         /// <summary>With vertical auto-size the text wraps at the current width and the height follows it.</summary>
         private void FitHeight()
         {
