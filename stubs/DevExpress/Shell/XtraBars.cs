@@ -799,7 +799,8 @@ namespace DevExpress.XtraBars
         public event EventHandler Popup;
         public event EventHandler CloseUp;
         public bool Visible { get; private set; }
-        internal ContextMenuStrip CreateStrip()
+        /// <summary>The menu as a WinForms context menu (what ShowPopup shows).</summary>
+        public ContextMenuStrip CreateContextMenuStrip()
         {
             var cms = new ContextMenuStrip();
             BarRender.Fill(cms.Items, ItemLinks, true);
@@ -812,7 +813,7 @@ namespace DevExpress.XtraBars
             var c = new CancelEventArgs();
             BeforePopup?.Invoke(this, c);
             if (c.Cancel) return;
-            var cms = CreateStrip();
+            var cms = CreateContextMenuStrip();
             Visible = true;
             Popup?.Invoke(this, EventArgs.Empty);
             cms.Show(screenPoint);
