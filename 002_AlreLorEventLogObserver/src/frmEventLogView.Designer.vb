@@ -22,7 +22,7 @@ Partial Class frmEventLogView
     'Do not modify it using the code editor.
     <System.Diagnostics.DebuggerStepThrough()>
     Private Sub InitializeComponent()
-        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(frmDataView))
+        Dim resources As System.ComponentModel.ComponentResourceManager = New System.ComponentModel.ComponentResourceManager(GetType(frmEventLogView))
         Me.UcDatasetGridView1 = New AlreLor.WinForms.ucDatasetGridView()
         Me.SuspendLayout()
         '
@@ -42,15 +42,15 @@ Partial Class frmEventLogView
         Me.UcDatasetGridView1.TabIndex = 0
         Me.UcDatasetGridView1.UsePrintingSystem = True
         '
-        'frmDataView
+        'frmEventLogView
         '
         Me.AutoScaleDimensions = New System.Drawing.SizeF(6.0!, 13.0!)
         Me.AutoScaleMode = System.Windows.Forms.AutoScaleMode.Font
         Me.ClientSize = New System.Drawing.Size(800, 450)
         Me.Controls.Add(Me.UcDatasetGridView1)
         Me.Icon = CType(resources.GetObject("$this.Icon"), System.Drawing.Icon)
-        Me.Name = "frmDataView"
-        Me.Text = "frmDataView"
+        Me.Name = "frmEventLogView"
+        Me.Text = "frmEventLogView"
         Me.ResumeLayout(False)
 
     End Sub

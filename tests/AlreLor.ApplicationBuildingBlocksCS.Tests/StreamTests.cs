@@ -61,6 +61,17 @@ namespace AlreLor.ApplicationBuildingBlocksCS.Tests
         }
 
         [Fact]
+        public void GetFilePathForClone_NumbersTheCopy()
+        {
+            using (var tmp = new TempFolder())
+            {
+                var f = tmp.File("a.txt", "x");
+                Assert.Equal(Path.Combine(tmp.Path, "a - Copy 1.txt"), FileAndFolderHelpers.CloneFile(f));
+                Assert.Equal(Path.Combine(tmp.Path, "a - Copy 2.txt"), FileAndFolderHelpers.GetFilePathForClone(f));
+            }
+        }
+
+        [Fact]
         public void UnglobFilesRecurse_ExpandsListsWildcardsAndDepth()
         {
             using (var tmp = new TempFolder())

@@ -20,15 +20,24 @@ namespace AlreLor.PortableLogParserCommon.Tests
                 new EvtxEvent { EventId = 3, Level = 2, TimeCreated = DateTime.UtcNow.AddDays(-3) },
                 new EvtxEvent { EventId = 4, Level = 2 },
             });
+            // The program's start sets the EVT defaults from its options, as here the log folder.
+            ParsingReaderFactory.SetInputFormatDefaultProperties("EVT", new AlreLor.LogParser.InputFormats.WindowsEventLogEx { LogsFolder = dir });
             var query = new QueryBuilder
             {
                 InputType = "EVT",
                 DataSourcePath = "Application",
-                DataSourceOptions = $"-LogsFolder:\"{dir}\"",
                 FilterLevel = QueryBuilder.FilterLevelEnum.Warning | QueryBuilder.FilterLevelEnum.Error,
                 FilterDate = QueryBuilder.FilterByDateEnum.Last24Hours,
             }.GetQuery();
-            var rows = Db.Query(query).Rows.Cast<System.Data.DataRow>();
+            System.Collections.Generic.IEnumerable<System.Data.DataRow> rows;
+            try
+            {
+                rows = Db.Query(query).Rows.Cast<System.Data.DataRow>();
+            }
+            finally
+            {
+                ParsingReaderFactory.ResetInputFormatDefaultProperties("EVT");
+            }
             Assert.Equal(new object[] { 2L, 4L }, rows.Select(r => r["EventId"]).ToArray());
         }
     }

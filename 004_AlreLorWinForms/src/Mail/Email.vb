@@ -1,7 +1,7 @@
 Imports System.IO
 Imports System.Text
 
-Namespace Mail
+Namespace Global.AlreLor.WinForms.Mail
 
     ''' <summary>
     ''' An e-mail message handed to the user's mail client: recipients, subject, body and the paths
@@ -100,7 +100,7 @@ Namespace Mail
             Try
                 Process.Start(fname)
             Catch ex As Exception
-                HelpersUI.ReportFileSaved(fname)
+                ServiceProviders.Instance.GetProvider(Of AlreLor.Services.Logging.IReportFileSaved)()?.ReportFileSaved(fname)
             End Try
         End Sub
     End Class

@@ -24,8 +24,6 @@ namespace AlreLor.Cryptography
         /// <summary>Upper-case hexadecimal digits of the bytes.</summary>
         public string Hex => BitConverter.ToString(Bytes).Replace("-", "");
 
-        public string Base64 => Convert.ToBase64String(Bytes);
-
         public override string ToString() => Text;
     }
 

@@ -22,11 +22,6 @@ namespace AlreLor.DataStructures
         public T From { get; set; }
         public T To { get; set; }
 
-        public bool Contains(T value)
-        {
-            return value.CompareTo(From) >= 0 && value.CompareTo(To) <= 0;
-        }
-
         public int CompareTo(Range<T> other)
         {
             if (other == null) return 1;

@@ -113,13 +113,5 @@ namespace AlreLor.RunningApplication
             }
             if (hasToken) yield return sb.ToString();
         }
-
-        public override string ToString()
-        {
-            var sb = new StringBuilder();
-            foreach (var kv in Arguments)
-                sb.Append(" -").Append(kv.Key).Append(':').Append(kv.Value.IndexOf(' ') >= 0 ? "\"" + kv.Value.Replace("\"", "\"\"") + "\"" : kv.Value);
-            return sb.ToString();
-        }
     }
 }
