@@ -16,7 +16,7 @@ namespace AlreLor.Shared.FileSender
 
         [Description("The name of the bucket to contain the object.")]
         public string BucketName { get; set; }
-        [Description("The key used to identify the object in S3.")]
+        [Description("The key prefix (folder) used to identify the objects in S3: each file is stored under it by its name.")]
         public string Key { get; set; }
 
         public override async Task<string> SendFilesAsync()
@@ -39,7 +39,7 @@ namespace AlreLor.Shared.FileSender
                         PutObjectRequest objSomeObjectRequest = new PutObjectRequest()
                         {
                             BucketName = this.BucketName,
-                            Key = this.Key,
+                            Key = this.Key.TrimEnd('/') + "/" + System.IO.Path.GetFileName(item),
                             FilePath = item,
                             ContentType = NativeMethods.GetMimeFromFile(item)
                         };

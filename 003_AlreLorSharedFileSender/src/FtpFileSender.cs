@@ -8,7 +8,7 @@ namespace AlreLor.Shared.FileSender
 {
     public class FtpFileSender : FileSenderService
     {
-        [Description("The URI to upload the files.")]
+        [Description("The URI of the folder to upload the files to.")]
         public Uri Uri { get; set; }
         [Description("The intent when writing the files.")]
         public bool Overwrite { get; set; }
@@ -29,7 +29,7 @@ namespace AlreLor.Shared.FileSender
             {
                 foreach (var item in this.Files)
                 {
-                    WebRequest req = WebRequest.Create(this.Uri);
+                    WebRequest req = WebRequest.Create(this.Uri.AbsoluteUri.TrimEnd('/') + "/" + Uri.EscapeDataString(Path.GetFileName(item)));
                     req.Credentials = this.Credential ?? CredentialCache.DefaultNetworkCredentials;
                     req.Method = this.Overwrite ? WebRequestMethods.Ftp.UploadFile : WebRequestMethods.Ftp.UploadFileWithUniqueName;
                     using (FileStream localStream = File.OpenRead(item))

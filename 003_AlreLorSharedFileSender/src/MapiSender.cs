@@ -14,13 +14,13 @@ namespace AlreLor.Shared.FileSender
         }
 
         [Description("Recipient emails separated by , or  ; (comma or semicolon)"), Category("Common options")]
-        public string To { get; }
+        public string To { get; set; }
         [Description("Email subject"), Category("Common options")]
         public string Subject { get; set; }
         [Description("CC emails separated by , or  ; (comma or semicolon)"), Category("More options")]
-        public string CC { get; }
+        public string CC { get; set; }
         [Description("BCC emails separated by , or  ; (comma or semicolon)"), Category("More options")]
-        public string BCC { get; }
+        public string BCC { get; set; }
         [Description("Email body"), Category("More options")]
         public string Body { get; set; }
         public IntPtr windowHandle = IntPtr.Zero;

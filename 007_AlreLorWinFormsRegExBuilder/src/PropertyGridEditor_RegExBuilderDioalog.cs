@@ -3,7 +3,7 @@ using System.ComponentModel;
 using System.Drawing.Design;
 using System.Windows.Forms;
 using System.Windows.Forms.Design;
-using AlreLor.CommonServiceProviders;
+using static AlreLor.CommonServiceProviders;
 using AlreLor.TextUtils;
 
 namespace AlreLor.WinForms.RegExBuilder

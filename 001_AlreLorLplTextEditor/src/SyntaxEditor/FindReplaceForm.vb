@@ -75,7 +75,7 @@ Public Class FindReplaceForm
       Try
         result = syntaxEditor_Renamed.SelectedView.FindReplace.Find(options_Renamed)
       Catch ex As Exception
-        MessageBox.Show(Me, SR.GetString("FindReplaceForm_Error_Message") + vbCrLf + ex.Message, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.[Error])
+        System.Windows.Forms.MessageBox.Show(Me, SR.GetString("FindReplaceForm_Error_Message") + vbCrLf + ex.Message, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.[Error])
         Return
       End Try
 
@@ -86,9 +86,9 @@ Public Class FindReplaceForm
 
       ' Check for wrapping matches
       If result.PastSearchStartOffset Then
-        MessageBox.Show(Me, SR.GetString("FindReplaceForm_PastSearchStartOffset_Message"), Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
+        System.Windows.Forms.MessageBox.Show(Me, SR.GetString("FindReplaceForm_PastSearchStartOffset_Message"), Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
       ElseIf result.Count = 0 Then
-        MessageBox.Show(Me, SR.GetString("FindReplaceForm_NotFound_Message"), Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
+        System.Windows.Forms.MessageBox.Show(Me, SR.GetString("FindReplaceForm_NotFound_Message"), Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
       End If
     End If
   End Sub
@@ -149,12 +149,12 @@ Public Class FindReplaceForm
           result = syntaxEditor_Renamed.SelectedView.FindReplace.MarkAll(options_Renamed, GetType(GrammarErrorSpanIndicator))
         End If
       Catch ex As Exception
-        MessageBox.Show(Me, SR.GetString("FindReplaceForm_Error_Message") + vbCrLf + ex.Message, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.[Error])
+        System.Windows.Forms.MessageBox.Show(Me, SR.GetString("FindReplaceForm_Error_Message") + vbCrLf + ex.Message, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.[Error])
         Return
       End Try
 
       If result.Count = 0 Then
-        MessageBox.Show(Me, SR.GetString("FindReplaceForm_NotFound_Message"), Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
+        System.Windows.Forms.MessageBox.Show(Me, SR.GetString("FindReplaceForm_NotFound_Message"), Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
       End If
     End If
   End Sub
@@ -177,7 +177,7 @@ Public Class FindReplaceForm
       Try
         result = syntaxEditor_Renamed.SelectedView.FindReplace.Replace(options_Renamed)
       Catch ex As Exception
-        MessageBox.Show(Me, SR.GetString("FindReplaceForm_Error_Message") + vbCrLf + ex.Message, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.[Error])
+        System.Windows.Forms.MessageBox.Show(Me, SR.GetString("FindReplaceForm_Error_Message") + vbCrLf + ex.Message, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.[Error])
         Return
       End Try
 
@@ -189,9 +189,9 @@ Public Class FindReplaceForm
         ' No further match but a replacement was made on the way to the end gives the wrap message
         ' instead of "not found".
         If result.PastDocumentEnd AndAlso result.ReplaceOccurred Then
-          MessageBox.Show(Me, SR.GetString("FindReplaceForm_PastSearchStartOffset_Message"), Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
+          System.Windows.Forms.MessageBox.Show(Me, SR.GetString("FindReplaceForm_PastSearchStartOffset_Message"), Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
         Else
-          MessageBox.Show(Me, SR.GetString("FindReplaceForm_NotFound_Message"), Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
+          System.Windows.Forms.MessageBox.Show(Me, SR.GetString("FindReplaceForm_NotFound_Message"), Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
         End If
       End If
     End If
@@ -207,15 +207,15 @@ Public Class FindReplaceForm
       Try
         result = syntaxEditor_Renamed.SelectedView.FindReplace.ReplaceAll(options_Renamed)
       Catch ex As Exception
-        MessageBox.Show(Me, SR.GetString("FindReplaceForm_Error_Message") + vbCrLf + ex.Message, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.[Error])
+        System.Windows.Forms.MessageBox.Show(Me, SR.GetString("FindReplaceForm_Error_Message") + vbCrLf + ex.Message, Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.[Error])
         Return
       End Try
 
       If result.Count = 0 Then
-        MessageBox.Show(Me, SR.GetString("FindReplaceForm_NotFound_Message"), Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
+        System.Windows.Forms.MessageBox.Show(Me, SR.GetString("FindReplaceForm_NotFound_Message"), Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
       Else
         ' For example, 3 replacements give "3 " followed by the localized message.
-        MessageBox.Show(Me, (result.Count & " ") + SR.GetString("FindReplaceForm_OccurrencesReplaced_Message"), Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
+        System.Windows.Forms.MessageBox.Show(Me, (result.Count & " ") + SR.GetString("FindReplaceForm_OccurrencesReplaced_Message"), Application.ProductName, MessageBoxButtons.OK, MessageBoxIcon.Information)
       End If
     End If
   End Sub

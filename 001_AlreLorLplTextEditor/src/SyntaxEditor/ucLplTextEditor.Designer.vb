@@ -28,7 +28,7 @@ Partial Class ucLplTextEditor
         Dim EditorViewButtonCommand3 As ActiproSoftware.SyntaxEditor.EditorViewButtonCommand = New ActiproSoftware.SyntaxEditor.EditorViewButtonCommand()
         Dim EditorViewButtonCommand4 As ActiproSoftware.SyntaxEditor.EditorViewButtonCommand = New ActiproSoftware.SyntaxEditor.EditorViewButtonCommand()
         Me.imageList = New System.Windows.Forms.ImageList(Me.components)
-        Me.editor = New AlreLor.LplTextEditor.SyntaxEditor.SyntaxEditorExtended()
+        Me.editor = New AlreLor.LplTextEditor.SyntaxEditorExtended()
         Me.BarManager1 = New DevExpress.XtraBars.BarManager(Me.components)
         Me.menuBar = New DevExpress.XtraBars.Bar()
         Me.lblStatusText = New DevExpress.XtraBars.BarStaticItem()

@@ -254,6 +254,7 @@ Public Class ucLplTextEditor
         [XAML]
         [XML]
         [YAML]
+        [EVTXECMD]
     End Enum
 
     Public Shared Property EnableCodeCompletion As Boolean = True
@@ -803,7 +804,7 @@ Public Class ucLplTextEditor
                 Me.LoadLanguageDefinition(Language.XAML)
             Case ViewAsMenu.XML
                 Me.LoadLanguageDefinition(Language.XML)
-            Case ViewAsMenu.YAML
+            Case ViewAsMenu.YAML, ViewAsMenu.EVTXECMD
                 Me.LoadLanguageDefinition(Language.YAML)
             Case ViewAsMenu.Assembly
                 Me.LoadLanguageDefinition(Language.Assembly)
@@ -1798,13 +1799,13 @@ Public Class ucLplTextEditor
             If System.Diagnostics.Debugger.IsAttached Then
                 retLanguage = DynamicSyntaxLanguage.LoadFromXml("C:\Visual Studio Projects\LLAppBB\UI\LplTextEditor\ProgramData\LanguageDefinitions\AlreLor.LogFileHighlighter.xml")
             Else
-                retLanguage = DynamicSyntaxLanguage.LoadFromXml(GetResourceStream("AlreLor.AlreLor.LogFileHighlighter.xml"))
+                retLanguage = DynamicSyntaxLanguage.LoadFromXml(GetResourceStream("AlreLor.LogFileHighlighter.xml"))
             End If
         ElseIf Language = AlreLor.LplTextEditor.SyntaxEditor.ucLplTextEditor.Language.YAML Then
             If System.Diagnostics.Debugger.IsAttached Then
                 retLanguage = DynamicSyntaxLanguage.LoadFromXml("C:\Visual Studio Projects\LLAppBB\UI\LplTextEditor\ProgramData\LanguageDefinitions\AlreLor.YAML.xml")
             Else
-                retLanguage = DynamicSyntaxLanguage.LoadFromXml(GetResourceStream("AlreLor.AlreLor.YAML.xml"))
+                retLanguage = DynamicSyntaxLanguage.LoadFromXml(GetResourceStream("AlreLor.YAML.xml"))
             End If
         ElseIf Language = AlreLor.LplTextEditor.SyntaxEditor.ucLplTextEditor.Language.SQL Then
             retLanguage = DynamicSyntaxLanguage.LoadFromXml(GetResourceStream("AlreLor.SQL.xml"))

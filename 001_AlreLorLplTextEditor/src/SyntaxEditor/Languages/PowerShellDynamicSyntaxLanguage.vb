@@ -15,6 +15,10 @@ Namespace SyntaxEditor.Languages
             MyBase.New()
         End Sub
 
+        Public Sub New(key As String, secure As Boolean)
+            MyBase.New(key, secure)
+        End Sub
+
         Public Overrides ReadOnly Property IntelliPromptCodeSnippetsSupported As Boolean
             Get
                 Return False

@@ -381,7 +381,7 @@ Namespace SyntaxEditor.Languages
                         sb.AppendLine(FormatQuickInfo("Token type", "IP Address"))
                         ' IPAddress.Parse throws on text it cannot read, and the outer Catch
                         ' reports it.
-                        Dim ip = Net.IPAddress.Parse(tokenText)
+                        Dim ip = System.Net.IPAddress.Parse(tokenText)
                         sb.AppendLine(FormatQuickInfo("Address Family", ip.AddressFamily.ToString))
                         sb.AppendLine(FormatQuickInfo("Is IPv4 mapped to IPv6", ip.IsIPv4MappedToIPv6))
                         ip = Nothing
@@ -750,10 +750,10 @@ Namespace SyntaxEditor.Languages
                                                                                                                                                                                            t.Columns.Add("Code Insight")
                                                                                                                                                                                            Dim tokenKeys As String() = {"ReservedWordPaternGroup", "FunctionPaternGroup", "AgregateFunctionPaternGroup", "OperatorTokenPaternGroup", "DataTypePaternGroup"}
                                                                                                                                                                                            For Each item As LexicalPatternGroup In defaultPatternGroups
-                                                                                                                                                                                               If item.TokenKey.IsIn(tokenKeys, True) Then
+                                                                                                                                                                                               If item.Key.IsIn(tokenKeys, True) Then
                                                                                                                                                                                                    For Each pattern As LexicalPattern In item
                                                                                                                                                                                                        Dim dr = t.NewRow
-                                                                                                                                                                                                       dr.Item("Type") = item.TokenKey
+                                                                                                                                                                                                       dr.Item("Type") = item.Key
                                                                                                                                                                                                        dr.Item("Keyword") = pattern.Pattern
                                                                                                                                                                                                        t.Rows.Add(dr)
                                                                                                                                                                                                    Next

@@ -120,10 +120,10 @@ Namespace SyntaxEditor.Languages
                         excludeGroups = {"ReservedWordPaternGroup", "OperatorTokenPaternGroup", "DataTypePaternGroup"}
                     End Try
                     For Each lpg As LexicalPatternGroup In lpsSource
-                        If lpg.TokenKey.IsIn(excludeGroups, True) Then
+                        If lpg.Key.IsIn(excludeGroups, True) Then
                             For Each lp As LexicalPattern In lpg
                                 Dim values As DataRow = m_sqLiteFunctions.NewRow()
-                                values("Type") = lpg.TokenKey
+                                values("Type") = lpg.Key
                                 values("Keyword") = lp.Pattern
                                 m_sqLiteFunctions.Rows.Add(values)
                             Next

@@ -367,7 +367,7 @@ Namespace SyntaxEditor.Languages
 
                         ' Parse throws on text the lexer matched but IPAddress rejects. The outer
                         ' catch turns that into an "Unexpected error" line.
-                        Dim ip = Net.IPAddress.Parse(text)
+                        Dim ip = System.Net.IPAddress.Parse(text)
                         sb.AppendLine(FormatQuickInfo("Address Family", ip.AddressFamily.ToString()))
                         sb.AppendLine(FormatQuickInfo("Is IPv4 mapped to IPv6", ip.IsIPv4MappedToIPv6))
                         ip = Nothing
