@@ -31,14 +31,16 @@ Public Class frmMultilineHighlightTextBox
     End Sub
 
     ''' <summary>
-    ''' The editor text.
+    ''' The editor text. The base Form reads Text while it is being built, before the editor exists;
+    ''' until then this is the caption.
     ''' </summary>
     Public Overrides Property Text As String
         Get
+            If txtEditor Is Nothing Then Return MyBase.Text
             Return txtEditor.Text
         End Get
         Set(value As String)
-            txtEditor.Text = value
+            If txtEditor Is Nothing Then MyBase.Text = value Else txtEditor.Text = value
         End Set
     End Property
 

@@ -45,4 +45,16 @@ Module GlobalAppProperties
             Return ServiceProviders.Instance.GetProvider(Of IMarketingHelperService)
         End Get
     End Property
+
+    Public ReadOnly Property AppForms As IApplicationFormsService
+        Get
+            Return WinForms.GlobalProperties.AppForms
+        End Get
+    End Property
+
+    Public ReadOnly Property GlobalImages As IGlobalImagesCollectionService
+        Get
+            Return WinForms.GlobalProperties.GlobalImages
+        End Get
+    End Property
 End Module

@@ -58,9 +58,9 @@ Module Main
     Public Sub Main(ByVal args As String())
         Try
 
-            ' SetProcessDPIAware is not in user32 before major version 6, so it is called only
+            ' SetProcessDPIAware is not in user32 before major version 6, so it is called only on Windows,
             ' from that version on. It has to run before any window is created.
-            If System.Environment.OSVersion.Version.Major >= 6 Then
+            If System.Environment.OSVersion.Platform = PlatformID.Win32NT AndAlso System.Environment.OSVersion.Version.Major >= 6 Then
                 SetProcessDPIAware()
             End If
             Application.EnableVisualStyles()
@@ -267,7 +267,7 @@ Module Main
         ' This runs after every successful connection open, so each connection gets the parsing
         ' module and the extensions. The first extension that throws skips all the ones after it,
         ' but the connection stays open.
-        System.Data.SQLite.SQLiteConnection.AfterSucesfullConnectionOpen = Sub(_cnn)
+        Dim afterSucesfullConnectionOpen As Action(Of System.Data.SQLite.SQLiteConnection) = Sub(_cnn)
                                                                                Try
                                                                                    Dim _pm As New PortableLogParser.Common.ParsingModule()
                                                                                    _cnn.CreateModule(_pm)
@@ -307,6 +307,7 @@ Module Main
                                                                                    CommonServiceProviders.ExceptionHandler.HandleDebugException(ex)
                                                                                End Try
                                                                            End Sub
+        AddHandler System.Data.SQLite.SQLiteConnection.Changed, Sub(sender, e) If e.EventType = System.Data.SQLite.SQLiteConnectionEventType.Opened Then afterSucesfullConnectionOpen(CType(sender, System.Data.SQLite.SQLiteConnection))
 
 
     End Sub

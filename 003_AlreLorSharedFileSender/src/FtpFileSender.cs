@@ -29,7 +29,7 @@ namespace AlreLor.Shared.FileSender
             {
                 foreach (var item in this.Files)
                 {
-                    WebRequest req = WebRequest.Create(this.Uri.AbsoluteUri.TrimEnd('/') + "/" + Uri.EscapeDataString(Path.GetFileName(item)));
+                    WebRequest req = WebRequest.Create(this.Overwrite ? new Uri(this.Uri.AbsoluteUri.TrimEnd('/') + "/" + Uri.EscapeDataString(Path.GetFileName(item))) : this.Uri);
                     req.Credentials = this.Credential ?? CredentialCache.DefaultNetworkCredentials;
                     req.Method = this.Overwrite ? WebRequestMethods.Ftp.UploadFile : WebRequestMethods.Ftp.UploadFileWithUniqueName;
                     using (FileStream localStream = File.OpenRead(item))

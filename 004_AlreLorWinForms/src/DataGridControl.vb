@@ -900,9 +900,9 @@ Public Class DataGridControl
             gview.OptionsScrollAnnotations.ShowSelectedRows = DevExpress.Utils.DefaultBoolean.True
 
             gview.AppearancePrint.HeaderPanel.TextOptions.VAlignment = DevExpress.Utils.VertAlignment.Top
-            gview.AppearancePrint.HeaderPanel.TextOptions.WordWrap = WordWrap.Wrap
-            gview.AppearancePrint.Row.TextOptions.WordWrap = WordWrap.Wrap
-            gview.AppearancePrint.OddRow.TextOptions.WordWrap = WordWrap.Wrap
+            gview.AppearancePrint.HeaderPanel.TextOptions.WordWrap = DevExpress.Utils.WordWrap.Wrap
+            gview.AppearancePrint.Row.TextOptions.WordWrap = DevExpress.Utils.WordWrap.Wrap
+            gview.AppearancePrint.OddRow.TextOptions.WordWrap = DevExpress.Utils.WordWrap.Wrap
 
             gview.OptionsDetail.AllowZoomDetail = True
             gview.OptionsDetail.AutoZoomDetail = False
@@ -915,7 +915,7 @@ Public Class DataGridControl
             gview.OptionsDetail.SmartDetailHeight = True
 
             gview.Appearance.HeaderPanel.TextOptions.VAlignment = DevExpress.Utils.VertAlignment.Top
-            gview.Appearance.HeaderPanel.TextOptions.WordWrap = WordWrap.Wrap
+            gview.Appearance.HeaderPanel.TextOptions.WordWrap = DevExpress.Utils.WordWrap.Wrap
 
             gview.OptionsPrint.AutoWidth = True
             gview.OptionsMenu.ShowConditionalFormattingItem = True

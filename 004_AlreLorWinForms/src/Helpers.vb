@@ -61,7 +61,7 @@ Public Class HelpersUI
             ln = Integer.Parse(p.Substring(p.LastIndexOf(":") + 1).ToLower.Replace("line", "").Trim)
             p = p.Substring(0, p.LastIndexOf(":"))
         End If
-        Instance.GetProvider(Of Services.UI.ICommonDialogsService).OpenFileEditor(p, ln)
+        Instance.GetProvider(Of AlreLor.Services.UI.ICommonDialogsService).OpenFileEditor(p, ln)
     End Sub
 
     Public Shared Sub OpenTextDocument(rtfEmbededResource As String)
@@ -181,7 +181,7 @@ Public Class HelpersUI
     ''' <param name="fname">The file path of the file just saved</param>
     Public Shared Sub ReportFileSaved(fname As String)
         Try
-            ServiceProviders.Instance.GetProvider(Of Services.Logging.IReportFileSaved)()?.ReportFileSaved(fname)
+            ServiceProviders.Instance.GetProvider(Of AlreLor.Services.Logging.IReportFileSaved)()?.ReportFileSaved(fname)
         Catch ex As Exception
             If Debugger.IsAttached Then
                 Throw

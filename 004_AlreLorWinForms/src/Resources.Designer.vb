@@ -2,6 +2,7 @@ Option Strict On
 Option Explicit On
 
 
+Namespace My.Resources
 '''<summary>
 '''  A strongly-typed resource class, for looking up localized strings, etc.
 '''</summary>
@@ -426,3 +427,4 @@ Friend Class Resources
         End Get
     End Property
 End Class
+End Namespace

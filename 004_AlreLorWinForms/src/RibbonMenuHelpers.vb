@@ -313,7 +313,7 @@ Public Class RibbonMenuHelpers
         Dim ribbEditPageH As RibbonPageGroup = Nothing       ' Visible Group (Edit...
         Dim btnSeperator As Boolean = False
 
-        For Each Command In commands
+        For Each Command As String In commands
             ' "||" is tested before "|" because a page marker also starts with "|". The first
             ' command always gets a page, named "Menu" when it is not a page marker.
             If Command.StartsWith("||") OrElse RibbonPage Is Nothing Then

@@ -21,16 +21,16 @@ Public Class frmDocumentViewer
             If AppContext?.Extensions?.Marketing IsNot Nothing Then
                 ' No placeholder contains another, so the order of these replacements does not
                 ' matter. A new one that overlaps an existing one would need to come first.
-                rtfStr = rtfStr.Replace("https://AppUrl.com", AppContext.Extensions.Marketing.GetUrl(Services.RunningApplication.IMarketingHelperService.MarketingHelperType.OfficialWebsiteHomePage))
-                rtfStr = rtfStr.Replace("https://AppUrl.FollowUsOnTwitter.com", AppContext.Extensions.Marketing.GetUrl(Services.RunningApplication.IMarketingHelperService.MarketingHelperType.FollowUsOnTwitter))
-                rtfStr = rtfStr.Replace("https://AppUrl.LikeOurFacebookPage.com", AppContext.Extensions.Marketing.GetUrl(Services.RunningApplication.IMarketingHelperService.MarketingHelperType.LikeOurFacebookPage))
-                rtfStr = rtfStr.Replace("https://AppUrl.AlreLorWebSite.com", AppContext.Extensions.Marketing.GetUrl(Services.RunningApplication.IMarketingHelperService.MarketingHelperType.AlreLorHomePage))
-                rtfStr = rtfStr.Replace("https://AppUrl.ShareOnFacebook.com", AppContext.Extensions.Marketing.GetUrl(Services.RunningApplication.IMarketingHelperService.MarketingHelperType.ShareOnFacebook))
-                rtfStr = rtfStr.Replace("https://AppUrl.TweetAbout.com", AppContext.Extensions.Marketing.GetUrl(Services.RunningApplication.IMarketingHelperService.MarketingHelperType.TweetAbout))
-                rtfStr = rtfStr.Replace("https://AppUrl.ShareOnLinkedIn.com", AppContext.Extensions.Marketing.GetUrl(Services.RunningApplication.IMarketingHelperService.MarketingHelperType.ShareOnLinkedIn))
-                rtfStr = rtfStr.Replace("https://AppUrl.BuyUrl.com", AppContext.Extensions.Marketing.GetUrl(Services.RunningApplication.IMarketingHelperService.MarketingHelperType.BuyUrl))
-                rtfStr = rtfStr.Replace("App.Slogan", AppContext.Extensions.Marketing.GetText(Services.RunningApplication.IMarketingHelperService.MarketingHelperType.Slogan))
-                rtfStr = rtfStr.Replace("App.Description", AppContext.Extensions.Marketing.GetText(Services.RunningApplication.IMarketingHelperService.MarketingHelperType.Description))
+                rtfStr = rtfStr.Replace("https://AppUrl.com", AppContext.Extensions.Marketing.GetUrl(AlreLor.Services.RunningApplication.IMarketingHelperService.MarketingHelperType.OfficialWebsiteHomePage))
+                rtfStr = rtfStr.Replace("https://AppUrl.FollowUsOnTwitter.com", AppContext.Extensions.Marketing.GetUrl(AlreLor.Services.RunningApplication.IMarketingHelperService.MarketingHelperType.FollowUsOnTwitter))
+                rtfStr = rtfStr.Replace("https://AppUrl.LikeOurFacebookPage.com", AppContext.Extensions.Marketing.GetUrl(AlreLor.Services.RunningApplication.IMarketingHelperService.MarketingHelperType.LikeOurFacebookPage))
+                rtfStr = rtfStr.Replace("https://AppUrl.AlreLorWebSite.com", AppContext.Extensions.Marketing.GetUrl(AlreLor.Services.RunningApplication.IMarketingHelperService.MarketingHelperType.AlreLorHomePage))
+                rtfStr = rtfStr.Replace("https://AppUrl.ShareOnFacebook.com", AppContext.Extensions.Marketing.GetUrl(AlreLor.Services.RunningApplication.IMarketingHelperService.MarketingHelperType.ShareOnFacebook))
+                rtfStr = rtfStr.Replace("https://AppUrl.TweetAbout.com", AppContext.Extensions.Marketing.GetUrl(AlreLor.Services.RunningApplication.IMarketingHelperService.MarketingHelperType.TweetAbout))
+                rtfStr = rtfStr.Replace("https://AppUrl.ShareOnLinkedIn.com", AppContext.Extensions.Marketing.GetUrl(AlreLor.Services.RunningApplication.IMarketingHelperService.MarketingHelperType.ShareOnLinkedIn))
+                rtfStr = rtfStr.Replace("https://AppUrl.BuyUrl.com", AppContext.Extensions.Marketing.GetUrl(AlreLor.Services.RunningApplication.IMarketingHelperService.MarketingHelperType.BuyUrl))
+                rtfStr = rtfStr.Replace("App.Slogan", AppContext.Extensions.Marketing.GetText(AlreLor.Services.RunningApplication.IMarketingHelperService.MarketingHelperType.Slogan))
+                rtfStr = rtfStr.Replace("App.Description", AppContext.Extensions.Marketing.GetText(AlreLor.Services.RunningApplication.IMarketingHelperService.MarketingHelperType.Description))
             End If
 
             RichEditControl1.RtfText = rtfStr

@@ -28,7 +28,7 @@ Public Class frmFileSharingWizard
 
     Friend WithEvents lstFiles As CheckedListBox
     Friend WithEvents cmbServices As ComboBox
-    Friend WithEvents grdOptions As PropertyGrid
+    Friend WithEvents grdOptions As System.Windows.Forms.PropertyGrid
     Friend WithEvents btnShare As SimpleButton
     Friend WithEvents btnClose As SimpleButton
 
@@ -39,7 +39,7 @@ Public Class frmFileSharingWizard
         lstFiles = New CheckedListBox() With {.Location = New Point(12, 32), .Size = New Size(456, 90), .CheckOnClick = True, .Anchor = AnchorStyles.Left Or AnchorStyles.Right Or AnchorStyles.Top}
         Dim lblService As New LabelControl() With {.Text = "Share with:", .Location = New Point(12, 134)}
         cmbServices = New ComboBox() With {.Location = New Point(100, 130), .Width = 368, .DropDownStyle = ComboBoxStyle.DropDownList, .Anchor = AnchorStyles.Left Or AnchorStyles.Right Or AnchorStyles.Top}
-        grdOptions = New PropertyGrid() With {.Location = New Point(12, 162), .Size = New Size(456, 250), .ToolbarVisible = False, .Anchor = AnchorStyles.Left Or AnchorStyles.Right Or AnchorStyles.Top Or AnchorStyles.Bottom}
+        grdOptions = New System.Windows.Forms.PropertyGrid() With {.Location = New Point(12, 162), .Size = New Size(456, 250), .ToolbarVisible = False, .Anchor = AnchorStyles.Left Or AnchorStyles.Right Or AnchorStyles.Top Or AnchorStyles.Bottom}
         btnShare = New SimpleButton() With {.Text = "Share", .Location = New Point(312, 420), .Width = 75, .Anchor = AnchorStyles.Right Or AnchorStyles.Bottom}
         btnClose = New SimpleButton() With {.Text = "Close", .DialogResult = DialogResult.Cancel, .Location = New Point(393, 420), .Width = 75, .Anchor = AnchorStyles.Right Or AnchorStyles.Bottom}
         Me.Controls.AddRange({lblFiles, lstFiles, lblService, cmbServices, grdOptions, btnShare, btnClose})

@@ -51,7 +51,7 @@ Public Class frmGridFiltersHistory
             Dim current = m_History(m_Position)
             If current.Tag Is view AndAlso CStr(current(0)) = filter Then Return
         End If
-        Dim node = UcFilterHistory1.TreeList1.AppendNode(New Object() {filter, Date.Now}, Nothing)
+        Dim node = UcFilterHistory1.TreeList1.AppendNode(New Object() {filter, Date.Now}, CType(Nothing, TreeListNode))
         node.Tag = view
         ' A new filter after stepping back drops the entries that were ahead of it.
         If m_Position < m_History.Count - 1 Then m_History.RemoveRange(m_Position + 1, m_History.Count - m_Position - 1)

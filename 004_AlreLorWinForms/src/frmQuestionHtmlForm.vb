@@ -54,7 +54,7 @@ Public Class frmQuestionHtmlForm
     End Sub
 
     Private Shared Function StripTags(s As String) As String
-        Return Net.WebUtility.HtmlDecode(Regex.Replace(s, "<[^>]*>", ""))
+        Return System.Net.WebUtility.HtmlDecode(Regex.Replace(s, "<[^>]*>", ""))
     End Function
 
     Private Sub lblQuestion_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles lblQuestion.LinkClicked

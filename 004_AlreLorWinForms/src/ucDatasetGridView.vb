@@ -622,7 +622,7 @@ Public Class ucDatasetGridView
     Public Function CreateCompositePrintingLink(printSystem As PrintingSystem) As CompositeLink
 
         Dim comp As New CompositeLink(printSystem)
-        For Each data In Me.GetVisibleGrids()
+        For Each data As DataGridControl In Me.GetVisibleGrids()
 
             Dim headerLink As New Link(printSystem)
             AddHandler headerLink.CreateDetailArea, Sub(s, e)

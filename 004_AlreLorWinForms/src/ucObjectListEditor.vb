@@ -9,7 +9,7 @@ Public Class ucObjectListEditor
     Inherits XtraUserControl
 
     Friend WithEvents lstNames As ListBox
-    Friend WithEvents grdProperties As PropertyGrid
+    Friend WithEvents grdProperties As System.Windows.Forms.PropertyGrid
     Private ReadOnly m_Split As SplitContainer
     Private m_List As SortedDictionary(Of String, Object) = New SortedDictionary(Of String, Object)
     Private m_ObjectListUC As Control = Nothing
@@ -17,7 +17,7 @@ Public Class ucObjectListEditor
     Public Sub New()
         m_Split = New SplitContainer() With {.Dock = DockStyle.Fill, .SplitterDistance = 160}
         lstNames = New ListBox() With {.Dock = DockStyle.Fill, .IntegralHeight = False}
-        grdProperties = New PropertyGrid() With {.Dock = DockStyle.Fill, .ToolbarVisible = False}
+        grdProperties = New System.Windows.Forms.PropertyGrid() With {.Dock = DockStyle.Fill, .ToolbarVisible = False}
         m_Split.Panel1.Controls.Add(lstNames)
         m_Split.Panel2.Controls.Add(grdProperties)
         Me.Controls.Add(m_Split)

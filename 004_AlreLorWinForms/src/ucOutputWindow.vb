@@ -65,7 +65,7 @@ Public Class ucOutputWindow
         Return m_SensitiveRegex.Replace(text, "${key}********")
     End Function
 
-    Private Shared Function StyleColor(style As String, ByRef bold As Boolean) As Color?
+    Private Shared Function GetStyleColor(style As String, ByRef bold As Boolean) As Color?
         bold = False
         If String.IsNullOrEmpty(style) Then Return Nothing
         Dim name As String = style
@@ -127,12 +127,12 @@ Public Class ucOutputWindow
             End If
         End If
         Dim bold As Boolean
-        Dim color As Color? = StyleColor(style, bold)
+        Dim styleColor As Color? = GetStyleColor(style, bold)
         Me.CallOnUIThread(Sub()
-                              If color.HasValue OrElse bold Then
-                                  Dim c As Color = If(color, Color.Black)
+                              If styleColor.HasValue OrElse bold Then
+                                  Dim c As Color = If(styleColor, Color.Black)
                                   Dim rtf As String = "{\rtf1\ansi{\colortbl;\red" & c.R & "\green" & c.G & "\blue" & c.B & ";}" &
-                                                      If(color.HasValue, "\cf1 ", "") & If(bold, "\b ", "") & RtfEscape(text) & If(bold, "\b0", "") & "}"
+                                                      If(styleColor.HasValue, "\cf1 ", "") & If(bold, "\b ", "") & RtfEscape(text) & If(bold, "\b0", "") & "}"
                                   RichEditCtl.Document.AppendRtfText(rtf)
                               Else
                                   RichEditCtl.Document.AppendText(text)

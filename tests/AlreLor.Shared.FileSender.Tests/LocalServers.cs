@@ -59,10 +59,13 @@ namespace AlreLor.Shared.FileSender.Tests
         public static LocalServer Ftp(string root) =>
             new LocalServer("/usr/bin/python3", p => $"-m pyftpdlib -i 127.0.0.1 -p {p} -w -d \"{root}\" -u user -P pass");
 
-        /// <summary>npm s3rver (S3RVER, else /tmp/s3rver/node_modules/.bin/s3rver) with one bucket; credentials S3RVER/S3RVER.</summary>
+        /// <summary>
+        /// npm @20minutes/s3rver 5.0.0 (the s3rver fork that decodes the SDK's aws-chunked uploads) from S3RVER_MODULE,
+        /// else /tmp/s3rver/node_modules/@20minutes/s3rver; one bucket; credentials S3RVER/S3RVER.
+        /// </summary>
         public static LocalServer S3(string root, string bucket) =>
-            new LocalServer(Environment.GetEnvironmentVariable("S3RVER") ?? "/tmp/s3rver/node_modules/.bin/s3rver",
-                p => $"-d \"{root}\" -a 127.0.0.1 -p {p} -s --configure-bucket {bucket}");
+            new LocalServer("node", p => "-e \"const S=require(process.argv[1]);new S({address:'127.0.0.1',port:+process.argv[2],directory:process.argv[3],silent:true,configureBuckets:[{name:process.argv[4]}]}).run()\" "
+                + $"\"{Environment.GetEnvironmentVariable("S3RVER_MODULE") ?? "/tmp/s3rver/node_modules/@20minutes/s3rver"}\" {p} \"{root}\" {bucket}");
 
         public static int FreePort()
         {

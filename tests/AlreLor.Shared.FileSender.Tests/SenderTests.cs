@@ -1,4 +1,6 @@
 using System;
+using System.ComponentModel;
+using System.Resources;
 using System.IO;
 using System.Linq;
 using System.Net;
@@ -114,6 +116,48 @@ namespace AlreLor.Shared.FileSender.Tests
                 string msg = await sender.SendFilesAsync();
                 Assert.Contains("Shared Logs", msg);
                 AssertDelivered(sent, n => File.ReadAllText(Path.Combine(tmp.Path, "dropbox", "Shared Logs", n)));
+            }
+        }
+
+        [Fact]
+        public async Task Mail_PutsTheRecipientsSetInThePropertyGridAndBothFilesIntoTheMessage()
+        {
+            using (var tmp = new TempFolder())
+            {
+                // As in the program: the mail client reports the saved message when no program opens it.
+                AlreLor.ServiceProviders.Instance.SetProvider<AlreLor.Services.Logging.IReportFileSaved>(new SavedFileReports());
+                var sender = FileSenderService.GetServices().Single(s => s.GetType().Name == "MapiSender");
+                var grid = TypeDescriptor.GetProperties(sender);
+                string subject = "logs " + Guid.NewGuid().ToString("N");
+                grid["To"].SetValue(sender, "a@example.org; b@example.org");
+                grid["CC"].SetValue(sender, "c@example.org");
+                grid["BCC"].SetValue(sender, "d@example.org");
+                grid["Subject"].SetValue(sender, subject);
+                var sent = TwoFiles(tmp, sender);
+                await sender.SendFilesAsync();
+                var eml = Directory.GetFiles(Path.GetTempPath(), "Message_*.eml").Single(f => File.ReadAllText(f).Contains(subject));
+                string text = File.ReadAllText(eml);
+                File.Delete(eml);
+                Assert.Contains("To: a@example.org, b@example.org\r\nCc: c@example.org\r\nBcc: d@example.org\r\n", text);
+                Assert.All(sent, f => Assert.Contains(Convert.ToBase64String(File.ReadAllBytes(f)), text));
+            }
+        }
+
+        private sealed class SavedFileReports : AlreLor.Services.Logging.IReportFileSaved
+        {
+            public void ReportFileSaved(string fname) { }
+        }
+
+        [Fact]
+        public async Task GoogleDrive_WithoutTheMissingEmbeddedSecret_NeedsAClientSecretFile()
+        {
+            using (var tmp = new TempFolder())
+            {
+                var sender = new GoogleDriveFileSender();
+                TwoFiles(tmp, sender);
+                await Assert.ThrowsAsync<MissingManifestResourceException>(() => sender.SendFilesAsync());
+                sender.ClientSecretJsonFile = Path.Combine(tmp.Path, "none.json");
+                await Assert.ThrowsAsync<FileNotFoundException>(() => sender.SendFilesAsync());
             }
         }
 

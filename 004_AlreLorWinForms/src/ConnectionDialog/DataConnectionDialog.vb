@@ -78,7 +78,7 @@ Namespace ConnectionDialog
 
         Friend WithEvents cmbDataSource As ComboBox
         Friend WithEvents cmbProvider As ComboBox
-        Friend WithEvents grdProperties As PropertyGrid
+        Friend WithEvents grdProperties As System.Windows.Forms.PropertyGrid
         Friend WithEvents btnTest As SimpleButton
         Friend WithEvents btnOk As SimpleButton
         Friend WithEvents btnCancel As SimpleButton
@@ -93,7 +93,7 @@ Namespace ConnectionDialog
             Dim lblProvider As New LabelControl() With {.Text = "Data provider:", .Location = New Point(12, 45)}
             cmbDataSource = New ComboBox() With {.Location = New Point(110, 12), .Width = 358, .DropDownStyle = ComboBoxStyle.DropDownList, .Anchor = AnchorStyles.Left Or AnchorStyles.Right Or AnchorStyles.Top}
             cmbProvider = New ComboBox() With {.Location = New Point(110, 42), .Width = 358, .DropDownStyle = ComboBoxStyle.DropDownList, .Anchor = AnchorStyles.Left Or AnchorStyles.Right Or AnchorStyles.Top}
-            grdProperties = New PropertyGrid() With {.Location = New Point(12, 74), .Size = New Size(456, 300), .ToolbarVisible = False, .Anchor = AnchorStyles.Left Or AnchorStyles.Right Or AnchorStyles.Top Or AnchorStyles.Bottom}
+            grdProperties = New System.Windows.Forms.PropertyGrid() With {.Location = New Point(12, 74), .Size = New Size(456, 300), .ToolbarVisible = False, .Anchor = AnchorStyles.Left Or AnchorStyles.Right Or AnchorStyles.Top Or AnchorStyles.Bottom}
             btnTest = New SimpleButton() With {.Text = "Test Connection", .Location = New Point(12, 384), .Width = 110, .Anchor = AnchorStyles.Left Or AnchorStyles.Bottom}
             btnOk = New SimpleButton() With {.Text = "OK", .DialogResult = DialogResult.OK, .Location = New Point(312, 384), .Width = 75, .Anchor = AnchorStyles.Right Or AnchorStyles.Bottom}
             btnCancel = New SimpleButton() With {.Text = "Cancel", .DialogResult = DialogResult.Cancel, .Location = New Point(393, 384), .Width = 75, .Anchor = AnchorStyles.Right Or AnchorStyles.Bottom}

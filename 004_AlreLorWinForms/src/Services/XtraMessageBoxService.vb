@@ -88,7 +88,7 @@ Namespace Services
                 form.Text += $" - {form.Owner.Text}"
                 form.Icon = form.Owner.Icon
             Else
-                form.Icon = My.Resources.BusinessObject
+                form.Icon = My.Resources.Resources.BusinessObject
             End If
             'resize buttons
             For Each c As Control In form.Controls

@@ -47,7 +47,9 @@ namespace DevExpress.XtraGrid
         public GridControl()
         {
             _display = new GridDisplay(this) { Dock = DockStyle.Fill };
+            FilterRow = new AutoFilterRowPanel(this, _display) { Dock = DockStyle.Top, Height = 24, Visible = false };
             Controls.Add(_display);
+            Controls.Add(FilterRow);
             EmbeddedNavigator = new DevExpress.XtraEditors.ControlNavigator { Dock = DockStyle.Bottom, Visible = false, NavigatableControl = this };
             Controls.Add(EmbeddedNavigator);
             ViewCollection = new ViewRepositoryCollection(this);
@@ -134,6 +136,7 @@ namespace DevExpress.XtraGrid
 
         // ---- display ----
         internal GridDisplay Display => _display;
+        internal AutoFilterRowPanel FilterRow { get; }
         internal void UpdateDisplay(BaseView view) { if (view == _mainView) _display.Rebuild(); }
         /// <summary>Rebuilds the display once on the UI thread after the list changed (rows may come in from another thread).</summary>
         internal void RequestDisplayUpdate(BaseView view)

@@ -242,10 +242,14 @@ namespace DevExpress.XtraGrid.Views.Base
                 {
                     DataTable t = member.Length == 0 ? (set.Tables.Count > 0 ? set.Tables[0] : null) : (set.Tables.Contains(member) ? set.Tables[member] : null);
                     if (t != null) _list = t.DefaultView;
-                    else _list = ListBindingHelper.GetList(ds, member) as IList;
+                    else { try { _list = ListBindingHelper.GetList(ds, member) as IList; } catch (ArgumentException) { _list = null; } }
                 }
                 else if (ds is DataTable dt) _list = dt.DefaultView;
-                else _list = ListBindingHelper.GetList(ds, member) as IList ?? (ds as IEnumerable)?.Cast<object>().ToList();
+                else
+                {
+                    try { _list = ListBindingHelper.GetList(ds, member) as IList; } catch (ArgumentException) { _list = null; }
+                    if (_list == null && member.Length == 0) _list = (ds as IEnumerable)?.Cast<object>().ToList();
+                }
                 if (_list != null) _props = ListBindingHelper.GetListItemProperties(_list);
                 _bindingList = _list as IBindingList;
                 if (_bindingList != null) _bindingList.ListChanged += OnListChanged;
@@ -303,7 +307,7 @@ namespace DevExpress.XtraGrid.Views.Base
             if (_list == null) return result;
             int n = _list.Count;
             var filter = ActiveFilterEnabled ? GetFilterCriteria() : null;
-            string[] words = SplitFindText(_findText);
+            string[] words = OptionsFind.Behavior == DevExpress.XtraEditors.FindPanelBehavior.Search ? new string[0] : SplitFindText(_findText);
             GridColumn[] findCols = words.Length > 0 ? FindColumns() : null;
             for (int i = 0; i < n; i++)
             {
@@ -609,8 +613,15 @@ namespace DevExpress.XtraGrid.Views.Base
             if (value != null && !(value is DBNull) && !(value is string s0 && s0.Length == 0))
             {
                 var prop = new OperandProperty(column.FieldName);
-                var val = new OperandValue(value);
                 bool text = value is string;
+                if (text && condition == AutoFilterCondition.Default)
+                {
+                    // Typed text for a non-text column is compared as a value of the column's type.
+                    var t = Nullable.GetUnderlyingType(column.ColumnType) ?? column.ColumnType;
+                    if (t != typeof(string) && t != typeof(object))
+                        try { value = Convert.ChangeType(value, t, CultureInfo.CurrentCulture); text = false; } catch (Exception) { }
+                }
+                var val = new OperandValue(value);
                 CriteriaOperator op;
                 switch (condition)
                 {
@@ -676,6 +687,19 @@ namespace DevExpress.XtraGrid.Views.Base
             }
             if (sb.Length > 0) words.Add(sb.ToString());
             return words.ToArray();
+        }
+        /// <summary>Whether a cell's text holds one of the find words (the display marks such cells).</summary>
+        internal bool IsFindMatch(GridColumn column, string text)
+        {
+            if (string.IsNullOrEmpty(text) || string.IsNullOrWhiteSpace(_findText)) return false;
+            if (!(OptionsFind.HighlightFindResults || OptionsFind.Behavior == DevExpress.XtraEditors.FindPanelBehavior.Search)) return false;
+            foreach (var w in SplitFindText(_findText))
+            {
+                int colon = w.IndexOf(':');
+                string word = colon > 0 && colon < w.Length - 1 ? w.Substring(colon + 1) : w;
+                if (text.IndexOf(word, StringComparison.CurrentCultureIgnoreCase) >= 0) return true;
+            }
+            return false;
         }
         private GridColumn[] FindColumns()
         {

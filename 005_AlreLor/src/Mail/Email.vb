@@ -100,7 +100,7 @@ Namespace Global.AlreLor.WinForms.Mail
             Try
                 Process.Start(fname)
             Catch ex As Exception
-                ServiceProviders.Instance.GetProvider(Of AlreLor.Services.Logging.IReportFileSaved)()?.ReportFileSaved(fname)
+                ServiceProviders.Instance.GetProviderOrNull(Of AlreLor.Services.Logging.IReportFileSaved)()?.ReportFileSaved(fname)
             End Try
         End Sub
     End Class
