@@ -55,8 +55,8 @@ Namespace Global.EventLogObserverCommon
             If opts Is Nothing Then opts = New DbFileOptions
             Dim md As New FileMetaData With {
                 .Options = opts,
-                .ApplicationName = CommonServiceProviders.AppContext?.ApplicationName,
-                .ApplicationVersion = CommonServiceProviders.AppContext?.ApplicationVersion}
+                .ApplicationName = AlreLor.CommonServiceProviders.AppContext?.ApplicationName,
+                .ApplicationVersion = AlreLor.CommonServiceProviders.AppContext?.ApplicationVersion}
 
             Dim dataFiles As New List(Of String)
             If (opts.Flags And DbFileOptions.DbFileOptionsFlags.IncludeDataFiles) <> 0 Then

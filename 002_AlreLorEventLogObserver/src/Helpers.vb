@@ -54,11 +54,11 @@ Public Class Helpers
             IO.File.Delete(mapZipArchive)
         End If
 
-        Using webClient As New Net.WebClient()
-            Net.ServicePointManager.Expect100Continue = True
+        Using webClient As New System.Net.WebClient()
+            System.Net.ServicePointManager.Expect100Continue = True
             ' This replaces the process-wide protocol setting, so every later request in the
             ' application uses TLS 1.2 only.
-            Net.ServicePointManager.SecurityProtocol = Net.SecurityProtocolType.Tls12
+            System.Net.ServicePointManager.SecurityProtocol = System.Net.SecurityProtocolType.Tls12
             webClient.DownloadFile("https://github.com/EricZimmerman/evtx/archive/master.zip", mapZipArchive)
         End Using
 

@@ -39,7 +39,7 @@ Module Main
             MyAppSettings.SaveApplicationState()
         Catch ex As Exception
             If Diagnostics.Debugger.IsAttached Then
-                MessageBox.Show("OnAppExit: " + ex.ToString(), "LL - DEBUG", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                System.Windows.Forms.MessageBox.Show("OnAppExit: " + ex.ToString(), "LL - DEBUG", MessageBoxButtons.OK, MessageBoxIcon.Warning)
             End If
         End Try
 

@@ -89,7 +89,7 @@ Public Class MyAppFormsService
 
 	Public ReadOnly Property frmNotes As WinForms.frmNotesWindow
 		Get
-			Dim frm As WinForms.frmNotesWindow = DirectCast(GetMdiChild(GetType(WinForms.frmNotesWindow), bAddToOpenForms:=True), WinForms.frmNotesWindow)
+			Dim frm As WinForms.frmNotesWindow = DirectCast(GetMdiChild(GetType(WinForms.frmNotesWindow), createIfNull:=True), WinForms.frmNotesWindow)
 			GlobalProperties.AppForms.OpenForm(frm, False, True)
 			Return frm
 		End Get

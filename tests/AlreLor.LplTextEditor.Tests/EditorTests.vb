@@ -91,10 +91,12 @@ Public Class EditorTests
 
     <Fact>
     Public Sub QueryCompletionOffersKeywordsAndEngineFunctions()
+        _form.txtEditor.SetViewAs(ucLplTextEditor.ViewAsMenu.GoogleBigQuery)
         _form.txtEditor.SetViewAs(ucLplTextEditor.ViewAsMenu.LogParserLizardSQL)
         _form.Text = "SELECT EXTRACT_FILE"
         TypeAndCompleteWord("")
-        ' The only match replaces the typed word.
+        ' The only match replaces the typed word. The table is the query language's even after the
+        ' BigQuery view (same definition, other table) was opened first.
         Assert.Equal("SELECT extract_filename", _form.Text)
 
         _form.Text = "SELECT * FROM System WHERE "
@@ -144,6 +146,7 @@ Public Class EditorTests
     Public Sub GoToLineMovesTheCaretToTheLine()
         _form.Text = String.Join(vbLf, Enumerable.Range(1, 10).Select(Function(i) "line " & i))
         Using frm As New GoToLineForm(Editor)
+            frm.Show()
             Assert.Equal(10D, frm.numLineNumber.Maximum)
             frm.numLineNumber.Value = 7
             frm.btnOk.PerformClick()

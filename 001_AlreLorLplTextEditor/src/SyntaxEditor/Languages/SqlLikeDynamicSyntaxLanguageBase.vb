@@ -732,9 +732,9 @@ Namespace SyntaxEditor.Languages
             If m_CodeComletionTablesCache Is Nothing Then m_CodeComletionTablesCache = New AlreLor.Utilities.LockingConcurrentDictionary(Of ucLplTextEditor.Language, DataTable)(Function(x)
                                                                                                                                                                                    Dim t As New DataTable
 
-                                                                                                                                                                                   If Language = ucLplTextEditor.Language.GoogleBigQuery Then
+                                                                                                                                                                                   If x = ucLplTextEditor.Language.GoogleBigQuery Then
                                                                                                                                                                                        t.ReadXml(ucLplTextEditor.GetResourceStream("BigQueryCodeCompleteTable.dt.xml"))
-                                                                                                                                                                                   ElseIf Language = ucLplTextEditor.Language.LogParserSQL Then
+                                                                                                                                                                                   ElseIf x = ucLplTextEditor.Language.LogParserSQL Then
                                                                                                                                                                                        t.ReadXml(ucLplTextEditor.GetResourceStream("LPCodeCompleteTable.dt.xml"))
                                                                                                                                                                                    Else
                                                                                                                                                                                        ' For languages without a table resource, the table
