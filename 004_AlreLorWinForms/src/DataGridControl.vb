@@ -545,7 +545,7 @@ Public Class DataGridControl
                     End Try
 
                 Case ToolbarCommands.GroupPanel
-                    ActiveView.OptionsView.ShowGroupPanel = Not GridView.OptionsView.ShowGroupPanel
+                    ActiveView.OptionsView.ShowGroupPanel = Not ActiveView.OptionsView.ShowGroupPanel
                 Case ToolbarCommands.ExpandAllGroups
                     ActiveView.ExpandAllGroups()
                 Case ToolbarCommands.CollapseAllGroups
@@ -555,7 +555,7 @@ Public Class DataGridControl
                 Case ToolbarCommands.ShowFindPanel
                     ActiveView.ShowFindPanel()
                 Case ToolbarCommands.AutoFilterRow
-                    ActiveView.OptionsView.ShowAutoFilterRow = Not GridView.OptionsView.ShowAutoFilterRow
+                    ActiveView.OptionsView.ShowAutoFilterRow = Not ActiveView.OptionsView.ShowAutoFilterRow
                 Case ToolbarCommands.ClearFilter
                     ActiveView.ClearColumnsFilter()
                 Case ToolbarCommands.FilterHistory
@@ -597,7 +597,7 @@ Public Class DataGridControl
                         ActiveView.OptionsSelection.MultiSelectMode = Grid.GridMultiSelectMode.RowSelect
                     End If
                 Case ToolbarCommands.SingleRowSelection
-                    ActiveView.OptionsSelection.MultiSelect = Not GridView.OptionsSelection.MultiSelect
+                    ActiveView.OptionsSelection.MultiSelect = Not ActiveView.OptionsSelection.MultiSelect
                 Case ToolbarCommands.SelectAll
                     If Not ActiveView.OptionsSelection.MultiSelect Then
                         ActiveView.OptionsSelection.MultiSelect = True
@@ -629,11 +629,11 @@ Public Class DataGridControl
                     Me.ActiveView.RefreshData()
                     ClearLayout()
                 Case ToolbarCommands.ColumnHeaders
-                    Me.ActiveView.OptionsView.ShowColumnHeaders = Not Me.GridView.OptionsView.ShowColumnHeaders
+                    Me.ActiveView.OptionsView.ShowColumnHeaders = Not Me.ActiveView.OptionsView.ShowColumnHeaders
                 Case ToolbarCommands.Footer
-                    Me.ActiveView.OptionsView.ShowFooter = Not Me.GridView.OptionsView.ShowFooter
+                    Me.ActiveView.OptionsView.ShowFooter = Not Me.ActiveView.OptionsView.ShowFooter
                 Case ToolbarCommands.GroupFooter
-                    Me.ActiveView.OptionsView.GroupFooterShowMode = If(Me.GridView.OptionsView.GroupFooterShowMode = DevExpress.XtraGrid.Views.Grid.GroupFooterShowMode.Hidden, DevExpress.XtraGrid.Views.Grid.GroupFooterShowMode.VisibleAlways, DevExpress.XtraGrid.Views.Grid.GroupFooterShowMode.Hidden)
+                    Me.ActiveView.OptionsView.GroupFooterShowMode = If(Me.ActiveView.OptionsView.GroupFooterShowMode = DevExpress.XtraGrid.Views.Grid.GroupFooterShowMode.Hidden, DevExpress.XtraGrid.Views.Grid.GroupFooterShowMode.VisibleAlways, DevExpress.XtraGrid.Views.Grid.GroupFooterShowMode.Hidden)
                 Case ToolbarCommands.TruncateLargeText
                     Dim te As RepositoryItemMultiLineButtonEdit = CType(Me.ActiveView.GridControl.RepositoryItems.Item("textMultilineEdit"), RepositoryItemMultiLineButtonEdit)
                     If te Is Nothing Then Exit Sub
@@ -643,13 +643,13 @@ Public Class DataGridControl
                     If te Is Nothing Then Exit Sub
                     te.HighlightCellText = Not te.HighlightCellText
                 Case ToolbarCommands.RowIndicator
-                    Me.ActiveView.OptionsView.ShowIndicator = Not Me.GridView.OptionsView.ShowIndicator
+                    Me.ActiveView.OptionsView.ShowIndicator = Not Me.ActiveView.OptionsView.ShowIndicator
                 Case ToolbarCommands.GroupedColumns
-                    Me.ActiveView.OptionsView.ShowGroupedColumns = Not Me.GridView.OptionsView.ShowGroupedColumns
+                    Me.ActiveView.OptionsView.ShowGroupedColumns = Not Me.ActiveView.OptionsView.ShowGroupedColumns
                 Case ToolbarCommands.OddEvenRow
-                    Me.GridView.OptionsView.EnableAppearanceOddRow = Not Me.GridView.OptionsView.EnableAppearanceOddRow
-                    Me.ActiveView.OptionsView.EnableAppearanceEvenRow = Not Me.GridView.OptionsView.EnableAppearanceEvenRow
-                    Me.ActiveView.OptionsPrint.EnableAppearanceOddRow = Me.GridView.OptionsView.EnableAppearanceOddRow
+                    Me.ActiveView.OptionsView.EnableAppearanceOddRow = Not Me.ActiveView.OptionsView.EnableAppearanceOddRow
+                    Me.ActiveView.OptionsView.EnableAppearanceEvenRow = Not Me.ActiveView.OptionsView.EnableAppearanceEvenRow
+                    Me.ActiveView.OptionsPrint.EnableAppearanceOddRow = Me.ActiveView.OptionsView.EnableAppearanceOddRow
                     Me.ActiveView.OptionsPrint.EnableAppearanceEvenRow = Me.GridView.OptionsView.EnableAppearanceEvenRow
                 Case ToolbarCommands.HorizontalLines
                     If Me.ActiveView.OptionsView.ShowHorizontalLines = DevExpress.Utils.DefaultBoolean.Default OrElse Me.ActiveView.OptionsView.ShowHorizontalLines = DevExpress.Utils.DefaultBoolean.True Then
@@ -1502,7 +1502,7 @@ Public Class DataGridControl
                     Dim cmdName As String = EnumDescriptionAttribute.GetEnumDescription(cmd)
                     If Not String.IsNullOrWhiteSpace(mAttr.Caption) Then cmdName = mAttr.Caption
 
-                    Dim mmi As DXMenuCheckItem = ContextMenuHelpers.FindMenuItemRecursive(menu, cmdName)
+                    Dim mmi As DXMenuCheckItem = TryCast(ContextMenuHelpers.FindMenuItemRecursive(menu, cmdName), DXMenuCheckItem)
                     If mmi Is Nothing Then Continue For
 
                     Select Case CType(cmd, ToolbarCommands)

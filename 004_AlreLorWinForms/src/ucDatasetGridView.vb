@@ -592,7 +592,7 @@ Public Class ucDatasetGridView
         workbook.DocumentProperties.Description = xlseo.DocumentOptions.Comments
         workbook.DocumentProperties.Keywords = xlseo.DocumentOptions.Tags
         workbook.DocumentProperties.Title = xlseo.DocumentOptions.Title
-        workbook.SaveDocument(fpath, DevExpress.Spreadsheet.DocumentFormat.Xlsx)
+        workbook.SaveDocument(fpath, DevExpress.Spreadsheet.DocumentFormat.Xls)
 
     End Sub
     Public Sub SaveAs(Optional DefaultFileName As String = Nothing)

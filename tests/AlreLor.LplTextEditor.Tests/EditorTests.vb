@@ -84,9 +84,14 @@ Public Class EditorTests
 
         ' Ctrl+Space after a partial name offers the functions that start with it.
         _form.Text = "SELECT "
-        TypeAndCompleteWord("rx_is")
-        Assert.True(Editor.IntelliPrompt.MemberList.Visible OrElse Editor.Text.Contains("rx_is_match"))
-        If Editor.IntelliPrompt.MemberList.Visible Then Assert.Contains("rx_is_match", MemberListTexts().Select(Function(s) s.ToLower()))
+        TypeAndCompleteWord("subs")
+        Assert.True(Editor.IntelliPrompt.MemberList.Visible)
+        Assert.Contains("substr", MemberListTexts())
+        Assert.Contains("substring", MemberListTexts())
+        Editor.IntelliPrompt.MemberList.Abort()
+        _form.Text = "SELECT "
+        TypeAndCompleteWord("rx_is_")
+        Assert.Equal("SELECT rx_is_match", _form.Text)
     End Sub
 
     <Fact>
