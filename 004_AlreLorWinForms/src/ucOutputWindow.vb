@@ -11,7 +11,7 @@ Imports AlreLor.Services
 Public Class ucOutputWindow
     Inherits DevExpress.XtraEditors.XtraUserControl
 
-    Friend WithEvents RichEditCtl As RichEditControl
+    Public WithEvents RichEditCtl As RichEditControl
 
     Private Shared ReadOnly m_SensitiveRegex As New Regex("(?<key>\b(password|pwd|passwd|secret|accesskey|apikey)\s*[=:]\s*)(?<value>""[^""]*""|'[^']*'|[^;\s,&]+)", RegexOptions.IgnoreCase Or RegexOptions.Compiled)
 

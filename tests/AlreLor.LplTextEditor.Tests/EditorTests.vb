@@ -90,8 +90,10 @@ Public Class EditorTests
         Assert.Contains("substring", MemberListTexts())
         Editor.IntelliPrompt.MemberList.Abort()
         _form.Text = "SELECT "
-        TypeAndCompleteWord("rx_is_")
-        Assert.Equal("SELECT rx_is_match", _form.Text)
+        TypeAndCompleteWord("rx_")
+        Assert.True(Editor.IntelliPrompt.MemberList.Visible)
+        Assert.Contains("rx_is_match", MemberListTexts())
+        Assert.Contains("rx_replace", MemberListTexts())
     End Sub
 
     <Fact>

@@ -32,6 +32,25 @@ Public Class GridTests
     End Sub
 
     <Fact>
+    Public Sub FilterHistory_StepsBackAndForthThroughFilters()
+        Using grid = NewGrid()
+            Dim view As GridView = grid.ActiveView
+            view.ActiveFilterString = "[Level] = 'Error'"
+            view.ActiveFilterString = "[Id] > 2"
+            grid.ExecuteCommand(DataGridControl.ToolbarCommands.FilterPrevious)
+            Assert.Equal("[Level] = 'Error'", view.ActiveFilterString)
+            Assert.Equal(2, view.RowCount)
+            grid.ExecuteCommand(DataGridControl.ToolbarCommands.FilterNext)
+            Assert.Equal(1, view.RowCount)
+            ' A new filter after stepping back drops the filters ahead of it.
+            grid.ExecuteCommand(DataGridControl.ToolbarCommands.FilterPrevious)
+            view.ActiveFilterString = "[Level] = 'Warning'"
+            grid.ExecuteCommand(DataGridControl.ToolbarCommands.FilterNext)
+            Assert.Equal("[Level] = 'Warning'", view.ActiveFilterString)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub Grid_SavesCsvAndXlsxFiles()
         Using grid = NewGrid()
             Dim dir = NewTempFolder()

@@ -1,4 +1,3 @@
-Imports System.ComponentModel
 Imports DevExpress.Utils.Menu
 Imports DevExpress.XtraBars
 Imports AlreLor.WinForms
@@ -8,7 +7,7 @@ Public Enum SampleCommands
     OpenFile
     <MenuItem(IsCheckItem:=True, Checked:=True)>
     Wrap
-    <MenuGroup("Export"), Description("Save as CSV")>
+    <MenuGroup("Export"), AlreLor.Utilities.EnumDescription("Save as CSV")>
     SaveCsv
     <MenuPage("View")>
     Refresh

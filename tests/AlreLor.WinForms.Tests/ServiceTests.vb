@@ -29,7 +29,7 @@ Public Class ServiceTests
         Assert.Contains("Id=7", result)
         Assert.Null(op.Evaluate("  "))
         Assert.Null(op.Evaluate())
-        Helpers.RegisterAllOperators()
+        WinForms.CalculatedFieldEditor.CustomFunctions.Helpers.RegisterAllOperators()
         Assert.NotNull(DevExpress.Data.Filtering.CriteriaOperator.GetCustomFunction(XmlToKeyValuePairsOperator.FunctionName))
     End Sub
 

@@ -40,7 +40,8 @@ Namespace Global.AlreLor.Images
         End Function
 
         ''' <summary>
-        ''' Svg images are drawn by the SVG renderer of DevExpress; this library carries none.
+        ''' The own image of the id at the size nearest to the one asked (the library ships
+        ''' bitmaps only, no SVG renderer); the palette does not apply to them.
         ''' </summary>
         Public Function GetSvgImageById(id As String, palette As ISvgPaletteProvider, width As Integer, height As Integer) As Image
             If String.IsNullOrEmpty(id) Then Return Nothing

@@ -6,6 +6,7 @@ using System.ComponentModel.Design;
 using System.Data;
 using System.Drawing;
 using System.Drawing.Imaging;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Windows.Forms;
@@ -740,7 +741,7 @@ namespace DevExpress.DashboardWin
 
 namespace DevExpress.XtraCharts
 {
-    /// <summary>A plain bar chart of labelled values.</summary>
+    /// <summary>A plain bar chart of labelled values; with a DataSource (a pivot grid or a table) one bar per row and value column.</summary>
     public class ChartControl : Control
     {
         List<string> m_Labels = new List<string>();
@@ -749,22 +750,73 @@ namespace DevExpress.XtraCharts
 
         public ChartControl() { DoubleBuffered = true; BackColor = Color.White; }
         public bool UseDirectXPaint { get; set; }
+        public object DataSource { get; set; }
 
         internal void SetPoints(List<string> labels, List<double> values) { m_Labels = labels; m_Values = values; Invalidate(); }
         internal int PointIndexAt(int x, int y) { int i = (y - 4) / (BarHeight + 4); return i >= 0 && i < m_Values.Count ? i : -1; }
 
+        /// <summary>Reads the points again from the DataSource: text columns label a row, each numeric cell is a bar (grand totals left out).</summary>
+        public void RefreshData()
+        {
+            var t = DataSource is XtraPivotGrid.PivotGridControl pg ? pg.ChartTable() : DashboardCommon.DataSourceHelper.GetTable(DataSource, null);
+            var labels = new List<string>(); var values = new List<double>();
+            if (t != null)
+            {
+                var textCols = t.Columns.Cast<DataColumn>().Where(c => c.DataType == typeof(string)).ToList();
+                var valueCols = t.Columns.Cast<DataColumn>().Where(c => !textCols.Contains(c) && !c.ColumnName.StartsWith("Grand Total")).ToList();
+                foreach (DataRow r in t.Rows)
+                {
+                    var label = string.Join(" | ", textCols.Select(c => Convert.ToString(r[c])).Where(x => x != ""));
+                    if (label.StartsWith("Grand Total")) continue;
+                    foreach (var c in valueCols)
+                    {
+                        double d;
+                        if (r[c] is DBNull || !double.TryParse(Convert.ToString(r[c], CultureInfo.InvariantCulture), NumberStyles.Any, CultureInfo.InvariantCulture, out d)) continue;
+                        labels.Add(valueCols.Count > 1 ? (label == "" ? c.ColumnName : label + " - " + c.ColumnName) : label);
+                        values.Add(d);
+                    }
+                }
+            }
+            SetPoints(labels, values);
+        }
+
+        /// <summary>The points as a two-column table (for exports of a layout that holds the chart).</summary>
+        internal XtraPrinting.ExportTable ExportTable()
+        {
+            var t = new XtraPrinting.ExportTable { Title = "Chart" };
+            t.Headers.Add("Argument"); t.Headers.Add("Value"); t.Types.Add(typeof(string)); t.Types.Add(typeof(double));
+            for (int i = 0; i < m_Values.Count; i++) { t.Values.Add(new object[] { m_Labels[i], m_Values[i] }); t.Texts.Add(new[] { m_Labels[i], m_Values[i].ToString() }); }
+            return t;
+        }
+
+        /// <summary>Draws the chart at its size (at least 640x480 if it has none yet) and saves it in the format given.</summary>
+        public void ExportToImage(string fileName, ImageFormat format)
+        {
+            int w = Width > 0 ? Width : 640, h = Math.Max(Height > 0 ? Height : 480, 8 + m_Values.Count * (BarHeight + 4));
+            using (var bmp = new Bitmap(w, h))
+            {
+                using (var g = Graphics.FromImage(bmp)) { g.Clear(BackColor); Draw(g, w); }
+                bmp.Save(fileName, format ?? ImageFormat.Png);
+            }
+        }
+
         protected override void OnPaint(PaintEventArgs e)
         {
             base.OnPaint(e);
+            Draw(e.Graphics, Width);
+        }
+
+        void Draw(Graphics g, int width)
+        {
             double max = m_Values.Count == 0 ? 1 : Math.Max(1, m_Values.Max());
-            int labelWidth = Math.Min(Width / 3, 200);
+            int labelWidth = Math.Min(width / 3, 200);
             for (int i = 0; i < m_Values.Count; i++)
             {
                 int y = 4 + i * (BarHeight + 4);
-                e.Graphics.DrawString(m_Labels[i], Font, Brushes.Black, new RectangleF(2, y, labelWidth - 4, BarHeight));
-                int w = (int)((Width - labelWidth - 60) * m_Values[i] / max);
-                e.Graphics.FillRectangle(Brushes.SteelBlue, labelWidth, y, Math.Max(1, w), BarHeight);
-                e.Graphics.DrawString(m_Values[i].ToString(), Font, Brushes.Black, labelWidth + w + 4, y);
+                g.DrawString(m_Labels[i], Font, Brushes.Black, new RectangleF(2, y, labelWidth - 4, BarHeight));
+                int w = (int)((width - labelWidth - 60) * m_Values[i] / max);
+                g.FillRectangle(Brushes.SteelBlue, labelWidth, y, Math.Max(1, w), BarHeight);
+                g.DrawString(m_Values[i].ToString(), Font, Brushes.Black, labelWidth + Math.Max(1, w) + 4, y);
             }
         }
     }

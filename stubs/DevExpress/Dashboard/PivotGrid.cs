@@ -78,6 +78,22 @@ namespace DevExpress.XtraPivotGrid
         internal PivotGridCells(PivotGridControl owner) { m_Owner = owner; }
         public int ColumnCount => m_Owner.Result?.Columns.Count ?? 0;
         public int RowCount => m_Owner.Result?.Rows.Count ?? 0;
+        Rectangle m_Selection;
+
+        /// <summary>The selected block of cells (columns X.., rows Y..); set, it selects those cells in the grid; cleared when the user selects.</summary>
+        public Rectangle Selection
+        {
+            get => m_Selection;
+            set
+            {
+                var g = m_Owner.Grid;
+                g.ClearSelection();
+                for (int r = Math.Max(0, value.Top); r < Math.Min(value.Bottom, g.Rows.Count); r++)
+                    for (int c = Math.Max(0, value.Left); c < Math.Min(value.Right, g.Columns.Count); c++) g.Rows[r].Cells[c].Selected = true;
+                m_Selection = value;
+            }
+        }
+        internal void ClearSelection() => m_Selection = Rectangle.Empty;
 
         /// <summary>Copies the selected cells as tab-separated text, with the field values (headers) if the option says so.</summary>
         public void CopySelectionToClipboard()
@@ -103,6 +119,8 @@ namespace DevExpress.XtraPivotGrid
             Fields = new PivotGridFieldCollection(this);
             Cells = new PivotGridCells(this);
             Controls.Add(Grid);
+            Grid.CellMouseDown += (s, e) => Cells.ClearSelection();
+            Grid.KeyDown += (s, e) => Cells.ClearSelection();
         }
 
         public PivotGridFieldCollection Fields { get; }
@@ -133,6 +151,7 @@ namespace DevExpress.XtraPivotGrid
         {
             if (m_UpdateCount > 0) return;
             Result = Compute();
+            Cells?.ClearSelection();
             Grid.DataSource = Result;
             Grid.CellBorderStyle = OptionsView.ShowHorzLines && OptionsView.ShowVertLines ? DataGridViewCellBorderStyle.Single
                 : OptionsView.ShowHorzLines ? DataGridViewCellBorderStyle.SingleHorizontal
@@ -230,8 +249,23 @@ namespace DevExpress.XtraPivotGrid
             return u;
         }
 
+        /// <summary>The pivot as computed, for a chart of its cells.</summary>
+        internal DataTable ChartTable() { if (Result == null) RefreshData(); return Result; }
+
         internal string SelectionText()
         {
+            var sel = Cells.Selection;
+            if (!sel.IsEmpty && Result != null)
+            {
+                // The block set through Cells.Selection, read from the pivot itself (the grid has no rows until it is shown).
+                var cs = Enumerable.Range(Math.Max(0, sel.Left), Math.Max(0, Math.Min(sel.Right, Result.Columns.Count) - Math.Max(0, sel.Left))).ToList();
+                var rs = Enumerable.Range(Math.Max(0, sel.Top), Math.Max(0, Math.Min(sel.Bottom, Result.Rows.Count) - Math.Max(0, sel.Top))).ToList();
+                if (cs.Count == 0 || rs.Count == 0) return "";
+                var b = new StringBuilder();
+                if (OptionsBehavior.CopyToClipboardWithFieldValues) b.AppendLine(string.Join("\t", cs.Select(c => Result.Columns[c].Caption)));
+                foreach (var r in rs) b.AppendLine(string.Join("\t", cs.Select(c => Result.Rows[r][c] is DBNull ? "" : Convert.ToString(Result.Rows[r][c]))));
+                return b.ToString();
+            }
             var cells = Grid.SelectedCells.Cast<DataGridViewCell>().ToList();
             if (cells.Count == 0) return "";
             var cols = cells.Select(c => c.ColumnIndex).Distinct().OrderBy(i => i).ToList();
@@ -332,7 +366,7 @@ namespace DevExpress.XtraPivotGrid
         }
 
         /// <summary>The pivot as the export engine's table (headers, typed values and display texts).</summary>
-        DevExpress.XtraPrinting.ExportTable ExportTable()
+        internal DevExpress.XtraPrinting.ExportTable ExportTable()
         {
             if (Result == null) RefreshData();
             var t = new DevExpress.XtraPrinting.ExportTable { Title = Result.TableName };

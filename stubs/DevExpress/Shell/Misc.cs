@@ -5,6 +5,8 @@ using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.ComponentModel;
 using System.Drawing;
+using System.IO;
+using System.Text;
 using System.Linq;
 using System.Windows.Forms;
 using DevExpress.Utils;
@@ -236,6 +238,56 @@ namespace DevExpress.XtraLayout
         public void EndUpdate() => ResumeLayout(true);
         public void BeginInit() { }
         public void EndInit() { PerformLayout(); }
+
+        /// <summary>The data of the items shown (collapsed groups left out): pivot grids, grids, charts and lists, each a table headed by its group's caption.</summary>
+        List<XtraPrinting.ExportTable> ExportTables()
+        {
+            var tables = new List<XtraPrinting.ExportTable>();
+            void Add(XtraPrinting.ExportTable t, string caption) { if (t == null) return; if (!string.IsNullOrEmpty(caption)) t.Title = caption; tables.Add(t); }
+            void FromControl(Control c, string caption)
+            {
+                switch (c)
+                {
+                    case XtraPivotGrid.PivotGridControl p: Add(p.ExportTable(), caption); return;
+                    case XtraGrid.GridControl g: Add(g.MainView?.GetExportTable(false), caption); return;
+                    case XtraCharts.ChartControl ch: Add(ch.ExportTable(), caption); return;
+                    case ListBox lb:
+                        var t = new XtraPrinting.ExportTable(); t.Headers.Add(caption ?? lb.Name); t.Types.Add(typeof(string));
+                        foreach (var i in lb.Items) { var x = lb.GetItemText(i); t.Values.Add(new object[] { x }); t.Texts.Add(new[] { x }); }
+                        Add(t, caption); return;
+                }
+                foreach (Control child in c.Controls) FromControl(child, caption);
+            }
+            void Walk(LayoutControlGroup g)
+            {
+                if (!g.Expanded) return;
+                foreach (var i in g.Items)
+                {
+                    if (i is LayoutControlGroup sub) Walk(sub);
+                    else if (i is LayoutControlItem li && li.Control != null && li.Visibility != LayoutVisibility.Never && li.Visibility != LayoutVisibility.OnlyInCustomization)
+                        FromControl(li.Control, string.IsNullOrEmpty(li.Text) ? g.Text : li.Text);
+                }
+            }
+            Walk(Root);
+            return tables;
+        }
+        XtraPrinting.DocumentContent ExportContent()
+        {
+            var doc = new XtraPrinting.DocumentContent();
+            foreach (var t in ExportTables()) { doc.AddText(t.Title, true, 12); doc.AddTable(t); }
+            return doc;
+        }
+        string ExportTitle => FindForm()?.Text ?? Name;
+
+        public void ExportToXlsx(string filePath) { using (var fs = File.Create(filePath)) XtraPrinting.TableWriters.WriteXlsx(ExportTables(), fs, new XtraPrinting.XlDocumentOptions()); }
+        /// <summary>Written as an Office Open XML workbook, as the grid's xls export does.</summary>
+        public void ExportToXls(string filePath) => ExportToXlsx(filePath);
+        public void ExportToPdf(string filePath) => XtraPrinting.TableWriters.WritePdf(ExportContent(), filePath, new XtraPrinting.PdfDocumentOptions());
+        public void ExportToText(string filePath) => File.WriteAllText(filePath, ExportContent().ToPlainText("\t"), new UTF8Encoding(false));
+        public void ExportToHtml(string filePath) => File.WriteAllText(filePath, XtraPrinting.TableWriters.Html(ExportContent(), ExportTitle), new UTF8Encoding(false));
+        public void ExportToMht(string filePath) => XtraPrinting.TableWriters.WriteMht(ExportContent(), filePath, ExportTitle);
+        public void ExportToRtf(string filePath) => File.WriteAllText(filePath, XtraPrinting.TableWriters.Rtf(ExportContent()), Encoding.ASCII);
+        public void ShowRibbonPrintPreview() => XtraPrinting.PrintHelper.ShowPreview(ExportContent(), ExportTitle);
         protected override void OnLayout(LayoutEventArgs e)
         {
             base.OnLayout(e);

@@ -426,8 +426,10 @@ namespace DevExpress.XtraBars.Ribbon
         }
     }
 
-    public class ApplicationMenu : PopupMenu
+    public class ApplicationMenu : PopupMenu, ISupportInitialize
     {
+        public void BeginInit() { }
+        public void EndInit() { }
         public ApplicationMenu() { }
         public ApplicationMenu(IContainer container) : base(container) { }
         public bool ShowRightPane { get; set; }

@@ -147,7 +147,13 @@ namespace DevExpress.Utils
         private readonly ImageList _list = new ImageList { ColorDepth = ColorDepth.Depth32Bit };
         public ImageList.ImageCollection Images => _list.Images;
         public Size ImageSize { get => _list.ImageSize; set => _list.ImageSize = value; }
-        public ImageCollectionStreamer ImageStream { get; set; }
+        ImageCollectionStreamer _stream;
+        /// <summary>Set (as the designer does from its resources), it replaces the images with the streamer's.</summary>
+        public ImageCollectionStreamer ImageStream
+        {
+            get => _stream;
+            set { _stream = value; if (value == null) return; _list.Images.Clear(); foreach (var i in value.Images) _list.Images.Add(i); }
+        }
         public ImageList ImageList => _list;
         public void AddImage(Image image) { if (image != null) _list.Images.Add(image); }
         public void AddImage(Image image, string key) { if (image != null) _list.Images.Add(key, image); }
@@ -156,7 +162,47 @@ namespace DevExpress.Utils
         public void BeginInit() { }
         public void EndInit() { }
     }
-    public class ImageCollectionStreamer { public ImageCollectionStreamer() { } public ImageCollectionStreamer(object owner) { } }
+    /// <summary>The images of an image collection as stored in resources: repeated [Int32 little-endian length][image file bytes].</summary>
+    [TypeConverter(typeof(ImageCollectionStreamerConverter))]
+    public class ImageCollectionStreamer
+    {
+        public ImageCollectionStreamer() { }
+        public ImageCollectionStreamer(object owner) { if (owner is ImageCollection c) foreach (Image i in c.Images) Images.Add(i); }
+        public List<Image> Images { get; } = new List<Image>();
+        public static ImageCollectionStreamer FromBytes(byte[] data)
+        {
+            var s = new ImageCollectionStreamer();
+            using (var r = new BinaryReader(new MemoryStream(data ?? new byte[0])))
+                while (r.BaseStream.Length - r.BaseStream.Position >= 4)
+                {
+                    int len = r.ReadInt32();
+                    if (len < 0 || len > r.BaseStream.Length - r.BaseStream.Position) throw new InvalidDataException("The image stream is damaged.");
+                    using (var img = Image.FromStream(new MemoryStream(r.ReadBytes(len)))) s.Images.Add(new Bitmap(img));
+                }
+            return s;
+        }
+        public byte[] ToBytes()
+        {
+            var ms = new MemoryStream();
+            using (var w = new BinaryWriter(ms))
+                foreach (var i in Images)
+                {
+                    var one = new MemoryStream();
+                    i.Save(one, System.Drawing.Imaging.ImageFormat.Png);
+                    w.Write((int)one.Length); w.Write(one.ToArray());
+                }
+            return ms.ToArray();
+        }
+    }
+    public class ImageCollectionStreamerConverter : TypeConverter
+    {
+        public override bool CanConvertFrom(ITypeDescriptorContext context, Type sourceType) => sourceType == typeof(byte[]) || base.CanConvertFrom(context, sourceType);
+        public override bool CanConvertTo(ITypeDescriptorContext context, Type destinationType) => destinationType == typeof(byte[]) || base.CanConvertTo(context, destinationType);
+        public override object ConvertFrom(ITypeDescriptorContext context, System.Globalization.CultureInfo culture, object value) =>
+            value is byte[] b ? ImageCollectionStreamer.FromBytes(b) : base.ConvertFrom(context, culture, value);
+        public override object ConvertTo(ITypeDescriptorContext context, System.Globalization.CultureInfo culture, object value, Type destinationType) =>
+            destinationType == typeof(byte[]) && value is ImageCollectionStreamer s ? s.ToBytes() : base.ConvertTo(context, culture, value, destinationType);
+    }
 
     public class SharedImageCollection : Component, ISupportInitialize
     {

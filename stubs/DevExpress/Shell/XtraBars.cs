@@ -655,8 +655,10 @@ namespace DevExpress.XtraBars
     }
     public class StandaloneBarDockControl : BarDockControl { }
 
-    public class BarAndDockingController : Component
+    public class BarAndDockingController : Component, ISupportInitialize
     {
+        public void BeginInit() { }
+        public void EndInit() { }
         public BarAndDockingController() { }
         public BarAndDockingController(IContainer c) { c?.Add(this); }
         public PropertiesBar PropertiesBar { get; } = new PropertiesBar();
