@@ -192,6 +192,18 @@ Public Class ucOutputWindow
     End Sub
 
     ''' <summary>
+    ''' Links in the output (open, e-mail, share, file location...) are handled by the program.
+    ''' </summary>
+    Private Sub RichEditCtl_HyperlinkClick(sender As Object, e As HyperlinkClickEventArgs) Handles RichEditCtl.HyperlinkClick
+        Try
+            e.Handled = True
+            HelpersUI.HandleHyperLink(e.Hyperlink.NavigateUri)
+        Catch ex As Exception
+            GlobalProperties.ExceptionHandler.HandleAppException(ex)
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Ctrl+C and Ctrl+Insert are refused while copying is not allowed in an unregistered copy.
     ''' </summary>
     Protected Overrides Function ProcessCmdKey(ByRef msg As Message, keyData As Keys) As Boolean
