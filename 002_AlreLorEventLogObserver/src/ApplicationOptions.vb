@@ -21,7 +21,7 @@ Public Class ApplicationOptions
             ' An empty value is replaced by Documents\Event Log Observer\ and stored, so later
             ' reads return that stored path.
             If m_DefaultUserFilesFolder = "" Then
-                m_DefaultUserFilesFolder = System.IO.Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.Personal), "Event Log Observer\")
+                m_DefaultUserFilesFolder = System.IO.Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.Personal), "Event Log Observer" & IO.Path.DirectorySeparatorChar)
             End If
             Return m_DefaultUserFilesFolder
         End Get
@@ -40,7 +40,7 @@ Public Class ApplicationOptions
             ' Unlike DefaultUserFilesFolder, this default is not stored; the field stays empty and
             ' the path is rebuilt on every read.
             If m_AppDataFolder = "" Then
-                Return System.IO.Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.Personal), "Event Log Observer\AppData\")
+                Return System.IO.Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.Personal), "Event Log Observer", "AppData" & IO.Path.DirectorySeparatorChar)
             End If
             Return m_AppDataFolder
         End Get

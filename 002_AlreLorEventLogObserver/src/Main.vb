@@ -229,7 +229,7 @@ Module Main
         ' backups of 10 MB each are kept. That caps the logs at about 60 MB.
         Dim app As New RollingFileAppender With {
             .AppendToFile = True,
-            .File = Path.Combine(MyAppSettings.Options.AppDataFolder, "Logs\" + CommonServiceProviders.AppContext.ApplicationName + ".log"),
+            .File = Path.Combine(MyAppSettings.Options.AppDataFolder, "Logs", CommonServiceProviders.AppContext.ApplicationName + ".log"),
             .Layout = layout,
             .MaxSizeRollBackups = 5,
             .MaximumFileSize = "10MB",

@@ -37,7 +37,7 @@ Public Class FormsTests
         Dim failed As New List(Of String)
         For Each f In factories
             Try
-                OpenAndClose(f.Value())
+                OpenAndClose(f.Value.Invoke())
             Catch ex As Exception
                 failed.Add(f.Key & ": " & ex.Message)
             End Try
