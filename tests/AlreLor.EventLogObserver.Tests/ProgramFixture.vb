@@ -20,6 +20,8 @@ Public Class ProgramFixture
         Dim cfg = Settings()
         cfg.SetConfig($"EulaIsAccepted_{ctx.ApplicationNameAndVersion}", "True")
         cfg.SetConfig("ApplicationDefaults", AlreLor.Utilities.SerializationHelpers.DumpObject(opts))
+        ' No splash screen for the runs started with arguments.
+        cfg.SetConfig("Preferences", CLng(AlreLor.EventLogObserver.MyAppSettings.PreferencesEnum.FastStart).ToString())
     End Sub
 
     ''' <summary>The program's settings file, read afresh.</summary>

@@ -35,8 +35,12 @@ Public Class StartTests
 
     <Fact>
     Public Sub MainWindowOpensWithRibbonEventLogTreeAndStartLine()
+        ' The installer's run comes first, so this start is not the first run of the version
+        ' (which opens the tutorial).
+        m_Program.RunProgram("installapp", 60000)
         Dim mainMethod = GetType(AlreLor.EventLogObserver.MyAppContext).Assembly.GetType("AlreLor.EventLogObserver.Main").GetMethod("Main")
-        Dim ui As New Thread(Sub() mainMethod.Invoke(Nothing, New Object() {New String() {}})) With {.IsBackground = True}
+        ' A run started with arguments closes without the closing form (frmMain_Closing).
+        Dim ui As New Thread(Sub() mainMethod.Invoke(Nothing, New Object() {New String() {"-test:start"}})) With {.IsBackground = True}
         ui.SetApartmentState(ApartmentState.STA)
         ui.Start()
 
@@ -63,8 +67,8 @@ Public Class StartTests
         ' A first start is inside the 20-day trial.
         Assert.Contains("Free trial expires in 20 days", state.Item4)
 
-        frm.BeginInvoke(New Action(AddressOf Application.ExitThread))
-        ui.Join(30000)
+        frm.BeginInvoke(New Action(AddressOf frm.Close))
+        Assert.True(ui.Join(30000))
     End Sub
 
     Private Shared Iterator Function AllControls(parent As Control) As IEnumerable(Of Control)

@@ -1,5 +1,6 @@
 // Stand-in for DevExpress.DataAccess: SQL and Excel data sources, connections, their XML, and a text filter editor.
 using System;
+using System.Collections;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.ComponentModel;
@@ -151,8 +152,11 @@ namespace DevExpress.DataAccess.Sql
     }
 
     /// <summary>A data source that runs its queries over one connection; each query gives a table named after it.</summary>
-    public class SqlDataSource : Component
+    /// <summary>Bound as a list source, it gives the tables of its last fill (or their empty schema); a DataMember names the query.</summary>
+    public class SqlDataSource : Component, IListSource
     {
+        bool IListSource.ContainsListCollection => true;
+        IList IListSource.GetList() => ((IListSource)(Result ?? Schema ?? new DataSet())).GetList();
         public SqlDataSource() { }
         public SqlDataSource(string connectionName) { ConnectionName = connectionName; }
         public SqlDataSource(DataConnectionParametersBase connectionParameters) { ConnectionParameters = connectionParameters; }

@@ -34,7 +34,7 @@ namespace DevExpress.XtraRichEdit.API.Native
         internal Document(RichEditControl owner) { m_Owner = owner; }
         RichTextBox Box => m_Owner.TextBox;
 
-        public string Text { get => Box.Text; set => Box.Text = value ?? ""; }
+        public string Text { get => Box.Text; set => m_Owner.Text = value; }
         public string RtfText { get => m_Owner.RtfText; set => m_Owner.RtfText = value; }
         public string HtmlText { get => m_Owner.HtmlText; set => m_Owner.HtmlText = value; }
         public DocumentRange Range => new DocumentRange(0, Box.TextLength);
@@ -50,8 +50,22 @@ namespace DevExpress.XtraRichEdit.API.Native
             return new DocumentRange(start, Box.TextLength - start);
         }
 
-        /// <summary>Appends the HTML as plain text (tags dropped, line breaks kept).</summary>
-        public DocumentRange AppendHtmlText(string html) => AppendText(RichEditControl.HtmlToText(html));
+        /// <summary>Appends the HTML as plain text (tags dropped, line breaks kept); each &lt;a href&gt; stays a hyperlink of the control.</summary>
+        public DocumentRange AppendHtmlText(string html)
+        {
+            int start = Box.TextLength, last = 0;
+            html = html ?? "";
+            // Appended piece by piece so that link positions are those of the box (which may count a line break as one character).
+            foreach (Match m in Regex.Matches(html, @"<a\s[^>]*?href\s*=\s*(?:'(?<u>[^']*)'|""(?<u>[^""]*)""|(?<u>[^\s>]+))[^>]*>(?<t>.*?)</a\s*>", RegexOptions.IgnoreCase | RegexOptions.Singleline))
+            {
+                AppendText(RichEditControl.HtmlToText(html.Substring(last, m.Index - last)));
+                var link = AppendText(RichEditControl.HtmlToText(m.Groups["t"].Value));
+                m_Owner.AddLink(link.Start.ToInt, link.Length, WebUtility.HtmlDecode(m.Groups["u"].Value));
+                last = m.Index + m.Length;
+            }
+            AppendText(RichEditControl.HtmlToText(html.Substring(last)));
+            return new DocumentRange(start, Box.TextLength - start);
+        }
 
         public DocumentRange AppendRtfText(string rtf)
         {
@@ -73,6 +87,7 @@ namespace DevExpress.XtraRichEdit.API.Native
             Box.ReadOnly = false;
             Box.SelectedText = "";
             Box.ReadOnly = ro;
+            m_Owner.ShiftLinks(range.Start.ToInt, range.Length);
         }
     }
 }
@@ -186,6 +201,33 @@ namespace DevExpress.XtraRichEdit
         int m_UpdateCount;
         /// <summary>Display text and target of the hyperlink fields of the last rtf loaded.</summary>
         readonly List<KeyValuePair<string, string>> m_Links = new List<KeyValuePair<string, string>>();
+        /// <summary>Hyperlinks appended as HTML: start, length and target in the text.</summary>
+        readonly List<Tuple<int, int, string>> m_LinkRanges = new List<Tuple<int, int, string>>();
+
+        /// <summary>Marks the text range as a hyperlink (shown blue and underlined).</summary>
+        internal void AddLink(int start, int length, string uri)
+        {
+            if (length <= 0) return;
+            m_LinkRanges.Add(Tuple.Create(start, length, uri));
+            int ss = TextBox.SelectionStart, sl = TextBox.SelectionLength;
+            TextBox.Select(start, length);
+            TextBox.SelectionColor = System.Drawing.Color.Blue;
+            TextBox.SelectionFont = new System.Drawing.Font(TextBox.SelectionFont ?? TextBox.Font, System.Drawing.FontStyle.Underline);
+            TextBox.Select(ss, sl);
+            if (sl == 0 && ss == TextBox.TextLength) { TextBox.SelectionColor = TextBox.ForeColor; TextBox.SelectionFont = TextBox.Font; }
+        }
+
+        /// <summary>After a deletion of the range, drops the links in it and moves those behind it.</summary>
+        internal void ShiftLinks(int start, int length)
+        {
+            for (int i = m_LinkRanges.Count - 1; i >= 0; i--)
+            {
+                var l = m_LinkRanges[i];
+                if (l.Item1 + l.Item2 <= start) continue;
+                if (l.Item1 >= start + length) m_LinkRanges[i] = Tuple.Create(l.Item1 - length, l.Item2, l.Item3);
+                else m_LinkRanges.RemoveAt(i);
+            }
+        }
 
         public RichEditControl()
         {
@@ -193,12 +235,13 @@ namespace DevExpress.XtraRichEdit
             Document = new Document(this);
             Views = new RichEditViewRepository(this);
             TextBox.MouseUp += TextBox_MouseUp;
-            TextBox.TextChanged += (s, e) => OnTextChanged(e);
+            TextBox.TextChanged += (s, e) => { if (TextBox.TextLength == 0) m_LinkRanges.Clear(); OnTextChanged(e); };
         }
 
         void SetRtf(string rtf)
         {
             m_Links.Clear();
+            m_LinkRanges.Clear();
             foreach (Match m in Regex.Matches(rtf, @"HYPERLINK\s+""(?<url>[^""]*)""[^}]*\}\s*\}?\s*\{\\fldrslt\s*(?<res>(\{[^{}]*\}|[^{}])*)\}"))
             {
                 var text = Regex.Replace(m.Groups["res"].Value, @"\\[a-zA-Z]+-?\d* ?|[{}]", "").Trim();
@@ -222,6 +265,8 @@ namespace DevExpress.XtraRichEdit
             string text = TextBox.Text;
             int index = TextBox.GetCharIndexFromPosition(e.Location);
             if (index < 0 || index >= text.Length) return;
+            foreach (var l in m_LinkRanges)
+                if (index >= l.Item1 && index < l.Item1 + l.Item2) { OnHyperlinkClick(l.Item3); return; }
             foreach (var link in m_Links)
                 for (int at = text.IndexOf(link.Key, StringComparison.Ordinal); at >= 0; at = text.IndexOf(link.Key, at + 1, StringComparison.Ordinal))
                     if (index >= at && index < at + link.Key.Length) { OnHyperlinkClick(link.Value); return; }
@@ -241,7 +286,7 @@ namespace DevExpress.XtraRichEdit
         public event EventHandler<HyperlinkClickEventArgs> HyperlinkClick;
 
         [Browsable(true), EditorBrowsable(EditorBrowsableState.Always), DesignerSerializationVisibility(DesignerSerializationVisibility.Visible)]
-        public override string Text { get => TextBox.Text; set => TextBox.Text = value ?? ""; }
+        public override string Text { get => TextBox.Text; set { m_LinkRanges.Clear(); TextBox.Text = value ?? ""; } }
 
         public string RtfText
         {
@@ -249,7 +294,7 @@ namespace DevExpress.XtraRichEdit
             set
             {
                 if (value != null && value.TrimStart().StartsWith("{\\rtf")) SetRtf(value);
-                else TextBox.Text = value ?? "";
+                else { m_LinkRanges.Clear(); TextBox.Text = value ?? ""; }
             }
         }
 
@@ -257,7 +302,7 @@ namespace DevExpress.XtraRichEdit
         public string HtmlText
         {
             get => "<html><body>" + WebUtility.HtmlEncode(TextBox.Text).Replace("\r\n", "\n").Replace("\n", "<br/>\r\n") + "</body></html>";
-            set => TextBox.Text = HtmlToText(value);
+            set { m_LinkRanges.Clear(); TextBox.Text = ""; Document.AppendHtmlText(value); }
         }
 
         public void BeginUpdate() { if (m_UpdateCount++ == 0) TextBox.SuspendLayout(); }
@@ -269,7 +314,7 @@ namespace DevExpress.XtraRichEdit
             TextBox.ScrollToCaret();
         }
 
-        public void CreateNewDocument() => TextBox.Clear();
+        public void CreateNewDocument() { m_LinkRanges.Clear(); TextBox.Clear(); }
 
         public bool LoadDocument(string fileName) => LoadDocument(fileName, FormatOf(fileName));
 
@@ -290,6 +335,7 @@ namespace DevExpress.XtraRichEdit
                 var head = content.TrimStart();
                 format = head.StartsWith("{\\rtf") ? DocumentFormat.Rtf : head.StartsWith("<") ? DocumentFormat.Html : DocumentFormat.PlainText;
             }
+            m_LinkRanges.Clear();
             if (format == DocumentFormat.Rtf) SetRtf(content);
             else if (format == DocumentFormat.Html) HtmlText = content;
             else TextBox.Text = content;

@@ -1,0 +1,289 @@
+Imports System.Reflection
+Imports DocumentFormat.OpenXml.Packaging
+Imports DevExpress.XtraEditors
+Imports DevExpress.XtraGrid
+Imports AlreLor.WinForms
+Imports Cmd = AlreLor.WinForms.DataGridControl.ToolbarCommands
+
+''' <summary>
+''' The grid tools of DataGridControl, ucDatasetGridView and frmPivotGrid, each run as its ribbon
+''' or menu click runs it (ExecuteToolbarCommand), on a table the test makes.
+''' </summary>
+Public Class GridToolsTests
+
+    Private Shared Sub Run(grid As DataGridControl, c As Cmd)
+        grid.ExecuteToolbarCommand(c.ToString())
+        Application.DoEvents()
+    End Sub
+
+    <Fact>
+    Public Sub Find_ShowsPanelAndKeepsMatchingRows()
+        Dim grid = ShowGrid()
+        Run(grid, Cmd.ShowFindPanel)
+        Assert.True(grid.ActiveView.IsFindPanelVisible)
+        grid.ActiveView.FindFilterText = """message 2"""
+        Assert.Equal(1, grid.ActiveView.RowCount)
+        Assert.Equal(2, grid.ActiveView.GetRowCellValue(0, "Id"))
+    End Sub
+
+    <Fact>
+    Public Sub Filter_HistoryWindowStepsBackAndForward()
+        Dim grid = ShowGrid()
+        Dim view = grid.ActiveView
+        view.ActiveFilterString = "[Level] = 'Error'"
+        view.ActiveFilterString = "[Id] > 4"
+        Run(grid, Cmd.FilterHistory)
+        Assert.True(grid.frmFilterHistory.Visible)
+        Assert.Equal(2, FindControl(Of DevExpress.XtraTreeList.TreeList)(grid.frmFilterHistory).Nodes.Count)
+        Run(grid, Cmd.FilterPrevious)
+        Assert.Equal(2, view.RowCount)
+        Run(grid, Cmd.FilterNext)
+        Assert.Equal("[Id] > 4", view.ActiveFilterString)
+        Run(grid, Cmd.ClearFilter)
+        Assert.Equal(6, view.RowCount)
+        Run(grid, Cmd.FilterHistory)
+        Assert.False(grid.frmFilterHistory.Visible)
+    End Sub
+
+    <Fact>
+    Public Sub ConditionalFormatting_EditorAddsRuleForFocusedColumn()
+        Dim grid = ShowGrid()
+        grid.ActiveView.FocusedColumn = grid.ActiveView.Columns("Level")
+        WithModal(Sub() Run(grid, Cmd.ConditionalFormatting),
+                  Sub(f)
+                      Assert.IsType(Of frmConditionsEditor)(f)
+                      FindControl(Of SimpleButton)(f, "Add").PerformClick()
+                      Dim item = FindControl(Of ConditionsItem)(f)
+                      Dim value1 = FindControl(Of TextEdit)(item)
+                      value1.Text = "Error"
+                      GetType(Control).GetMethod("OnValidated", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(value1, {EventArgs.Empty})
+                      FindControl(Of CheckEdit)(item).Checked = True
+                      FindControl(Of SimpleButton)(f, "Close").PerformClick()
+                  End Sub)
+        Dim rule As StyleFormatCondition = grid.ActiveView.FormatConditions(0)
+        Assert.Equal("Level", rule.Column.FieldName)
+        Assert.Equal(FormatConditionEnum.Equal, rule.Condition)
+        Assert.Equal("Error", rule.Value1)
+        Assert.True(rule.ApplyToRow)
+        Run(grid, Cmd.ClearFormattingRules)
+        Assert.Equal(0, grid.ActiveView.FormatConditions.Count)
+    End Sub
+
+    <Fact>
+    Public Sub CalculatedField_NamedThenGivenExpression()
+        Dim grid = ShowGrid()
+        WithModal(Sub() Run(grid, Cmd.AddCalculatedField),
+                  Sub(f)
+                      FindControl(Of TextEdit)(f).Text = "Double"
+                      f.DialogResult = DialogResult.OK
+                  End Sub)
+        Dim col = grid.ActiveView.Columns("Double")
+        Assert.NotNull(col)
+        grid.ActiveView.FocusedColumn = col
+        WithModal(Sub() Run(grid, Cmd.AddCalculatedField),
+                  Sub(f)
+                      FindControl(Of TextBox)(f).Text = "[Size] * 2"
+                      f.DialogResult = DialogResult.OK
+                  End Sub)
+        Assert.Equal(9.0, Convert.ToDouble(grid.ActiveView.GetRowCellValue(2, col)))
+    End Sub
+
+    <Fact>
+    Public Sub ColumnFormats_TypedColumnsGetEditorsAndFormats()
+        Dim grid = ShowGrid()
+        Dim view = grid.ActiveView
+        Assert.Equal("#,##0", view.Columns("Id").DisplayFormat.FormatString)
+        Assert.Equal("1.50", view.GetRowCellDisplayText(0, view.Columns("Size")))
+        view.Columns("Size").DisplayFormat.FormatString = "0.000"
+        Assert.Equal("1.500", view.GetRowCellDisplayText(0, view.Columns("Size")))
+    End Sub
+
+    <Fact>
+    Public Sub Copy_CellRowAndSelection()
+        Dim grid = ShowGrid()
+        Dim view = grid.ActiveView
+        view.ClearSelection()
+        view.SelectCell(2, view.Columns("Level"))
+        Run(grid, Cmd.Copy)
+        Assert.Equal("Error", Clipboard.GetText().Trim())
+        view.ClearSelection()
+        view.SelectRow(1)
+        Run(grid, Cmd.CopyWithHeaders)
+        Dim lines = Clipboard.GetText().Trim().Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries)
+        Assert.StartsWith("Id" & vbTab & "Level", lines(0))
+        Assert.StartsWith("2" & vbTab & "Information", lines(1))
+        Run(grid, Cmd.SelectAll)
+        Run(grid, Cmd.CopyWithoutHeaders)
+        Assert.Equal(6, Clipboard.GetText().Trim().Split({vbCrLf, vbLf}, StringSplitOptions.RemoveEmptyEntries).Length)
+    End Sub
+
+    <Fact>
+    Public Sub BookmarksAndColourMarks_ToggleStepAndClear()
+        Dim grid = ShowGrid()
+        Dim view = grid.ActiveView
+        view.ClearSelection()
+        view.SelectRow(1)
+        view.SelectRow(4)
+        Run(grid, Cmd.ToggleBookmarks)
+        Assert.True(grid.IsRowBookamrked(view, 4))
+        view.FocusedRowHandle = 0
+        Run(grid, Cmd.NextBookmark)
+        Assert.Equal(1, view.FocusedRowHandle)
+        view.ClearSelection()
+        view.SelectRow(3)
+        Run(grid, Cmd.MarkError)
+        Assert.Contains(3, grid.BookmarkRowColors(SkinHelpers.Instance.ErrorColor))
+        Run(grid, Cmd.ClearBookmarks)
+        Assert.False(grid.IsRowBookamrked(view, 4))
+        Assert.Empty(grid.BookmarkRowColors)
+    End Sub
+
+    <Fact>
+    Public Sub Notes_SelectedRowsAndTextGoToNotesWindow()
+        Dim grid = ShowGrid()
+        grid.ActiveView.ClearSelection()
+        grid.ActiveView.SelectRow(2)
+        Run(grid, Cmd.AddToNotesSelectedRows)
+        Dim notes = OpenForm(Of frmNotesWindow)()
+        Assert.True(notes.Visible)
+        Assert.Contains("Events message 3", notes.NotesText)
+        grid.ActiveView.ClearSelection()
+        grid.ActiveView.SelectCell(4, grid.ActiveView.Columns("Message"))
+        Run(grid, Cmd.AddToNotesSelectedText)
+        Assert.Contains("Events message 5", notes.NotesText)
+    End Sub
+
+    <Fact>
+    Public Sub PreviewPaneAndPropertiesPanel_ShowSelection()
+        Dim grid = ShowGrid()
+        grid.ActiveView.ClearSelection()
+        grid.ActiveView.SelectRow(1)
+        Run(grid, Cmd.ShowPreview)
+        Dim preview = Application.OpenForms.Cast(Of Form)().Select(Function(f) FindControl(Of ucPreviewView)(f)).First(Function(p) p IsNot Nothing)
+        Console.WriteLine("PREVIEW[" & preview.RichEditCtl.Text & "]") : Assert.Contains("Events message 2", preview.RichEditCtl.Text)
+        Run(grid, Cmd.Properties)
+        Assert.Same(grid.ActiveView, GlobalProperties.AppForms.PropertiesObject)
+        Assert.True(GlobalProperties.AppForms.PropertiesWindowVisible)
+    End Sub
+
+    <Fact>
+    Public Sub Layout_ClearAndRestoreKeepsHiddenColumnAndCalculatedField()
+        Dim grid = ShowGrid()
+        Dim view = grid.ActiveView
+        view.Columns("Size").Visible = False
+        view.AddUnboundColumn("Double", "Double").UnboundExpression = "[Id] * 2"
+        Dim layout = grid.GridLayout
+        Run(grid, Cmd.ClearLayout)
+        Assert.True(view.Columns("Size").Visible)
+        grid.GridLayout = layout
+        Assert.False(view.Columns("Size").Visible)
+        Assert.Equal(4, Convert.ToInt32(view.GetRowCellValue(1, "Double")))
+    End Sub
+
+    <Fact>
+    Public Sub Export_OneTableToEachFormatReadsBack()
+        Dim grid = ShowGrid()
+        Dim dir = NewTempFolder()
+        For Each ext In {"xlsx", "xls", "csv", "html", "txt", "pdf"}
+            PresetFileDialogs.NextFile = Path.Combine(dir, "one." & ext)
+            Run(grid, Cmd.SaveAs)
+        Next
+        Assert.Equal(7, File.ReadAllLines(Path.Combine(dir, "one.csv")).Length)
+        Assert.Contains("Events message 6", File.ReadAllText(Path.Combine(dir, "one.txt")))
+        Assert.Contains("<td", File.ReadAllText(Path.Combine(dir, "one.html")))
+        Assert.Contains("Events message 4", File.ReadAllText(Path.Combine(dir, "one.html")))
+        Assert.Equal(7, SheetRows(Path.Combine(dir, "one.xlsx")).Single())
+        Assert.True(File.Exists(Path.Combine(dir, "one.xls")))
+        Assert.StartsWith("%PDF", File.ReadAllText(Path.Combine(dir, "one.pdf")))
+    End Sub
+
+    Private Shared Function SheetRows(xlsx As String) As List(Of Integer)
+        Using doc = SpreadsheetDocument.Open(xlsx, False)
+            Dim wb = doc.WorkbookPart
+            Return wb.Workbook.Descendants(Of DocumentFormat.OpenXml.Spreadsheet.Sheet)().
+                Select(Function(s) CType(wb.GetPartById(s.Id), WorksheetPart).Worksheet.Descendants(Of DocumentFormat.OpenXml.Spreadsheet.Row)().Count()).ToList()
+        End Using
+    End Function
+
+    <Fact>
+    Public Sub Export_AllTablesOfDatasetView()
+        SetUpServices()
+        MainForm.Controls.Clear()
+        Dim udg As New ucDatasetGridView() With {.Dock = DockStyle.Fill}
+        MainForm.Controls.Add(udg)
+        Dim ds As New DataSet()
+        ds.Tables.Add(Events("First"))
+        ds.Tables.Add(Events("Second"))
+        udg.DataSource = ds
+        Application.DoEvents()
+        Assert.Equal(2, udg.AllGrids.Count)
+        Dim dir = NewTempFolder()
+        For Each ext In {"xlsx", "xls", "txt", "pdf"}
+            udg.Save(Path.Combine(dir, "all." & ext), False)
+        Next
+        Assert.Equal({7, 7}, SheetRows(Path.Combine(dir, "all.xlsx")))
+        Dim txt = File.ReadAllText(Path.Combine(dir, "all.txt"))
+        Assert.Contains("First message 1", txt)
+        Assert.Contains("Second message 6", txt)
+        Assert.True(New FileInfo(Path.Combine(dir, "all.xls")).Length > 0)
+        Assert.StartsWith("%PDF", File.ReadAllText(Path.Combine(dir, "all.pdf")))
+    End Sub
+
+    <Fact>
+    Public Sub PrintPreview_ShowsTheGridRows()
+        Dim grid = ShowGrid()
+        Dim shown As String = Nothing
+        WithModal(Sub() Run(grid, Cmd.PrintPreview),
+                  Sub(f)
+                      shown = f.Text
+                      f.Close()
+                  End Sub)
+        Assert.Equal("Events", shown)
+    End Sub
+
+    <Fact>
+    Public Sub PivotWindow_FieldsTotalsLayoutAndExport()
+        Dim grid = ShowGrid()
+        Run(grid, Cmd.PivotGrid)
+        Dim pivot = OpenForm(Of frmPivotGrid)()
+        Assert.True(pivot.Visible)
+        Dim pg = FindControl(Of DevExpress.XtraPivotGrid.PivotGridControl)(pivot)
+        pg.Fields("Level").Area = DevExpress.XtraPivotGrid.PivotArea.RowArea
+        pg.Fields("Size").Area = DevExpress.XtraPivotGrid.PivotArea.DataArea
+        Application.DoEvents()
+        Dim dir = NewTempFolder()
+        PresetFileDialogs.NextFile = Path.Combine(dir, "pivot.csv")
+        ClickRibbonItem(pivot, "Export pivot grid")
+        Dim csv = File.ReadAllText(PresetFileDialogs.NextFile)
+        Assert.Contains("Error", csv)
+        Assert.Contains("13.5", csv)
+        PresetFileDialogs.NextFile = Path.Combine(dir, "pivot.lplpglf")
+        ClickRibbonItem(pivot, "Save layout")
+        ClickRibbonItem(pivot, "Clear layout")
+        Assert.NotEqual(DevExpress.XtraPivotGrid.PivotArea.RowArea, pg.Fields("Level").Area)
+        ClickRibbonItem(pivot, "Load layout")
+        Assert.Equal(DevExpress.XtraPivotGrid.PivotArea.RowArea, pg.Fields("Level").Area)
+        pivot.Close()
+    End Sub
+
+    <Fact>
+    Public Sub DoubleClickCommand_RunsWithPlaceholdersFilled()
+        Dim grid = ShowGrid()
+        Dim dir = NewTempFolder()
+        Dim script = Path.Combine(dir, "Error-3.sh")
+        File.WriteAllText(script, "#!/bin/sh" & vbLf & "echo ran > """ & Path.Combine(dir, "ran.txt") & """" & vbLf)
+        Process.Start("chmod", "+x """ & script & """").WaitForExit()
+        WithModal(Sub() Run(grid, Cmd.DoubleClickCommand),
+                  Sub(f)
+                      FindControl(Of TextEdit)(f).Text = Path.Combine(dir, "{Level}-{Id}.sh")
+                      f.DialogResult = DialogResult.OK
+                  End Sub)
+        DoubleClickCell(grid, 2, "Message")
+        Dim until = Date.Now.AddSeconds(10)
+        While Not File.Exists(Path.Combine(dir, "ran.txt")) AndAlso Date.Now < until
+            Application.DoEvents()
+            Threading.Thread.Sleep(50)
+        End While
+        Assert.True(File.Exists(Path.Combine(dir, "ran.txt")))
+    End Sub
+End Class
