@@ -490,7 +490,7 @@ Public Class DataGridControl
                     EditCalculatedColumn(Me.ActiveView.FocusedColumn)
                 Case ToolbarCommands.Properties
                     If GlobalProperties.AppForms IsNot Nothing Then
-                        GlobalProperties.AppForms.PropertiesObject = Me.GridView
+                        GlobalProperties.AppForms.PropertiesObject = Me.ActiveView
                     End If
                 Case ToolbarCommands.ColumnChooser
                     ActiveView.ShowCustomization()
@@ -650,7 +650,7 @@ Public Class DataGridControl
                     Me.ActiveView.OptionsView.EnableAppearanceOddRow = Not Me.ActiveView.OptionsView.EnableAppearanceOddRow
                     Me.ActiveView.OptionsView.EnableAppearanceEvenRow = Not Me.ActiveView.OptionsView.EnableAppearanceEvenRow
                     Me.ActiveView.OptionsPrint.EnableAppearanceOddRow = Me.ActiveView.OptionsView.EnableAppearanceOddRow
-                    Me.ActiveView.OptionsPrint.EnableAppearanceEvenRow = Me.GridView.OptionsView.EnableAppearanceEvenRow
+                    Me.ActiveView.OptionsPrint.EnableAppearanceEvenRow = Me.ActiveView.OptionsView.EnableAppearanceEvenRow
                 Case ToolbarCommands.HorizontalLines
                     If Me.ActiveView.OptionsView.ShowHorizontalLines = DevExpress.Utils.DefaultBoolean.Default OrElse Me.ActiveView.OptionsView.ShowHorizontalLines = DevExpress.Utils.DefaultBoolean.True Then
                         Me.ActiveView.OptionsView.ShowHorizontalLines = DevExpress.Utils.DefaultBoolean.False

@@ -35,9 +35,6 @@ Public Class StartTests
 
     <Fact>
     Public Sub MainWindowOpensWithRibbonEventLogTreeAndStartLine()
-        ' The installer's run comes first, so this start is not the first run of the version
-        ' (which opens the tutorial).
-        m_Program.RunProgram("installapp", 60000)
         Dim mainMethod = GetType(AlreLor.EventLogObserver.MyAppContext).Assembly.GetType("AlreLor.EventLogObserver.Main").GetMethod("Main")
         ' A run started with arguments closes without the closing form (frmMain_Closing).
         Dim ui As New Thread(Sub() mainMethod.Invoke(Nothing, New Object() {New String() {"-test:start"}})) With {.IsBackground = True}
@@ -53,11 +50,13 @@ Public Class StartTests
         Assert.NotNull(frm)
         Thread.Sleep(1000)
 
-        Dim state = CType(frm.Invoke(Function() Tuple.Create(
+        ' Main turns off the cross-thread checks, so the window is read from this thread (a
+        ' dialog the window may show, the first-run tutorial, does not block the reads).
+        Dim state = Tuple.Create(
             frm.Ribbon.Pages.Count,
             AllControls(frm).OfType(Of AlreLor.EventLogObserver.FilesTreeBrowser.ucComputerEventLogsTreeBrowser)().Any(),
             AllControls(frm).Any(Function(c) c.Text = "Event Logs"),
-            frm.Output.HtmlText)), Tuple(Of Integer, Boolean, Boolean, String))
+            frm.Output.HtmlText)
 
         Assert.True(state.Item1 > 0)
         Assert.True(state.Item2)

@@ -120,39 +120,12 @@ Public Module Support
         Return Application.OpenForms.OfType(Of T)().LastOrDefault()
     End Function
 
-    ''' <summary>Clicks the ribbon item with this caption, as the mouse would (ribbons are tool strips here).</summary>
+    ''' <summary>Clicks the ribbon item with this caption, as the mouse would.</summary>
     Public Sub ClickRibbonItem(parent As Control, caption As String)
-        For Each strip In AllControls(parent).OfType(Of ToolStrip)()
-            For Each item In AllItems(strip.Items)
-                If item.Text = caption Then
-                    item.PerformClick()
-                    Return
-                End If
-            Next
-        Next
-        Throw New InvalidOperationException("No ribbon item " & caption)
+        Dim ribbon = FindControl(Of DevExpress.XtraBars.Ribbon.RibbonControl)(parent)
+        ribbon.Items.Cast(Of DevExpress.XtraBars.BarItem)().First(Function(i) i.Caption = caption).PerformClick()
+        Application.DoEvents()
     End Sub
-
-    Private Iterator Function AllControls(c As Control) As IEnumerable(Of Control)
-        For Each x As Control In c.Controls
-            Yield x
-            For Each y In AllControls(x)
-                Yield y
-            Next
-        Next
-    End Function
-
-    Private Iterator Function AllItems(items As ToolStripItemCollection) As IEnumerable(Of ToolStripItem)
-        For Each i As ToolStripItem In items
-            Yield i
-            Dim dd = TryCast(i, ToolStripDropDownItem)
-            If dd IsNot Nothing Then
-                For Each j In AllItems(dd.DropDownItems)
-                    Yield j
-                Next
-            End If
-        Next
-    End Function
 
     ''' <summary>Double-clicks a cell of the grid with the mouse over it.</summary>
     Public Sub DoubleClickCell(grid As DataGridControl, rowIndex As Integer, caption As String)

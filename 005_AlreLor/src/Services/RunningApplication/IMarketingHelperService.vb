@@ -22,23 +22,25 @@ Public Interface IMarketingHelperService
         ProductURL = 11
         Slogan = 12
         Description = 13
-        Purchase = 14
-        BUY = 15
-        BuyNow = 16
-        TweetAboutApp = 17
-        TweetFollowUs = 18
+        ' Other names the callers use for the same links and texts.
+        Purchase = BuyUrl
+        BUY = BuyUrl
+        BuyNow = BuyUrl
+        TweetAboutApp = TweetAbout
+        TweetFollowUs = FollowUsOnTwitter
+        ApplicationSlogan = Slogan
+        AppDescription = Description
+        WebSite = ProductURL
+        OfficialWebsiteHomePage = ProductURL
+        CompanySite = AlreLorWebSite
+        AlreLorHomePage = AlreLorWebSite
+        KnowledgeBase = AlreLorSupportPortal
+        FacebookShare = ShareOnFacebook
+        LinkedInShare = ShareOnLinkedIn
         ActivateProduct = 19
         StoreStandardSlogan = 20
-        ApplicationSlogan = 21
-        AppDescription = 22
         DescriptionLong1 = 23
-        WebSite = 24
-        CompanySite = 25
-        AlreLorHomePage = 26
-        OfficialWebsiteHomePage = 27
-        KnowledgeBase = 28
-        FacebookShare = 29
-        LinkedInShare = 30
+        BUY_CONSULTING = 31
     End Enum
 
     Function GetUrl(ByVal helperType As MarketingHelperType) As String
