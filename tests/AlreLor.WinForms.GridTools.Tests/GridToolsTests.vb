@@ -193,7 +193,7 @@ Public Class GridToolsTests
         Assert.Contains("<td", File.ReadAllText(Path.Combine(dir, "one.html")))
         Assert.Contains("Events message 4", File.ReadAllText(Path.Combine(dir, "one.html")))
         Assert.Equal(7, SheetRows(Path.Combine(dir, "one.xlsx")).Single())
-        Assert.True(File.Exists(Path.Combine(dir, "one.xls")))
+        Assert.Equal({7}, XlsSheetRows(Path.Combine(dir, "one.xls")).ToArray())
         Assert.StartsWith("%PDF", File.ReadAllText(Path.Combine(dir, "one.pdf")))
     End Sub
 
@@ -202,6 +202,23 @@ Public Class GridToolsTests
             Dim wb = doc.WorkbookPart
             Return wb.Workbook.Descendants(Of DocumentFormat.OpenXml.Spreadsheet.Sheet)().
                 Select(Function(s) CType(wb.GetPartById(s.Id), WorksheetPart).Worksheet.Descendants(Of DocumentFormat.OpenXml.Spreadsheet.Row)().Count()).ToList()
+        End Using
+    End Function
+
+    ''' <summary>Rows per sheet of an Excel 97-2003 workbook, read by an independent reader.</summary>
+    Private Shared Function XlsSheetRows(xls As String) As List(Of Integer)
+        Using fs = File.OpenRead(xls), reader = ExcelDataReader.ExcelReaderFactory.CreateBinaryReader(fs)
+            Dim counts As New List(Of Integer)
+            Do
+                Dim n = 0
+                While reader.Read()
+                    If n = 0 Then Assert.Equal("Message", reader.GetString(4))
+                    If n = 1 Then Assert.Equal(1.5, reader.GetDouble(3))
+                    n += 1
+                End While
+                counts.Add(n)
+            Loop While reader.NextResult()
+            Return counts
         End Using
     End Function
 
@@ -225,7 +242,7 @@ Public Class GridToolsTests
         Dim txt = File.ReadAllText(Path.Combine(dir, "all.txt"))
         Assert.Contains("First message 1", txt)
         Assert.Contains("Second message 6", txt)
-        Assert.True(New FileInfo(Path.Combine(dir, "all.xls")).Length > 0)
+        Assert.Equal({7, 7}, XlsSheetRows(Path.Combine(dir, "all.xls")).ToArray())
         Assert.StartsWith("%PDF", File.ReadAllText(Path.Combine(dir, "all.pdf")))
     End Sub
 

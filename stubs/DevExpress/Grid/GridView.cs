@@ -157,7 +157,7 @@ namespace DevExpress.XtraGrid.Views.Base
         public void ExportToXlsx(Stream stream, XlsxExportOptions options) => TableWriters.WriteXlsx(new[] { GetExportTable(true) }, stream, (options ?? new XlsxExportOptions()).DocumentOptions);
         public void ExportToXls(string filePath) => ExportToXls(filePath, new XlsExportOptions());
         public void ExportToXls(string filePath, XlsExportOptions options) { using (var fs = File.Create(filePath)) ExportToXls(fs, options); }
-        public void ExportToXls(Stream stream, XlsExportOptions options) => TableWriters.WriteXlsx(new[] { GetExportTable(true) }, stream, (options ?? new XlsExportOptions()).DocumentOptions);
+        public void ExportToXls(Stream stream, XlsExportOptions options) => TableWriters.WriteXls(new[] { GetExportTable(true) }, stream);
         public void ExportToHtml(string filePath) => ExportToHtml(filePath, new HtmlExportOptions());
         public void ExportToHtml(string filePath, HtmlExportOptions options) => File.WriteAllText(filePath, TableWriters.Html(new DocumentContent(GetExportTable(false)), options?.Title ?? ViewCaption), new UTF8Encoding(false));
         public void ExportToMht(string filePath) => ExportToMht(filePath, new MhtExportOptions());

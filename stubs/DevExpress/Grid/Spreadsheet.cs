@@ -1,4 +1,4 @@
-// Stand-in for DevExpress.Spreadsheet (Workbook, Worksheet, Table): an in-memory workbook loaded from and saved to xlsx with the Open XML SDK.
+// Stand-in for DevExpress.Spreadsheet (Workbook, Worksheet, Table): an in-memory workbook loaded from and saved to xlsx with the Open XML SDK, or to .xls (BIFF8) through XlsBiff.
 using System;
 using System.Collections;
 using System.Collections.Generic;
@@ -48,10 +48,11 @@ namespace DevExpress.Spreadsheet
 
         public bool LoadDocument(string fileName) => LoadDocument(fileName, DocumentFormat.Undefined);
         public bool LoadDocument(string fileName, DocumentFormat format) { using (var fs = File.OpenRead(fileName)) return LoadDocument(fs, format); }
-        /// <summary>Loads an xlsx package (also when it was written under an .xls name).</summary>
+        /// <summary>Loads an xlsx package or a BIFF8 .xls workbook (told apart by the content).</summary>
         public bool LoadDocument(Stream stream, DocumentFormat format)
         {
-            var sheets = TableWriters.ReadWorkbook(stream);
+            var ms = new MemoryStream(); stream.CopyTo(ms); var data = ms.ToArray(); ms.Position = 0;
+            var sheets = XlsBiff.IsCompoundFile(data) ? XlsBiff.Read(data) : TableWriters.ReadWorkbook(ms);
             Worksheets.ClearAll();
             foreach (var s in sheets)
             {
@@ -66,13 +67,13 @@ namespace DevExpress.Spreadsheet
         }
         public void SaveDocument(string fileName) => SaveDocument(fileName, DocumentFormat.Xlsx);
         public void SaveDocument(string fileName, DocumentFormat format) { using (var fs = File.Create(fileName)) SaveDocument(fs, format); }
-        /// <summary>Writes every worksheet, its tables and the document properties as xlsx.</summary>
+        /// <summary>Writes every worksheet, its tables and the document properties as xlsx (as BIFF8 cells for Xls).</summary>
         public void SaveDocument(Stream stream, DocumentFormat format)
         {
             var models = Worksheets.Cast<Worksheet>().Select(w => w.ToModel()).ToList();
             var p = DocumentProperties;
             var opts = new XlDocumentOptions { Application = p.Application, Author = p.Author, Category = p.Category, Company = p.Company, Comments = p.Description, Tags = p.Keywords, Subject = p.Subject, Title = p.Title };
-            TableWriters.WriteWorkbook(models, stream, opts);
+            if (format == DocumentFormat.Xls) XlsBiff.Write(models, stream); else TableWriters.WriteWorkbook(models, stream, opts);
         }
         public void BeginUpdate() { }
         public void EndUpdate() { }

@@ -65,7 +65,9 @@ namespace DevExpress.XtraPrinting
         static string ValueText(object v) => v == null || v is DBNull ? "" : Convert.ToString(v, CultureInfo.CurrentCulture);
 
         // ---------------- xlsx ----------------
-        public static void WriteXlsx(IEnumerable<ExportTable> tables, Stream stream, XlDocumentOptions props)
+        public static void WriteXlsx(IEnumerable<ExportTable> tables, Stream stream, XlDocumentOptions props) => WriteWorkbook(Sheets(tables), stream, props);
+        public static void WriteXls(IEnumerable<ExportTable> tables, Stream stream) => XlsBiff.Write(Sheets(tables), stream);
+        static List<SheetModel> Sheets(IEnumerable<ExportTable> tables)
         {
             var sheets = new List<SheetModel>();
             foreach (var t in tables)
@@ -77,7 +79,7 @@ namespace DevExpress.XtraPrinting
                     s.ColumnWidths[c] = Math.Min(60, Math.Max(8, Math.Max((t.Headers[c] ?? "").Length, t.Texts.Take(200).Select(r => (r[c] ?? "").Length).DefaultIfEmpty(0).Max()) + 2));
                 sheets.Add(s);
             }
-            WriteWorkbook(sheets, stream, props);
+            return sheets;
         }
 
         static string Clean(string s)
