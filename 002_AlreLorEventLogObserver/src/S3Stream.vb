@@ -29,9 +29,9 @@ Public Class S3Stream
             ' Init client config (aws: https://docs.aws.amazon.com/general/latest/gr/rande.html#s3_region)
             ' If you get 301 error (PermanentRedirect), then change the URL, see possible solutions: https://stackoverflow.com/a/25703133
             Dim config = New AmazonS3Config()
-            ' The endpoint is always https on the URI host; the s3 scheme and any port are
-            ' ignored.
-            config.ServiceURL = "https://" + uri.Host ' (default: "s3.amazonaws.com")
+            ' The endpoint is https on the URI host; a URI with a port (a local S3 server) is reached
+            ' over http on that host and port.
+            config.ServiceURL = If(uri.IsDefaultPort, "https://" + uri.Host, "http://" + uri.Authority) ' (default: "s3.amazonaws.com")
             config.UseAccelerateEndpoint = False
             config.DisableLogging = True
             config.SignatureVersion = 4

@@ -74,6 +74,7 @@ Partial Class frmDashboardEdit
         Me.DashboardDesigner1.Name = "DashboardDesigner1"
         Me.DashboardDesigner1.Size = New System.Drawing.Size(1024, 620)
         Me.DashboardDesigner1.TabIndex = 0
+        AddHandler Me.DashboardDesigner1.CustomizeDataSourceWizard, AddressOf AlreLor.WinForms.XtraDataSources.DashboardWizardWizardCustomization.DataSourceWizardCustomization.CustomizeDataSourceWizard
         '
         'frmDashboardEdit
         '

@@ -622,7 +622,7 @@ Public Class frmMain
             OpenFileInDesigner(path)
             Return
 
-        ElseIf f.IsIn({"EventLogObserver"}, False) Then
+        ElseIf f.IsIn({".EventLogObserver"}, False) Then
 
             Dim dashboard As EventLogObserverFile = Nothing
             Dim pwd As String = ""
@@ -641,6 +641,7 @@ Public Class frmMain
             Dim frmDashboard = New frmDashboardView()
             frmDashboard.OpenFile(dashboard)
             OpenMdiForm(frmDashboard)
+            Return
 
         End If
 
@@ -689,6 +690,8 @@ Public Class frmMain
                     fltf = 7
                 Case ".sql"
                     fltf = 8
+                Case ".eventlogobserver"
+                    fltf = 9
                 Case Else
                     fltf = 10
             End Select
@@ -843,6 +846,7 @@ Public Class frmMain
             ElseIf logFileDialog.FilterIndex = 9 Then
 
                 OpenFile(logFileDialog.FileName)
+                Return
 
             Else
                 frm.QueryOptions.InputType = "RegEx"

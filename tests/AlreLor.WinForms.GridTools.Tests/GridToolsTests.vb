@@ -167,17 +167,25 @@ Public Class GridToolsTests
     End Sub
 
     <Fact>
-    Public Sub Layout_ClearAndRestoreKeepsHiddenColumnAndCalculatedField()
-        Dim grid = ShowGrid()
-        Dim view = grid.ActiveView
-        view.Columns("Size").Visible = False
-        view.AddUnboundColumn("Double", "Double").UnboundExpression = "[Id] * 2"
-        Dim layout = grid.GridLayout
-        Run(grid, Cmd.ClearLayout)
-        Assert.True(view.Columns("Size").Visible)
-        grid.GridLayout = layout
-        Assert.False(view.Columns("Size").Visible)
-        Assert.Equal(4, Convert.ToInt32(view.GetRowCellValue(1, "Double")))
+    Public Sub Layout_SavedByDatasetViewIsRestoredAndCleared()
+        Dim udg = ShowDatasetView(Events())
+        udg.ActiveGridView.Columns("Size").Visible = False
+        WithModal(Sub() udg.ExecuteToolbarCommand(Cmd.AddCalculatedField.ToString()),
+                  Sub(f)
+                      FindControl(Of TextEdit)(f).Text = "Double"
+                      f.DialogResult = DialogResult.OK
+                  End Sub)
+        Dim layout = udg.GridLayout
+        Assert.NotNull(layout)
+        Dim other As New ucDatasetGridView() With {.GridLayout = layout}
+        MainForm.Controls.Add(other)
+        other.DataSource = DataSetOf(Events())
+        Assert.False(other.ActiveGridView.Columns("Size").Visible)
+        Assert.NotNull(other.ActiveGridView.Columns("Double"))
+        Assert.Equal("#,##0", other.ActiveGridView.Columns("Id").DisplayFormat.FormatString)
+        other.ExecuteToolbarCommand(Cmd.ClearLayout.ToString())
+        Assert.True(other.ActiveGridView.Columns("Size").Visible)
+        Assert.Null(other.GridLayout)
     End Sub
 
     <Fact>
@@ -224,19 +232,12 @@ Public Class GridToolsTests
 
     <Fact>
     Public Sub Export_AllTablesOfDatasetView()
-        SetUpServices()
-        MainForm.Controls.Clear()
-        Dim udg As New ucDatasetGridView() With {.Dock = DockStyle.Fill}
-        MainForm.Controls.Add(udg)
-        Dim ds As New DataSet()
-        ds.Tables.Add(Events("First"))
-        ds.Tables.Add(Events("Second"))
-        udg.DataSource = ds
-        Application.DoEvents()
+        Dim udg = ShowDatasetView(Events("First"), Events("Second"))
         Assert.Equal(2, udg.AllGrids.Count)
         Dim dir = NewTempFolder()
         For Each ext In {"xlsx", "xls", "txt", "pdf"}
-            udg.Save(Path.Combine(dir, "all." & ext), False)
+            PresetFileDialogs.NextFile = Path.Combine(dir, "all." & ext)
+            udg.ExecuteToolbarCommand(Cmd.SaveAs.ToString())
         Next
         Assert.Equal({7, 7}, SheetRows(Path.Combine(dir, "all.xlsx")))
         Dim txt = File.ReadAllText(Path.Combine(dir, "all.txt"))
@@ -267,7 +268,7 @@ Public Class GridToolsTests
         Dim pg = FindControl(Of DevExpress.XtraPivotGrid.PivotGridControl)(pivot)
         pg.Fields("Level").Area = DevExpress.XtraPivotGrid.PivotArea.RowArea
         pg.Fields("Size").Area = DevExpress.XtraPivotGrid.PivotArea.DataArea
-        pg.RefreshData()
+        Application.DoEvents()
         Dim dir = NewTempFolder()
         PresetFileDialogs.NextFile = Path.Combine(dir, "pivot.csv")
         ClickRibbonItem(pivot, "Export pivot grid")

@@ -83,6 +83,23 @@ Public Module Support
         Return grid
     End Function
 
+    Public Function DataSetOf(ParamArray tables As DataTable()) As DataSet
+        Dim ds As New DataSet()
+        ds.Tables.AddRange(tables)
+        Return ds
+    End Function
+
+    ''' <summary>A ucDatasetGridView on the main form with one tab per table, as frmEventLogView shows query results.</summary>
+    Public Function ShowDatasetView(ParamArray tables As DataTable()) As ucDatasetGridView
+        SetUpServices()
+        MainForm.Controls.Clear()
+        Dim udg As New ucDatasetGridView() With {.Dock = DockStyle.Fill}
+        MainForm.Controls.Add(udg)
+        udg.DataSource = DataSetOf(tables)
+        Application.DoEvents()
+        Return udg
+    End Function
+
     ''' <summary>Runs an action that opens a modal window; handle gets the window once it shows.</summary>
     Public Sub WithModal(action As Action, handle As Action(Of Form))
         Dim t As New Timer() With {.Interval = 200}

@@ -755,7 +755,7 @@ namespace DevExpress.XtraCharts
         internal void SetPoints(List<string> labels, List<double> values) { m_Labels = labels; m_Values = values; Invalidate(); }
         internal int PointIndexAt(int x, int y) { int i = (y - 4) / (BarHeight + 4); return i >= 0 && i < m_Values.Count ? i : -1; }
 
-        /// <summary>Reads the points again from the DataSource: text columns label a row, each numeric cell is a bar (grand totals left out).</summary>
+        /// <summary>Reads the points again from the DataSource: text columns label a row, each numeric cell is a bar (a pivot's totals left out).</summary>
         public void RefreshData()
         {
             var t = DataSource is XtraPivotGrid.PivotGridControl pg ? pg.ChartTable() : DashboardCommon.DataSourceHelper.GetTable(DataSource, null);
@@ -763,11 +763,10 @@ namespace DevExpress.XtraCharts
             if (t != null)
             {
                 var textCols = t.Columns.Cast<DataColumn>().Where(c => c.DataType == typeof(string)).ToList();
-                var valueCols = t.Columns.Cast<DataColumn>().Where(c => !textCols.Contains(c) && !c.ColumnName.StartsWith("Grand Total")).ToList();
+                var valueCols = t.Columns.Cast<DataColumn>().Where(c => !textCols.Contains(c)).ToList();
                 foreach (DataRow r in t.Rows)
                 {
                     var label = string.Join(" | ", textCols.Select(c => Convert.ToString(r[c])).Where(x => x != ""));
-                    if (label.StartsWith("Grand Total")) continue;
                     foreach (var c in valueCols)
                     {
                         double d;

@@ -29,12 +29,16 @@ namespace DevExpress.XtraPivotGrid
         public PivotGridField() { }
         public PivotGridField(string fieldName, PivotArea area) { FieldName = fieldName; Area = area; }
         public string Name { get; set; }
-        public string FieldName { get; set; }
-        public string Caption { get; set; }
-        public PivotArea Area { get; set; }
-        public int AreaIndex { get; set; } = -1;
-        public bool Visible { get; set; } = true;
-        public PivotSummaryType SummaryType { get; set; } = PivotSummaryType.Sum;
+        string m_FieldName, m_Caption; PivotArea m_Area; int m_AreaIndex = -1; bool m_Visible = true; PivotSummaryType m_SummaryType = PivotSummaryType.Sum;
+        /// <summary>The control the field belongs to; a change of what the pivot is computed from recomputes it.</summary>
+        internal PivotGridControl Owner { get; set; }
+        T Set<T>(T value) { Owner?.RefreshData(); return value; }
+        public string FieldName { get => m_FieldName; set { m_FieldName = value; Set(0); } }
+        public string Caption { get => m_Caption; set { m_Caption = value; Set(0); } }
+        public PivotArea Area { get => m_Area; set { m_Area = value; Set(0); } }
+        public int AreaIndex { get => m_AreaIndex; set { m_AreaIndex = value; Set(0); } }
+        public bool Visible { get => m_Visible; set { m_Visible = value; Set(0); } }
+        public PivotSummaryType SummaryType { get => m_SummaryType; set { m_SummaryType = value; Set(0); } }
         public DevExpress.Data.UnboundColumnType UnboundType { get; set; }
         public string UnboundExpression { get; set; }
         public string UnboundFieldName { get; set; }
@@ -52,21 +56,27 @@ namespace DevExpress.XtraPivotGrid
         public PivotGridField this[string name] => this.FirstOrDefault(f => f.FieldName == name) ?? this.FirstOrDefault(f => f.Name == name || f.Caption == name);
         public PivotGridField Add(string fieldName, PivotArea area) { var f = new PivotGridField(fieldName, area); Add(f); return f; }
         public void AddRange(PivotGridField[] fields) { foreach (var f in fields) Add(f); }
-        protected override void InsertItem(int index, PivotGridField item) { base.InsertItem(index, item); m_Owner.RefreshData(); }
-        protected override void RemoveItem(int index) { base.RemoveItem(index); m_Owner.RefreshData(); }
-        protected override void ClearItems() { base.ClearItems(); m_Owner.RefreshData(); }
+        protected override void InsertItem(int index, PivotGridField item) { base.InsertItem(index, item); item.Owner = m_Owner; m_Owner.RefreshData(); }
+        protected override void RemoveItem(int index) { this[index].Owner = null; base.RemoveItem(index); m_Owner.RefreshData(); }
+        protected override void ClearItems() { foreach (var f in this) f.Owner = null; base.ClearItems(); m_Owner.RefreshData(); }
     }
 
+    /// <summary>Totals and lines of the pivot; a change recomputes the control's pivot.</summary>
     public class PivotGridOptionsView
     {
-        public PivotTotalsLocation ColumnTotalsLocation { get; set; } = PivotTotalsLocation.Far;
-        public PivotRowTotalsLocation RowTotalsLocation { get; set; } = PivotRowTotalsLocation.Far;
-        public bool ShowColumnGrandTotals { get; set; } = true;
-        public bool ShowColumnTotals { get; set; } = true;
-        public bool ShowRowGrandTotals { get; set; } = true;
-        public bool ShowRowTotals { get; set; } = true;
-        public bool ShowHorzLines { get; set; } = true;
-        public bool ShowVertLines { get; set; } = true;
+        readonly PivotGridControl m_Owner;
+        internal PivotGridOptionsView(PivotGridControl owner) { m_Owner = owner; }
+        PivotTotalsLocation m_ColLoc = PivotTotalsLocation.Far; PivotRowTotalsLocation m_RowLoc = PivotRowTotalsLocation.Far;
+        bool m_ColGrand = true, m_ColTotals = true, m_RowGrand = true, m_RowTotals = true, m_Horz = true, m_Vert = true;
+        void Changed() => m_Owner?.RefreshData();
+        public PivotTotalsLocation ColumnTotalsLocation { get => m_ColLoc; set { m_ColLoc = value; Changed(); } }
+        public PivotRowTotalsLocation RowTotalsLocation { get => m_RowLoc; set { m_RowLoc = value; Changed(); } }
+        public bool ShowColumnGrandTotals { get => m_ColGrand; set { m_ColGrand = value; Changed(); } }
+        public bool ShowColumnTotals { get => m_ColTotals; set { m_ColTotals = value; Changed(); } }
+        public bool ShowRowGrandTotals { get => m_RowGrand; set { m_RowGrand = value; Changed(); } }
+        public bool ShowRowTotals { get => m_RowTotals; set { m_RowTotals = value; Changed(); } }
+        public bool ShowHorzLines { get => m_Horz; set { m_Horz = value; Changed(); } }
+        public bool ShowVertLines { get => m_Vert; set { m_Vert = value; Changed(); } }
     }
 
     public class PivotGridOptionsBehavior { public bool CopyToClipboardWithFieldValues { get; set; } }
@@ -117,6 +127,7 @@ namespace DevExpress.XtraPivotGrid
         public PivotGridControl()
         {
             Fields = new PivotGridFieldCollection(this);
+            OptionsView = new PivotGridOptionsView(this);
             Cells = new PivotGridCells(this);
             Controls.Add(Grid);
             Grid.CellMouseDown += (s, e) => Cells.ClearSelection();
@@ -125,7 +136,7 @@ namespace DevExpress.XtraPivotGrid
 
         public PivotGridFieldCollection Fields { get; }
         public PivotGridCells Cells { get; }
-        public PivotGridOptionsView OptionsView { get; } = new PivotGridOptionsView();
+        public PivotGridOptionsView OptionsView { get; }
         public PivotGridOptionsBehavior OptionsBehavior { get; } = new PivotGridOptionsBehavior();
         public PivotGridOptionsData OptionsData { get; } = new PivotGridOptionsData();
         public string DataMember { get; set; }
@@ -174,8 +185,14 @@ namespace DevExpress.XtraPivotGrid
 
         static Type UnboundClr(PivotGridField f) => f.UnboundType == DevExpress.Data.UnboundColumnType.Decimal ? typeof(decimal) : typeof(object);
 
-        IEnumerable<PivotGridField> InArea(PivotArea area) =>
-            Fields.Where(f => f.Visible && f.Area == area).OrderBy(f => f.AreaIndex < 0 ? int.MaxValue : f.AreaIndex);
+        /// <summary>The visible fields of the area: those without an AreaIndex in the order added, each with one put at that position.</summary>
+        IEnumerable<PivotGridField> InArea(PivotArea area)
+        {
+            var inArea = Fields.Where(f => f.Visible && f.Area == area).ToList();
+            var list = inArea.Where(f => f.AreaIndex < 0).ToList();
+            foreach (var f in inArea.Where(f => f.AreaIndex >= 0).OrderBy(f => f.AreaIndex)) list.Insert(Math.Min(f.AreaIndex, list.Count), f);
+            return list;
+        }
 
         DataTable Compute()
         {
@@ -189,23 +206,44 @@ namespace DevExpress.XtraPivotGrid
             var rows = src.Rows.Cast<DataRow>().ToList();
             string Key(DataRow r, List<PivotGridField> fs) => string.Join(" | ", fs.Select(f => Convert.ToString(r[f.FieldName])));
 
-            var colKeys = colFields.Count == 0 ? new List<string> { "" } : rows.Select(r => Key(r, colFields)).Distinct(cmp).OrderBy(k => k, cmp).ToList();
-            var rowGroups = rows.GroupBy(r => Key(r, rowFields), cmp).OrderBy(g => g.Key, cmp).ToList();
+            string Str(DataRow r, PivotGridField f) => Convert.ToString(r[f.FieldName]);
+            bool Matches(DataRow r, List<PivotGridField> fs, string[] prefix) { for (int i = 0; i < prefix.Length; i++) if (!cmp.Equals(Str(r, fs[i]), prefix[i])) return false; return true; }
+            // The value combinations of the fields, in order, each group's total (a shorter prefix) before or after its members as asked.
+            List<string[]> Entries(List<PivotGridField> fs, int level, string[] prefix, List<DataRow> rs, bool totals, bool near)
+            {
+                var list = new List<string[]>();
+                foreach (var v in rs.Select(r => Str(r, fs[level])).Distinct(cmp).OrderBy(x => x, cmp))
+                {
+                    var p = prefix.Concat(new[] { v }).ToArray();
+                    if (level == fs.Count - 1) { list.Add(p); continue; }
+                    var children = Entries(fs, level + 1, p, rs.Where(r => cmp.Equals(Str(r, fs[level]), v)).ToList(), totals, near);
+                    if (totals && near) list.Add(p);
+                    list.AddRange(children);
+                    if (totals && !near) list.Add(p);
+                }
+                return list;
+            }
 
             foreach (var f in rowFields) result.Columns.Add(Unique(result, f.DisplayName), typeof(string));
-            var valueColumns = new List<Tuple<string, PivotGridField, string>>();
-            void AddValueColumn(string colKey, PivotGridField df, string caption)
+            var valueColumns = new List<Tuple<string[], PivotGridField, string>>();
+            void AddValueColumn(string[] colKey, PivotGridField df, string caption)
             {
                 var name = Unique(result, caption);
-                result.Columns.Add(name, typeof(object));
+                result.Columns.Add(name, typeof(object)).ExtendedProperties["PivotTotal"] = colKey == null || colKey.Length < colFields.Count;
                 valueColumns.Add(Tuple.Create(colKey, df, name));
             }
             var measures = dataFields.Count > 0 ? dataFields.Cast<PivotGridField>().ToList() : new List<PivotGridField> { null };
+            bool colNear = OptionsView.ColumnTotalsLocation == PivotTotalsLocation.Near;
+            void AddGrandColumns() { if (colFields.Count > 0 && OptionsView.ShowColumnGrandTotals) foreach (var df in measures) AddValueColumn(null, df, "Grand Total" + (df == null ? "" : " - " + df.DisplayName)); }
+            if (colNear) AddGrandColumns();
+            var colKeys = colFields.Count == 0 ? new List<string[]> { new string[0] } : Entries(colFields, 0, new string[0], rows, OptionsView.ShowColumnTotals, colNear);
             foreach (var ck in colKeys)
+            {
+                var caption = ck.Length == 0 ? "" : ck.Length < colFields.Count ? string.Join(" | ", ck) + " Total" : string.Join(" | ", ck);
                 foreach (var df in measures)
-                    AddValueColumn(ck, df, string.Join(" - ", new[] { ck, df?.DisplayName ?? (ck == "" ? "Count" : "") }.Where(s => s != "")));
-            if (colFields.Count > 0 && OptionsView.ShowColumnGrandTotals)
-                foreach (var df in measures) AddValueColumn(null, df, "Grand Total" + (df == null ? "" : " - " + df.DisplayName));
+                    AddValueColumn(ck, df, string.Join(" - ", new[] { caption, df?.DisplayName ?? (caption == "" ? "Count" : "") }.Where(x => x != "")));
+            }
+            if (!colNear) AddGrandColumns();
 
             object Summary(IEnumerable<DataRow> rs, PivotGridField df)
             {
@@ -222,22 +260,30 @@ namespace DevExpress.XtraPivotGrid
                 }
             }
 
-            void AddRow(IEnumerable<DataRow> rs, string[] labels)
+            var totalRows = new HashSet<int>();
+            result.ExtendedProperties["PivotTotalRows"] = totalRows;
+            void AddRow(IEnumerable<DataRow> rs, string[] labels, bool total)
             {
+                if (total) totalRows.Add(result.Rows.Count);
                 var list = rs.ToList();
                 var values = new List<object>(labels);
                 foreach (var vc in valueColumns)
                 {
-                    var part = vc.Item1 == null || colFields.Count == 0 ? list : list.Where(r => cmp.Equals(Key(r, colFields), vc.Item1)).ToList();
+                    var part = vc.Item1 == null || colFields.Count == 0 ? list : list.Where(r => Matches(r, colFields, vc.Item1)).ToList();
                     values.Add(part.Count == 0 ? DBNull.Value : Summary(part, vc.Item2));
                 }
                 result.Rows.Add(values.ToArray());
             }
 
-            foreach (var g in rowGroups)
-                AddRow(g, rowFields.Select(f => Convert.ToString(g.First()[f.FieldName])).ToArray());
-            if (OptionsView.ShowRowGrandTotals && rowFields.Count > 0)
-                AddRow(rows, rowFields.Select((f, i) => i == 0 ? "Grand Total" : "").ToArray());
+            bool rowNear = OptionsView.RowTotalsLocation != PivotRowTotalsLocation.Far;
+            void AddGrandRow() { if (OptionsView.ShowRowGrandTotals && rowFields.Count > 0) AddRow(rows, rowFields.Select((f, i) => i == 0 ? "Grand Total" : "").ToArray(), true); }
+            if (OptionsView.RowTotalsLocation == PivotRowTotalsLocation.Near) AddGrandRow();
+            if (rowFields.Count == 0) { if (rows.Count > 0) AddRow(rows, new string[0], false); }
+            else
+                foreach (var rk in Entries(rowFields, 0, new string[0], rows, OptionsView.ShowRowTotals, rowNear))
+                    AddRow(rows.Where(r => Matches(r, rowFields, rk)),
+                        rowFields.Select((f, i) => i < rk.Length - 1 || (i == rk.Length - 1 && rk.Length == rowFields.Count) ? rk[i] : i == rk.Length - 1 ? rk[i] + " Total" : "").ToArray(), rk.Length < rowFields.Count);
+            if (OptionsView.RowTotalsLocation != PivotRowTotalsLocation.Near) AddGrandRow();
             return result;
         }
 
@@ -250,7 +296,15 @@ namespace DevExpress.XtraPivotGrid
         }
 
         /// <summary>The pivot as computed, for a chart of its cells.</summary>
-        internal DataTable ChartTable() { if (Result == null) RefreshData(); return Result; }
+        internal DataTable ChartTable()
+        {
+            if (Result == null) RefreshData();
+            var t = Result.Copy();
+            var totals = Result.ExtendedProperties["PivotTotalRows"] as HashSet<int>;
+            for (int i = t.Rows.Count - 1; i >= 0; i--) if (totals != null && totals.Contains(i)) t.Rows.RemoveAt(i);
+            foreach (var c in Result.Columns.Cast<DataColumn>().Where(c => c.ExtendedProperties["PivotTotal"] is bool b && b)) t.Columns.Remove(c.ColumnName);
+            return t;
+        }
 
         internal string SelectionText()
         {
@@ -387,8 +441,7 @@ namespace DevExpress.XtraPivotGrid
         public void ExportToHtml(string path) => File.WriteAllText(path, DevExpress.XtraPrinting.TableWriters.Html(ExportDocument(), ExportTitle), new UTF8Encoding(false));
         public void ExportToMht(string path) => DevExpress.XtraPrinting.TableWriters.WriteMht(ExportDocument(), path, ExportTitle);
         public void ExportToRtf(string path) => File.WriteAllText(path, DevExpress.XtraPrinting.TableWriters.Rtf(ExportDocument()), Encoding.ASCII);
-        /// <summary>Written as an Office Open XML workbook, as the grid's xls export does.</summary>
-        public void ExportToXls(string path) => ExportToXlsx(path);
+        public void ExportToXls(string path) { using (var fs = File.Create(path)) DevExpress.XtraPrinting.TableWriters.WriteXls(new[] { ExportTable() }, fs); }
         public void ExportToXlsx(string path)
         {
             using (var fs = File.Create(path))

@@ -280,8 +280,7 @@ namespace DevExpress.XtraLayout
         string ExportTitle => FindForm()?.Text ?? Name;
 
         public void ExportToXlsx(string filePath) { using (var fs = File.Create(filePath)) XtraPrinting.TableWriters.WriteXlsx(ExportTables(), fs, new XtraPrinting.XlDocumentOptions()); }
-        /// <summary>Written as an Office Open XML workbook, as the grid's xls export does.</summary>
-        public void ExportToXls(string filePath) => ExportToXlsx(filePath);
+        public void ExportToXls(string filePath) { using (var fs = File.Create(filePath)) XtraPrinting.TableWriters.WriteXls(ExportTables(), fs); }
         public void ExportToPdf(string filePath) => XtraPrinting.TableWriters.WritePdf(ExportContent(), filePath, new XtraPrinting.PdfDocumentOptions());
         public void ExportToText(string filePath) => File.WriteAllText(filePath, ExportContent().ToPlainText("\t"), new UTF8Encoding(false));
         public void ExportToHtml(string filePath) => File.WriteAllText(filePath, XtraPrinting.TableWriters.Html(ExportContent(), ExportTitle), new UTF8Encoding(false));

@@ -1,0 +1,125 @@
+Imports System.Threading
+Imports AlreLor.EventLogObserver
+Imports AlreLor.EventLogObserver.FilesTreeBrowser
+Imports AlreLor.LplTextEditor
+
+''' <summary>Opening logs of each kind, the event-log view's queries, the event-log tree and the main commands.</summary>
+<Collection("Program")>
+Public Class LogsTests
+
+    Private ReadOnly P As ProgramWindow
+
+    Public Sub New(program As ProgramWindow)
+        P = program
+    End Sub
+
+    Private Function Values(t As DataTable, column As String) As String()
+        Return t.Rows.Cast(Of DataRow)().Select(Function(r) Convert.ToString(r(column))).ToArray()
+    End Function
+
+    Private Function OpenThroughDialog(path As String) As DataTable
+        P.AnswerFileDialogOpen()
+        P.Post(Sub() P.Main.OpenFile(path))
+        Return P.WaitForGrid(IO.Path.GetFileName(path))
+    End Function
+
+    <Fact>
+    Public Sub OpenFileShowsTheRowsOfEachKindOfLog()
+        Dim csv = OpenThroughDialog(P.MakeFile("open.csv", "Name,Value" & vbLf & "alpha,1" & vbLf & "beta,2" & vbLf))
+        Assert.Equal({"alpha", "beta"}, Values(csv, "Name"))
+
+        Dim tsv = OpenThroughDialog(P.MakeFile("open.tsv", "Name" & vbTab & "Value" & vbLf & "gamma" & vbTab & "3" & vbLf))
+        Assert.Equal({"gamma"}, Values(tsv, "Name"))
+
+        Dim w3c = OpenThroughDialog(P.MakeFile("iis.log", "#Software: IIS" & vbLf & "#Fields: date time cs-uri-stem sc-status" & vbLf &
+                                               "2026-01-01 00:00:01 /index.html 200" & vbLf & "2026-01-01 00:00:02 /missing 404" & vbLf))
+        Assert.Equal({"200", "404"}, Values(w3c, "sc-status"))
+
+        Dim text = OpenThroughDialog(P.MakeFile("notes.txt", "first line" & vbLf & "second line" & vbLf))
+        Assert.Equal({"first line", "second line"}, Values(text, "Text"))
+
+        ' EVT (filter 1) with the file's events, errors first.
+        Dim evtx = OpenThroughDialog(IO.Path.Combine(P.LogsFolder, "System.evtx"))
+        Assert.Equal(3, evtx.Rows.Count)
+
+        ' A .sql file opens its query in the editor; running it shows its rows.
+        Dim shown As String = Nothing
+        P.Answer(Of frmMultilineHighlightTextBox)(Sub(f)
+                                                      shown = f.Text
+                                                      f.btnOk.PerformClick()
+                                                  End Sub)
+        OpenThroughDialog(P.MakeFile("q.sql", "SELECT 'from sql' AS what" & vbLf))
+        Dim sqlView = ProgramWindow.WaitFor(Function() Application.OpenForms.OfType(Of frmEventLogView)().FirstOrDefault(Function(f) ProgramWindow.ResultTable(f)?.Columns.Contains("what")), 60)
+        Assert.Contains("from sql", shown)
+        Assert.Equal("from sql", ProgramWindow.ResultTable(sqlView).Rows(0)("what"))
+    End Sub
+
+    <Fact>
+    Public Sub EventLogViewRunsDefinesAndBatchesAndHighlightsErrors()
+        Dim view As frmEventLogView = Nothing
+        P.Main.Invoke(Sub()
+                          view = New frmEventLogView With {.Text = "batches"}
+                          P.Main.OpenMdiForm(view)
+                      End Sub)
+        Dim path = IO.Path.Combine(P.LogsFolder, "Application.evtx")
+        Dim qry = "-- define: Lvl 2" & vbLf &
+                  $"CREATE VIRTUAL TABLE logs USING ParsingModule('{path}', '-i:EVT');" & vbLf &
+                  "SELECT EventID FROM logs WHERE Level = #Lvl#" & vbLf & "UNION" & vbLf &
+                  "SELECT EventID FROM logs WHERE EventID = 104" & vbLf & "GO" & vbLf &
+                  "SELECT * FROM no_such_table" & vbLf
+        ' ExecuteQuery continues on the UI thread, so it is started there and its grid awaited here.
+        P.Post(Sub() view.ExecuteQuery(qry))
+        Dim t = ProgramWindow.WaitFor(Function() ProgramWindow.ResultTable(view), 60)
+        Assert.NotNull(t)
+        Assert.Equal({"101", "104"}, Values(t, "EventID").OrderBy(Function(x) x).ToArray())
+        Dim ds = DirectCast(ProgramWindow.GridOf(view).DataSource, DataSet)
+        Assert.Contains(ds.Tables.Cast(Of DataTable)(), Function(x) x.TableName.StartsWith("COMMAND EXECUTION ERROR ON BATCH"))
+    End Sub
+
+    <Fact>
+    Public Sub EventLogTreeListsLogsWithCountsAndOpensOne()
+        Dim tree = ProgramWindow.AllControls(P.Main).OfType(Of ucComputerEventLogsTreeBrowser)().Single()
+        Dim tl = DirectCast(ProgramWindow.Member(tree, "TreeList1"), DevExpress.XtraTreeList.TreeList)
+        P.Main.Invoke(Sub() ProgramWindow.CallPrivate(tree, "LoadNode", tl.Nodes(0)))
+        Dim logs = tl.Nodes(0).Nodes.Cast(Of DevExpress.XtraTreeList.Nodes.TreeListNode)().
+            Select(Function(n) CType(n.GetValue(ProgramWindow.Member(tree, "colName")), ComputerEventsTreeNodeInfo)).ToDictionary(Function(i) i.Name, Function(i) Convert.ToInt64(i.EventLogInfo("RecordCount")))
+        Assert.Equal(7L, logs("(all logs)"))
+        Assert.Equal(4L, logs("Application"))
+        Assert.Equal(3L, logs("System"))
+
+        P.Post(Sub() tree.OpenLogViewer("System", "(local)"))
+        Dim t = P.WaitForGrid("System [local]")
+        Assert.Equal(3, t.Rows.Count)
+    End Sub
+
+    <Fact>
+    Public Sub NewQueryCommandRunsTheEditedQueryOverTheSystemLog()
+        P.Answer(Of frmMultilineHighlightTextBox)(Sub(f)
+                                                      f.Text = f.Text.Replace("SELECT *", "SELECT EventID")
+                                                      f.btnOk.PerformClick()
+                                                  End Sub)
+        P.Post(Sub() ProgramWindow.CallPrivate(P.Main, "NewCustomQuery"))
+        Dim t = P.WaitForGrid("Custom Query")
+        Assert.Equal({"101", "102", "103"}, Values(t, "EventID"))
+    End Sub
+
+    <Fact>
+    Public Sub ConfigureDataSourceRunsTheQueryItBuilds()
+        Dim csv = OpenThroughDialog(P.MakeFile("cfg.csv", "Name,Value" & vbLf & "a,1" & vbLf & "b,5" & vbLf & "c,9" & vbLf))
+        Dim view = Application.OpenForms.OfType(Of frmEventLogView)().Last(Function(f) f.Text = "cfg.csv")
+        P.Answer(Of frmConfiugreDataSource)(Sub(f)
+                                                DirectCast(ProgramWindow.Member(f, "FilterEditorControl1"), DevExpress.DataAccess.UI.FilterEditorControl).FilterString = "[Name] <> 'b'"
+                                                Dim order = DirectCast(ProgramWindow.Member(f, "ddlOrderBy"), DevExpress.XtraEditors.ComboBoxEdit)
+                                                order.SelectedIndex = order.Properties.Items.IndexOf("Name")
+                                                DirectCast(ProgramWindow.Member(f, "ddlDesceding"), DevExpress.XtraEditors.ComboBoxEdit).EditValue = "Descending"
+                                                DirectCast(ProgramWindow.Member(f, "btnOk"), Button).PerformClick()
+                                            End Sub)
+        P.Post(Sub() ProgramWindow.CallPrivate(view, "ConfigureDataSource"))
+        Dim t = ProgramWindow.WaitFor(Function()
+                                          Dim r = ProgramWindow.ResultTable(view)
+                                          Return If(r IsNot Nothing AndAlso r.Rows.Count = 2, r, Nothing)
+                                      End Function, 60)
+        Assert.NotNull(t)
+        Assert.Equal({"c", "a"}, Values(t, "Name"))
+    End Sub
+End Class

@@ -1,0 +1,175 @@
+Imports System.Reflection
+Imports System.Threading
+Imports AlreLor.EventLogObserver
+Imports AlreLor.Services.RunningApplication
+Imports TestsShared
+
+''' <summary>
+''' The program started in this process as Main starts it (fresh settings folder, accepted EULA, the
+''' EVT logs folder set to a folder of .evtx files made here), and a small answerer that plays the
+''' user in the modal dialogs the program opens.
+''' </summary>
+Public Class ProgramWindow
+    Implements IDisposable
+
+    Public ReadOnly Folder As String = Path.Combine(Path.GetTempPath(), "elob-logs-" & Guid.NewGuid().ToString("N"))
+    Public ReadOnly LogsFolder As String = Path.Combine(Folder, "winevt")
+    Public ReadOnly Main As frmMain
+    Private ReadOnly m_Answers As New List(Of Func(Of Form, Boolean))
+
+    Public Sub New()
+        Directory.CreateDirectory(LogsFolder)
+        For Each ch In {"Application", "System"}
+            Dim events As New List(Of EvtxEvent)
+            For i = 1 To If(ch = "System", 3, 4)
+                events.Add(New EvtxEvent With {.Provider = "Prov" & ch, .EventId = 100 + i, .Level = If(i = 1, 2, 4), .Channel = ch,
+                           .TimeCreated = New DateTime(2026, 1, i, 10, 0, 0, DateTimeKind.Utc)}.AddData("Msg", ch & " event " & i))
+            Next
+            EvtxWriter.Write(Path.Combine(LogsFolder, ch & ".evtx"), events)
+        Next
+
+        Environment.SetEnvironmentVariable("XDG_DATA_HOME", Folder)
+        Dim ctx As New MyAppContext()
+        Dim opts As New ApplicationOptions With {.AppDataFolder = Path.Combine(Folder, "AppData"), .DefaultUserFilesFolder = Path.Combine(Folder, "Documents")}
+        opts.DefaultEvtProperties.LogsFolder = LogsFolder
+        Dim cfg As New ConfigurationManagerService(ctx.ApplicationName)
+        cfg.SetConfig($"EulaIsAccepted_{ctx.ApplicationNameAndVersion}", "True")
+        cfg.SetConfig("ApplicationDefaults", AlreLor.Utilities.SerializationHelpers.DumpObject(opts))
+        cfg.SetConfig("Preferences", CLng(MyAppSettings.PreferencesEnum.FastStart).ToString())
+
+        Dim mainMethod = GetType(MyAppContext).Assembly.GetType("AlreLor.EventLogObserver.Main").GetMethod("Main")
+        Dim ui As New Thread(Sub() mainMethod.Invoke(Nothing, New Object() {New String() {"-test:logs"}})) With {.IsBackground = True}
+        ui.SetApartmentState(ApartmentState.STA)
+        ui.Start()
+        Main = WaitFor(Function() Application.OpenForms.OfType(Of frmMain)().FirstOrDefault(Function(f) f.IsHandleCreated AndAlso f.Visible), 90)
+        Dim answerer As New Thread(AddressOf AnswerDialogs) With {.IsBackground = True}
+        answerer.Start()
+    End Sub
+
+    ''' <summary>Writes a file into the test folder and returns its path.</summary>
+    Public Function MakeFile(name As String, text As String) As String
+        Dim p = Path.Combine(Folder, name)
+        File.WriteAllText(p, text)
+        Return p
+    End Function
+
+    ''' <summary>The next modal dialog of type T (shown while the answer is pending) gets this answer.</summary>
+    Public Sub Answer(Of T As Form)(action As Action(Of T))
+        SyncLock m_Answers
+            m_Answers.Add(Function(f)
+                              If Not TypeOf f Is T Then Return False
+                              action(DirectCast(f, T))
+                              Return True
+                          End Function)
+        End SyncLock
+    End Sub
+
+    ''' <summary>The next file dialog is confirmed with the file name it was given.</summary>
+    Public Sub AnswerFileDialogOpen()
+        SyncLock m_Answers
+            m_Answers.Add(Function(f)
+                              If f.GetType().Name.IndexOf("FileDialog", StringComparison.OrdinalIgnoreCase) < 0 Then Return False
+                              AllControls(f).OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = "Open").PerformClick()
+                              Return True
+                          End Function)
+        End SyncLock
+    End Sub
+
+    Public ReadOnly Property PendingAnswers As Integer
+        Get
+            SyncLock m_Answers
+                Return m_Answers.Count
+            End SyncLock
+        End Get
+    End Property
+
+    Private Sub AnswerDialogs()
+        Do
+            Thread.Sleep(300)
+            Try
+                For Each f In Application.OpenForms.Cast(Of Form)().ToArray()
+                    If Not f.Visible OrElse Not f.Modal Then Continue For
+                    SyncLock m_Answers
+                        If m_Answers.Count = 0 Then Exit For
+                        Dim first = m_Answers(0)
+                        Dim handled As Boolean = False
+                        f.Invoke(Sub() handled = first(f))
+                        If handled Then m_Answers.RemoveAt(0)
+                    End SyncLock
+                Next
+            Catch ex As Exception
+                Trace.WriteLine(ex.ToString())
+            End Try
+        Loop
+    End Sub
+
+    ''' <summary>Runs on the program's UI thread without waiting (the command may open a modal dialog).</summary>
+    Public Sub Post(action As Action)
+        Main.BeginInvoke(action)
+    End Sub
+
+    Public Shared Function WaitFor(Of T As Class)(probe As Func(Of T), seconds As Integer) As T
+        Dim sw = Stopwatch.StartNew()
+        Do
+            Dim r As T = Nothing
+            Try
+                r = probe()
+            Catch
+            End Try
+            If r IsNot Nothing Then Return r
+            If sw.Elapsed.TotalSeconds > seconds Then Return Nothing
+            Thread.Sleep(250)
+        Loop
+    End Function
+
+    ''' <summary>The first result table of an open event-log view whose caption is the given one, once it has rows.</summary>
+    Public Function WaitForGrid(caption As String, Optional seconds As Integer = 60) As DataTable
+        Return WaitFor(Function()
+                           Dim v = Application.OpenForms.OfType(Of frmEventLogView)().LastOrDefault(Function(f) f.Text = caption)
+                           Dim t = ResultTable(v)
+                           Return If(t IsNot Nothing AndAlso t.Rows.Count > 0, t, Nothing)
+                       End Function, seconds)
+    End Function
+
+    Public Shared Function ResultTable(view As frmEventLogView) As DataTable
+        If view Is Nothing Then Return Nothing
+        Dim ds = TryCast(GridOf(view).DataSource, DataSet)
+        Return If(ds Is Nothing OrElse ds.Tables.Count = 0, Nothing, ds.Tables(0))
+    End Function
+
+    Public Shared Function GridOf(view As frmEventLogView) As AlreLor.WinForms.ucDatasetGridView
+        Return DirectCast(Member(view, "UcDatasetGridView1"), AlreLor.WinForms.ucDatasetGridView)
+    End Function
+
+    ''' <summary>A designer field (Friend WithEvents) of a program form.</summary>
+    Public Shared Function Member(owner As Object, name As String) As Object
+        Dim p = owner.GetType().GetProperty(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public)
+        If p IsNot Nothing Then Return p.GetValue(owner)
+        Return owner.GetType().GetField("_" & name, BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(owner)
+    End Function
+
+    Public Shared Function CallPrivate(owner As Object, name As String, ParamArray args As Object()) As Object
+        Return owner.GetType().GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).Invoke(owner, args)
+    End Function
+
+    Public Shared Function AllControls(c As Control) As IEnumerable(Of Control)
+        Dim all As New List(Of Control)
+        For Each child As Control In c.Controls
+            all.Add(child)
+            all.AddRange(AllControls(child))
+        Next
+        Return all
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Try
+            Directory.Delete(Folder, True)
+        Catch
+        End Try
+    End Sub
+End Class
+
+<CollectionDefinition("Program")>
+Public Class ProgramCollection
+    Implements ICollectionFixture(Of ProgramWindow)
+End Class
