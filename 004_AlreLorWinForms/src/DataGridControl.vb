@@ -1186,7 +1186,7 @@ Public Class DataGridControl
                 exportDelegates.Add(New frmFileSharingWizard.FileExportDelegate() With {
                 .FilePath = fullPath & "." & ext,
                 .ExportDelegate = Sub(f As String)
-                                      Me.Save(f, True)
+                                      Me.Save(f, False)
                                   End Sub
             })
             Next
@@ -1205,7 +1205,7 @@ Public Class DataGridControl
         Try
             Dim dir = System.IO.Path.GetTempPath()
             fname = System.IO.Path.Combine(dir, fname)
-            Save(fname, True)
+            Save(fname, False)
             CommonUiDialogs.ShowEmailClient(fname, True)
         Finally
             If System.IO.File.Exists(fname) Then

@@ -42,8 +42,9 @@ Public Class frmFileSharingWizard
         grdOptions = New System.Windows.Forms.PropertyGrid() With {.Location = New Point(12, 162), .Size = New Size(456, 250), .ToolbarVisible = False, .Anchor = AnchorStyles.Left Or AnchorStyles.Right Or AnchorStyles.Top Or AnchorStyles.Bottom}
         btnShare = New SimpleButton() With {.Text = "Share", .Location = New Point(312, 420), .Width = 75, .Anchor = AnchorStyles.Right Or AnchorStyles.Bottom}
         btnClose = New SimpleButton() With {.Text = "Close", .DialogResult = DialogResult.Cancel, .Location = New Point(393, 420), .Width = 75, .Anchor = AnchorStyles.Right Or AnchorStyles.Bottom}
-        Me.Controls.AddRange({lblFiles, lstFiles, lblService, cmbServices, grdOptions, btnShare, btnClose})
+        ' The size first, so that the anchored controls keep their places.
         Me.ClientSize = New Size(480, 454)
+        Me.Controls.AddRange({lblFiles, lstFiles, lblService, cmbServices, grdOptions, btnShare, btnClose})
         Me.CancelButton = btnClose
         Me.Text = "Share files"
         Me.StartPosition = FormStartPosition.CenterParent

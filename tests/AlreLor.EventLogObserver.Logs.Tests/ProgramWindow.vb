@@ -68,7 +68,8 @@ Public Class ProgramWindow
     Public Sub AnswerFileDialogOpen()
         SyncLock m_Answers
             m_Answers.Add(Function(f)
-                              If f.GetType().Name.IndexOf("FileDialog", StringComparison.OrdinalIgnoreCase) < 0 Then Return False
+                              ' Mono shows its file dialogs in a form nested in CommonDialog.
+                              If f.GetType().DeclaringType IsNot GetType(CommonDialog) Then Return False
                               AllControls(f).OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = "Open").PerformClick()
                               Return True
                           End Function)

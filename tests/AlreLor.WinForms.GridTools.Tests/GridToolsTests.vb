@@ -17,13 +17,23 @@ Public Class GridToolsTests
     End Sub
 
     <Fact>
-    Public Sub Find_ShowsPanelAndKeepsMatchingRows()
+    Public Sub Find_PanelFindsAndSetFilterKeepsTheFilter()
         Dim grid = ShowGrid()
         Run(grid, Cmd.ShowFindPanel)
-        Assert.True(grid.ActiveView.IsFindPanelVisible)
-        grid.ActiveView.FindFilterText = """message 2"""
-        Assert.Equal(1, grid.ActiveView.RowCount)
-        Assert.Equal(2, grid.ActiveView.GetRowCellValue(0, "Id"))
+        Dim view = grid.ActiveView
+        grid.GridControl.Controls.Find("teFind", True).Single().Text = """message 2"""
+        FindControl(Of Button)(grid.GridControl, "Find").PerformClick()
+        Assert.Equal(1, view.RowCount)
+        Assert.Equal(2, view.GetRowCellValue(0, "Id"))
+        ' "Set filter" turns the find text into a filter ANDed with the one already set.
+        FindControl(Of Button)(grid.GridControl, "Clear").PerformClick()
+        view.ActiveFilterString = "[Level] = 'Error'"
+        grid.GridControl.Controls.Find("teFind", True).Single().Text = "message 6"
+        FindControl(Of SimpleButton)(grid.GridControl, "Set filter").PerformClick()
+        Assert.Equal("", view.FindFilterText)
+        Assert.Contains("Contains([Message], 'message 6')", view.ActiveFilterString)
+        Assert.Equal(1, view.RowCount)
+        Assert.Equal(6, view.GetRowCellValue(0, "Id"))
     End Sub
 
     <Fact>
@@ -229,6 +239,24 @@ Public Class GridToolsTests
             Return counts
         End Using
     End Function
+
+    <Fact>
+    Public Sub Export_XlsKeepsLongTextDatesAndNumbers()
+        Dim dt = Events()
+        Dim longText = New String("é"c, 5000) & "Ω" & New String("x"c, 6000)
+        dt.Rows(0)("Message") = longText
+        Dim grid = ShowGrid(dt)
+        PresetFileDialogs.NextFile = Path.Combine(NewTempFolder(), "long.xls")
+        Run(grid, Cmd.SaveAs)
+        Using fs = File.OpenRead(PresetFileDialogs.NextFile), reader = ExcelDataReader.ExcelReaderFactory.CreateBinaryReader(fs)
+            reader.Read()
+            reader.Read()
+            Assert.Equal(longText, reader.GetString(4))
+            Assert.Equal(New Date(2024, 1, 1, 10, 0, 0), reader.GetDateTime(2))
+            reader.Read()
+            Assert.Equal(3.0, reader.GetDouble(3))
+        End Using
+    End Sub
 
     <Fact>
     Public Sub Export_AllTablesOfDatasetView()

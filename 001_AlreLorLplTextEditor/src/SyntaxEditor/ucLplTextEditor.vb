@@ -2071,7 +2071,7 @@ Public Class ucLplTextEditor
             emailText = Me.Text
 
         End If
-        WinForms.CommonUiDialogs.ShowEmailClient("Sending sample code", emailText, emailText & vbCrLf + "---------------" + vbCrLf &
+        WinForms.CommonUiDialogs.ShowEmailClient(New String() {}, "Sending sample code", emailText & vbCrLf + "---------------" + vbCrLf &
         String.Format("Sent from {0} from www.texteditor.example. Check it", CommonServiceProviders.AppContext?.ApplicationName), False)
 
     End Sub
