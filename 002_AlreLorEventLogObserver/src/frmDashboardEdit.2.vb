@@ -293,7 +293,7 @@ Partial Public Class frmDashboardEdit
             Exit Sub
         End If
 
-        If StringExtensions.IsIn(IO.Path.GetExtension(path), {".xml"}, True) Then
+        If StringExtensions.IsIn(IO.Path.GetExtension(path), {".xml"}, False) Then
             Me.Dashboard.LoadFromXml(path)
             Exit Sub
         End If

@@ -144,10 +144,9 @@ Public Class frmDashboardView
                                           .ExportDelegate = Sub(filepath As String) ucDashboardViewerEx.ExportDocument(filepath, False)
                                       })
 
-            ' File.Copy does not overwrite, so it throws if this temp path already exists.
             exportTableCollection.Add(New frmFileSharingWizard.FileExportDelegate With {
                                         .FilePath = tempLplFilePath,
-                                        .ExportDelegate = Sub(filepath As String) IO.File.Copy(ucDashboardViewerEx.OpenedFile.Path, filepath)
+                                        .ExportDelegate = Sub(filepath As String) IO.File.Copy(ucDashboardViewerEx.OpenedFile.Path, filepath, True)
                                       })
 
             CommonUiDialogs.ShowFileSharingWizard(exportTableCollection, False)

@@ -714,7 +714,7 @@ Public Class ucDatasetGridView
             Else
                 ' Only these extensions produce the multi-grid export. Any other extension (csv,
                 ' tsv, html, mht and so on) saves just the active grid, and the saved-file report
-                ' is suppressed.
+                ' comes from that grid's Save.
                 If fname.ToLower.EndsWith(".xlsx") Then
                     ExportToExcelXlsx(fname, PrintingHelpers.GetPrintingOptions(fname))
                 ElseIf fname.ToLower.EndsWith(".xls") Then
@@ -728,7 +728,7 @@ Public Class ucDatasetGridView
                 ElseIf fname.ToLower.EndsWith(".txt") Then
                     CreateCompositePrintingLink(New PrintingSystem()).ExportToText(fname, PrintingHelpers.GetPrintingOptions(fname))
                 Else
-                    ActiveGridControl.Save(fname)
+                    ActiveGridControl.Save(fname, bReportFileSaved)
                     bReportFileSaved = False
                 End If
             End If

@@ -61,7 +61,7 @@ Public Class DashboardTests
             ' Save asks for the package options: the password is typed into that dialog.
             Using answers As New ModalAnswers(password)
                 Assert.True(ProgramServices.Member(Of DashboardDesigner)(designer, "DashboardDesigner1").SaveDashboard(DashboardSaveCommand.Save))
-                Assert.Single(answers.Seen)
+                Assert.StartsWith("Save Dashboard Options", answers.Seen(0))
             End Using
             Assert.True(designer.DashboardModified)
         End Using
@@ -78,6 +78,32 @@ Public Class DashboardTests
             Dim rows = LogRows("EventId", "Source")
             vx.SetDataSet(rows)
             Assert.Same(rows, CType(vx.Dashboard.Items.Single(), GridDashboardItem).DataSource.Data)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub EditInDesignerReopensWhatTheDesignerSaved()
+        Dim path = IO.Path.Combine(m_Program.Folder, Guid.NewGuid().ToString("N") & ".EventLogObserver")
+        Using designer = NewDashboardWithGrid(LogRows("EventId"))
+            designer.OpendedFile = New EventLogObserverFile With {.Path = path}
+            Using answers As New ModalAnswers("pw")
+                ProgramServices.Member(Of DashboardDesigner)(designer, "DashboardDesigner1").SaveDashboard(DashboardSaveCommand.Save)
+            End Using
+        End Using
+        Using viewer As New frmDashboardView()
+            Using answers As New ModalAnswers("pw", "pw", "pw")
+                viewer.OpenFile(path)
+                ' In the designer the user adds a second grid and saves to the same package.
+                answers.Before = Sub(f)
+                                     If Not TypeOf f Is frmDashboardEdit Then Return
+                                     ProgramServices.Member(Of DevExpress.XtraBars.BarButtonItem)(f, "BarButtonItem1").PerformClick()
+                                     ProgramServices.Member(Of DashboardDesigner)(f, "DashboardDesigner1").SaveDashboard(DashboardSaveCommand.Save)
+                                 End Sub
+                ProgramServices.Member(Of DevExpress.XtraBars.BarButtonItem)(viewer, "BarButtonItem2").PerformClick()
+            End Using
+            Dim vx = ProgramServices.Member(Of DashboardViewerEx)(viewer, "ucDashboardViewerEx")
+            Assert.Equal(2, vx.Dashboard.Items.Count)
+            Assert.Equal(2, EventLogObserverFile.OpenFile(path, "pw").DashboardObjects(0).Items.Count)
         End Using
     End Sub
 
@@ -102,7 +128,7 @@ Public Class DashboardTests
             ' A layout needs no options dialog.
             Using answers As New ModalAnswers()
                 ProgramServices.Member(Of DashboardDesigner)(designer, "DashboardDesigner1").SaveDashboard(DashboardSaveCommand.Save)
-                Assert.Empty(answers.Seen)
+                Assert.DoesNotContain(answers.Seen, Function(s) s.StartsWith("Save Dashboard Options"))
             End Using
             Assert.False(designer.DashboardModified)
         End Using

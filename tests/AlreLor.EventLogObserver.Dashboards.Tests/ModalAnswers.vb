@@ -1,7 +1,7 @@
 ''' <summary>
-''' Answers the modal windows the code under test opens, in order: each answer is typed into the
-''' window's text box (when it has one) and confirmed with its accept button. Every window's
-''' caption and texts are kept in Seen.
+''' Answers the modal windows the code under test opens: the next answer is typed into a window
+''' with a text box and confirmed; a window without one is declined (its cancel button) or, with
+''' no cancel button, confirmed. Every window's caption and texts are kept in Seen.
 ''' </summary>
 Public NotInheritable Class ModalAnswers
     Implements IDisposable
@@ -10,6 +10,8 @@ Public NotInheritable Class ModalAnswers
     Private ReadOnly m_Answers As Queue(Of String)
     Private ReadOnly m_Handled As New HashSet(Of Form)
     Public ReadOnly Seen As New List(Of String)
+    ''' <summary>What the user does in a window before it is answered (may open further windows).</summary>
+    Public Property Before As Action(Of Form)
 
     Public Sub New(ParamArray answers() As String)
         m_Answers = New Queue(Of String)(answers)
@@ -22,10 +24,18 @@ Public NotInheritable Class ModalAnswers
             If Not f.Modal OrElse Not f.Visible OrElse m_Handled.Contains(f) Then Continue For
             m_Handled.Add(f)
             Seen.Add(f.Text & ": " & String.Join(" ", AllControls(f).Select(Function(c) c.Text)))
-            Dim text = If(m_Answers.Count > 0, m_Answers.Dequeue(), "")
+            Before?.Invoke(f)
             Dim box = AllControls(f).OfType(Of DevExpress.XtraEditors.TextEdit)().FirstOrDefault()
-            If box IsNot Nothing Then box.Text = text
-            If f.AcceptButton IsNot Nothing Then f.AcceptButton.PerformClick() Else f.Close()
+            If box IsNot Nothing Then
+                box.Text = If(m_Answers.Count > 0, m_Answers.Dequeue(), "")
+                f.AcceptButton.PerformClick()
+            ElseIf f.CancelButton IsNot Nothing Then
+                f.CancelButton.PerformClick()
+            ElseIf f.AcceptButton IsNot Nothing Then
+                f.AcceptButton.PerformClick()
+            Else
+                f.Close()
+            End If
         Next
     End Sub
 

@@ -17,7 +17,7 @@ Public Class ProgramServices
         Environment.SetEnvironmentVariable("XDG_DATA_HOME", Folder)
         GetType(MyAppContext).Assembly.GetType("AlreLor.EventLogObserver.Main").
             GetMethod("SetServices", BindingFlags.NonPublic Or BindingFlags.Static).Invoke(Nothing, Nothing)
-        ServiceProviders.Instance.SetProvider(Of AlreLor.Services.UI.IApplicationFormsService)(New MyAppFormsService(New frmMain()))
+        ServiceProviders.Instance.SetProvider(Of AlreLor.WinForms.Services.IApplicationFormsService)(New MyAppFormsService(New frmMain()))
     End Sub
 
     ''' <summary>A control or component field of a form (the designer declares them Friend).</summary>

@@ -52,6 +52,13 @@ Public Class LogsTests
         Dim sqlView = ProgramWindow.WaitFor(Function() Application.OpenForms.OfType(Of frmEventLogView)().FirstOrDefault(Function(f) ProgramWindow.ResultTable(f)?.Columns.Contains("what")), 60)
         Assert.Contains("from sql", shown)
         Assert.Equal("from sql", ProgramWindow.ResultTable(sqlView).Rows(0)("what"))
+
+        ' Saved dashboard data opens the dashboard view, with no file dialog and no text-lines grid.
+        Dim dashboard = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "UserDocs", "DefaultDashboard.EventLogObserver")
+        P.Post(Sub() P.Main.OpenFile(dashboard))
+        Assert.NotNull(ProgramWindow.WaitFor(Function() Application.OpenForms.OfType(Of frmDashboardView)().FirstOrDefault(), 60))
+        Thread.Sleep(2000)
+        Assert.DoesNotContain(Application.OpenForms.Cast(Of Form)(), Function(f) TypeOf f Is frmEventLogView AndAlso f.Text = "DefaultDashboard.EventLogObserver" OrElse f.GetType().DeclaringType Is GetType(CommonDialog))
     End Sub
 
     <Fact>

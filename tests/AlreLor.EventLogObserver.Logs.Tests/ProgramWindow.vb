@@ -53,7 +53,7 @@ Public Class ProgramWindow
         Return p
     End Function
 
-    ''' <summary>The next modal dialog of type T (shown while the answer is pending) gets this answer.</summary>
+    ''' <summary>The next modal dialog of type T gets this answer (pending answers are tried in the order given).</summary>
     Public Sub Answer(Of T As Form)(action As Action(Of T))
         SyncLock m_Answers
             m_Answers.Add(Function(f)
@@ -76,14 +76,6 @@ Public Class ProgramWindow
         End SyncLock
     End Sub
 
-    Public ReadOnly Property PendingAnswers As Integer
-        Get
-            SyncLock m_Answers
-                Return m_Answers.Count
-            End SyncLock
-        End Get
-    End Property
-
     Private Sub AnswerDialogs()
         Do
             Thread.Sleep(300)
@@ -91,11 +83,14 @@ Public Class ProgramWindow
                 For Each f In Application.OpenForms.Cast(Of Form)().ToArray()
                     If Not f.Visible OrElse Not f.Modal Then Continue For
                     SyncLock m_Answers
-                        If m_Answers.Count = 0 Then Exit For
-                        Dim first = m_Answers(0)
-                        Dim handled As Boolean = False
-                        f.Invoke(Sub() handled = first(f))
-                        If handled Then m_Answers.RemoveAt(0)
+                        For Each a In m_Answers.ToArray()
+                            Dim handled As Boolean = False
+                            f.Invoke(Sub() handled = a(f))
+                            If handled Then
+                                m_Answers.Remove(a)
+                                Exit For
+                            End If
+                        Next
                     End SyncLock
                 Next
             Catch ex As Exception
