@@ -25,7 +25,12 @@ Public Class LogsTests
 
     <Fact>
     Public Sub OpenFileShowsTheRowsOfEachKindOfLog()
-        Dim csv = OpenThroughDialog(P.MakeFile("open.csv", "Name,Value" & vbLf & "alpha,1" & vbLf & "beta,2" & vbLf))
+        ' A file dropped on the main window goes the same way.
+        Dim dropped = P.MakeFile("open.csv", "Name,Value" & vbLf & "alpha,1" & vbLf & "beta,2" & vbLf)
+        P.AnswerFileDialogOpen()
+        P.Post(Sub() ProgramWindow.CallPrivate(P.Main, "Form1_DragDrop", P.Main,
+                   New DragEventArgs(New DataObject(DataFormats.FileDrop, New String() {dropped}), 0, 0, 0, DragDropEffects.Copy, DragDropEffects.Copy)))
+        Dim csv = P.WaitForGrid("open.csv")
         Assert.Equal({"alpha", "beta"}, Values(csv, "Name"))
 
         Dim tsv = OpenThroughDialog(P.MakeFile("open.tsv", "Name" & vbTab & "Value" & vbLf & "gamma" & vbTab & "3" & vbLf))
@@ -69,18 +74,31 @@ Public Class LogsTests
                           P.Main.OpenMdiForm(view)
                       End Sub)
         Dim path = IO.Path.Combine(P.LogsFolder, "Application.evtx")
-        Dim qry = "-- define: Lvl 2" & vbLf &
-                  $"CREATE VIRTUAL TABLE logs USING ParsingModule('{path}', '-i:EVT');" & vbLf &
-                  "SELECT EventID FROM logs WHERE Level = #Lvl#" & vbLf & "UNION" & vbLf &
-                  "SELECT EventID FROM logs WHERE EventID = 104" & vbLf & "GO" & vbLf &
-                  "SELECT * FROM no_such_table" & vbLf
+        Dim include = P.MakeFile("create.sql", $"CREATE VIRTUAL TABLE logs USING ParsingModule('{path}', '-i:EVT');")
+        ' INCLUDE FILE, a define, inline VB (on by default), a UNION batch and a failing GO batch.
+        Dim qry = "-- define: Lvl 2" & vbCrLf &
+                  "-- INCLUDE FILE: " & include & vbCrLf &
+                  "SELECT EventID FROM logs WHERE Level = #Lvl#" & vbCrLf & "UNION" & vbCrLf &
+                  "SELECT EventID FROM logs WHERE EventID = <% Output.Append(100 + 4) %>" & vbCrLf & "GO" & vbCrLf &
+                  "SELECT * FROM no_such_table" & vbCrLf
         ' ExecuteQuery continues on the UI thread, so it is started there and its grid awaited here.
         P.Post(Sub() view.ExecuteQuery(qry))
-        Dim t = ProgramWindow.WaitFor(Function() ProgramWindow.ResultTable(view), 60)
+        Dim t = ProgramWindow.WaitFor(Function() ProgramWindow.ResultTable(view), 120)
         Assert.NotNull(t)
         Assert.Equal({"101", "104"}, Values(t, "EventID").OrderBy(Function(x) x).ToArray())
         Dim ds = DirectCast(ProgramWindow.GridOf(view).DataSource, DataSet)
         Assert.Contains(ds.Tables.Cast(Of DataTable)(), Function(x) x.TableName.StartsWith("COMMAND EXECUTION ERROR ON BATCH"))
+
+        ' Reload while a long query runs cancels it; the next Reload runs the last good query again.
+        Dim reload As New DevExpress.XtraBars.BarButtonItem With {.Tag = "Reload"}
+        Dim running As Task(Of String) = Nothing
+        P.Main.Invoke(Sub() running = view.ExecuteQuery("WITH RECURSIVE c(x) AS (SELECT 1 UNION ALL SELECT x + 1 FROM c LIMIT 3000000000) SELECT count(*) AS n FROM c"))
+        Thread.Sleep(1500)
+        Assert.False(running.IsCompleted)
+        Dim cts = view.GetType().GetField("m_CancelationTokenSource", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(view)
+        IO.File.WriteAllText("/tmp/h57/cts.txt", If(cts Is Nothing, "nothing", "set"))
+        P.Main.Invoke(Sub() view.ExecuteCommand(reload, Nothing))
+        Assert.True(running.Wait(20000))
     End Sub
 
     <Fact>

@@ -16,24 +16,28 @@ Public Class SharingWizardTests
         Dim grid As New DataGridControl() With {.Caption = "Events"}
         grid.DataSource = SampleTable()
         Dim wizard As frmFileSharingWizard = Nothing
+        Dim clicked = False
         Dim closedByTest = False
         Using timer As New Timer() With {.Interval = 50}
             AddHandler timer.Tick,
                 Sub()
+                    wizard = Application.OpenForms.OfType(Of frmFileSharingWizard)().FirstOrDefault()
                     Dim shareButton = wizard?.Controls.OfType(Of SimpleButton)().Single(Function(b) b.Text = "Share")
-                    If wizard Is Nothing Then
-                        wizard = Application.OpenForms.OfType(Of frmFileSharingWizard)().FirstOrDefault()
-                        If wizard Is Nothing OrElse Not wizard.Visible Then wizard = Nothing : Return
+                    If wizard Is Nothing OrElse Not wizard.Visible OrElse Not shareButton.CanSelect Then Return
+                    Dim services = wizard.Controls.OfType(Of ComboBox)().Single()
+                    If services.Items.Count = 0 Then Return
+                    If Not clicked Then
                         Dim files = wizard.Controls.OfType(Of CheckedListBox)().Single()
                         For i = 0 To files.Items.Count - 1
                             files.SetItemChecked(i, formats.Contains(Path.GetExtension(files.Items(i).ToString()).TrimStart("."c)))
                         Next
-                        Dim services = wizard.Controls.OfType(Of ComboBox)().Single()
                         services.SelectedItem = services.Items.Cast(Of Object)().Single(Function(s) s.GetType().Name = "LocalFileSender")
                         CallByName(services.SelectedItem, "FolderName", CallType.Set, folder)
                         CallByName(services.SelectedItem, "Overwrite", CallType.Set, overwrite)
-                        wizard.Controls.OfType(Of SimpleButton)().Single(Function(b) b.Text = "Share").PerformClick()
-                    ElseIf wizard.Visible AndAlso shareButton.Enabled Then
+                        shareButton.PerformClick()
+                        ' The click disables the button until the sender has answered.
+                        clicked = Not shareButton.Enabled
+                    ElseIf shareButton.Enabled Then
                         closedByTest = True
                         wizard.Close()
                     End If
@@ -41,7 +45,7 @@ Public Class SharingWizardTests
             timer.Start()
             grid.ExecuteToolbarCommand(DataGridControl.ToolbarCommands.Share.ToString())
         End Using
-        Assert.NotNull(wizard)
+        Assert.True(clicked)
         Return Not closedByTest
     End Function
 
