@@ -94,11 +94,15 @@ Public Class DashboardTests
             Using answers As New ModalAnswers("pw", "pw", "pw")
                 viewer.OpenFile(path)
                 ' In the designer the user adds a second grid and saves to the same package.
-                answers.Before = Sub(f)
-                                     If Not TypeOf f Is frmDashboardEdit Then Return
-                                     ProgramServices.Member(Of DevExpress.XtraBars.BarButtonItem)(f, "BarButtonItem1").PerformClick()
-                                     ProgramServices.Member(Of DashboardDesigner)(f, "DashboardDesigner1").SaveDashboard(DashboardSaveCommand.Save)
-                                 End Sub
+                answers.Before = Function(f)
+                                     If Not TypeOf f Is frmDashboardEdit Then Return False
+                                     f.BeginInvoke(Sub()
+                                                       ProgramServices.Member(Of DevExpress.XtraBars.BarButtonItem)(f, "BarButtonItem1").PerformClick()
+                                                       ProgramServices.Member(Of DashboardDesigner)(f, "DashboardDesigner1").SaveDashboard(DashboardSaveCommand.Save)
+                                                       f.Close()
+                                                   End Sub)
+                                     Return True
+                                 End Function
                 ProgramServices.Member(Of DevExpress.XtraBars.BarButtonItem)(viewer, "BarButtonItem2").PerformClick()
             End Using
             Dim vx = ProgramServices.Member(Of DashboardViewerEx)(viewer, "ucDashboardViewerEx")

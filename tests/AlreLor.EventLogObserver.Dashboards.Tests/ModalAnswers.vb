@@ -10,8 +10,8 @@ Public NotInheritable Class ModalAnswers
     Private ReadOnly m_Answers As Queue(Of String)
     Private ReadOnly m_Handled As New HashSet(Of Form)
     Public ReadOnly Seen As New List(Of String)
-    ''' <summary>What the user does in a window before it is answered (may open further windows).</summary>
-    Public Property Before As Action(Of Form)
+    ''' <summary>What the user does in a window; True when that also closes it (no answer is given then).</summary>
+    Public Property Before As Func(Of Form, Boolean)
 
     Public Sub New(ParamArray answers() As String)
         m_Answers = New Queue(Of String)(answers)
@@ -24,7 +24,7 @@ Public NotInheritable Class ModalAnswers
             If Not f.Modal OrElse Not f.Visible OrElse m_Handled.Contains(f) Then Continue For
             m_Handled.Add(f)
             Seen.Add(f.Text & ": " & String.Join(" ", AllControls(f).Select(Function(c) c.Text)))
-            Before?.Invoke(f)
+            If Before IsNot Nothing AndAlso Before(f) Then Continue For
             Dim box = AllControls(f).OfType(Of DevExpress.XtraEditors.TextEdit)().FirstOrDefault()
             If box IsNot Nothing Then
                 box.Text = If(m_Answers.Count > 0, m_Answers.Dequeue(), "")

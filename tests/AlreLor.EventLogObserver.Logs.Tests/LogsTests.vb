@@ -92,13 +92,12 @@ Public Class LogsTests
         ' Reload while a long query runs cancels it; the next Reload runs the last good query again.
         Dim reload As New DevExpress.XtraBars.BarButtonItem With {.Tag = "Reload"}
         Dim running As Task(Of String) = Nothing
-        P.Main.Invoke(Sub() running = view.ExecuteQuery("WITH RECURSIVE c(x) AS (SELECT 1 UNION ALL SELECT x + 1 FROM c LIMIT 3000000000) SELECT count(*) AS n FROM c"))
+        P.Main.Invoke(Sub() running = view.ExecuteQuery("WITH RECURSIVE c(x) AS (SELECT 1 UNION ALL SELECT x + 1 FROM c LIMIT 20000000) SELECT x FROM c"))
         Thread.Sleep(1500)
         Assert.False(running.IsCompleted)
-        Dim cts = view.GetType().GetField("m_CancelationTokenSource", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(view)
-        IO.File.WriteAllText("/tmp/h57/cts.txt", If(cts Is Nothing, "nothing", "set"))
         P.Main.Invoke(Sub() view.ExecuteCommand(reload, Nothing))
         Assert.True(running.Wait(20000))
+        Assert.InRange(ProgramWindow.ResultTable(view).Rows.Count, 1, 19999999)
     End Sub
 
     <Fact>
