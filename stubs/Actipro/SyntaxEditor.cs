@@ -360,6 +360,34 @@ namespace ActiproSoftware.SyntaxEditor
         protected override void OnFontChanged(EventArgs e) { base.OnFontChanged(e); _runs = null; ScheduleRecolor(); }
         protected override void OnForeColorChanged(EventArgs e) { base.OnForeColorChanged(e); ScheduleRecolor(); }
 
+        protected override void WndProc(ref Message m)
+        {
+            base.WndProc(ref m);
+            if (m.Msg == 0x000F) DrawMarks();
+        }
+
+        /// <summary>Underlines the Mark All matches over the painted text (Mono's text box does not paint RTF underlines).</summary>
+        private void DrawMarks()
+        {
+            var layer = _document?.SpanIndicatorLayers["FindReplaceMarkAll"];
+            if (layer == null || layer.Count == 0 || !IsHandleCreated || TextLength != _document.Length) return;
+            string text = _document.Text;
+            using (var g = CreateGraphics())
+            using (var pen = new Pen(ForeColor))
+                foreach (var ind in layer.Indicators)
+                    for (int s = Math.Max(0, ind.TextRange.FirstOffset), end = Math.Min(text.Length, ind.TextRange.LastOffset); s < end;)
+                    {
+                        int nl = text.IndexOf('\n', s, end - s), e = nl < 0 ? end : nl;
+                        if (e > s)
+                        {
+                            Point a = GetPositionFromCharIndex(s), b = GetPositionFromCharIndex(e - 1);
+                            int x2 = e < text.Length && text[e] != '\n' ? GetPositionFromCharIndex(e).X : b.X + TextRenderer.MeasureText(g, text[e - 1].ToString(), Font, Size.Empty, TextFormatFlags.NoPadding).Width, y = a.Y + Font.Height;
+                            if (y >= 0 && y < ClientSize.Height) g.DrawLine(pen, a.X, y, x2, y);
+                        }
+                        s = e + 1;
+                    }
+        }
+
         // ----- view → document -----
         protected override void OnTextChanged(EventArgs e)
         {

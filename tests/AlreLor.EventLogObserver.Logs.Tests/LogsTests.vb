@@ -67,7 +67,7 @@ Public Class LogsTests
     End Sub
 
     <Fact>
-    Public Sub EventLogViewRunsDefinesAndBatchesAndHighlightsErrors()
+    Public Sub EventLogViewPreprocessesSplitsAndCancelsQueries()
         Dim view As frmEventLogView = Nothing
         P.Main.Invoke(Sub()
                           view = New frmEventLogView With {.Text = "batches"}
@@ -98,6 +98,36 @@ Public Class LogsTests
         P.Main.Invoke(Sub() view.ExecuteCommand(reload, Nothing))
         Assert.True(running.Wait(20000))
         Assert.InRange(ProgramWindow.ResultTable(view).Rows.Count, 1, 19999999)
+    End Sub
+
+    <Fact>
+    Public Sub CreateMapForAnEvtxECmdRowSavesTheEditedMap()
+        Dim view As frmEventLogView = Nothing
+        P.Main.Invoke(Sub()
+                          view = New frmEventLogView With {.Text = "evtxecmd"}
+                          view.QueryOptions.InputType = "EVTXECMD"
+                          view.QueryOptions.DataSourcePath = IO.Path.Combine(P.LogsFolder, "System.evtx")
+                          P.Main.OpenMdiForm(view)
+                      End Sub)
+        P.Post(Sub() view.ExecuteQuery(view.QueryOptions.GetQuery()))
+        Assert.Equal(3, ProgramWindow.WaitFor(Function() ProgramWindow.ResultTable(view), 60).Rows.Count)
+
+        Dim mapFile = IO.Path.Combine(P.Folder, "System_ProvSystem_101.map")
+        Dim template As String = Nothing
+        P.Answer(Of frmMultilineHighlightTextBox)(Sub(f)
+                                                      template = f.Text
+                                                      f.btnOk.PerformClick()
+                                                  End Sub)
+        P.AnswerFileDialog("Save", mapFile)
+        P.Post(Sub()
+                   Dim grid = ProgramWindow.GridOf(view).ActiveGridControl
+                   Dim menu As New DevExpress.Utils.Menu.DXPopupMenu()
+                   ProgramWindow.CallPrivate(view, "UcDatasetGridView1_CreateRowIndicatorContextMenuEvent", grid, menu, 0)
+                   menu.Items.Cast(Of DevExpress.Utils.Menu.DXMenuItem)().Single(Function(i) i.Caption = "Create map for this event").GenerateClickEvent()
+               End Sub)
+        Assert.NotNull(ProgramWindow.WaitFor(Function() If(File.Exists(mapFile), mapFile, Nothing), 60))
+        Assert.Contains("EventId: 101", File.ReadAllText(mapFile))
+        Assert.Contains("Channel: System", template)
     End Sub
 
     <Fact>

@@ -66,11 +66,17 @@ Public Class ProgramWindow
 
     ''' <summary>The next file dialog is confirmed with the file name it was given.</summary>
     Public Sub AnswerFileDialogOpen()
+        AnswerFileDialog("Open", Nothing)
+    End Sub
+
+    ''' <summary>The next file dialog gets this file name (when one is given) and its button is pressed.</summary>
+    Public Sub AnswerFileDialog(button As String, fileName As String)
         SyncLock m_Answers
             m_Answers.Add(Function(f)
                               ' Mono shows its file dialogs in a form nested in CommonDialog.
                               If f.GetType().DeclaringType IsNot GetType(CommonDialog) Then Return False
-                              AllControls(f).OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = "Open").PerformClick()
+                              If fileName IsNot Nothing Then AllControls(f).OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = fileName
+                              AllControls(f).OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = button).PerformClick()
                               Return True
                           End Function)
         End SyncLock

@@ -557,10 +557,28 @@ namespace DevExpress.XtraEditors
     /// <summary>Two panels with a splitter; Horizontal = panels side by side.</summary>
     public class SplitContainerControl : SplitContainer
     {
-        public SplitContainerControl() { Orientation = Orientation.Vertical; }
+        public SplitContainerControl() { Orientation = Orientation.Vertical; SplitterMoved += (s, e) => { if (!_applying) _pos = -1; }; }
         public bool Horizontal { get => Orientation == Orientation.Vertical; set => Orientation = value ? Orientation.Vertical : Orientation.Horizontal; }
         public new SplitFixedPanel FixedPanel { get => (SplitFixedPanel)(int)base.FixedPanel; set => base.FixedPanel = (System.Windows.Forms.FixedPanel)(int)value; }
-        public int SplitterPosition { get => SplitterDistance; set { try { SplitterDistance = Math.Max(0, value); } catch (InvalidOperationException) { } catch (ArgumentException) { } } }
+        /// <summary>The size of the fixed panel (Panel2 when it is the fixed one, else Panel1); kept through resizes until the user moves the splitter.</summary>
+        public int SplitterPosition
+        {
+            get => base.FixedPanel == System.Windows.Forms.FixedPanel.Panel2 ? Extent - SplitterDistance - SplitterWidth : SplitterDistance;
+            set { _pos = value; ApplyPosition(); }
+        }
+        private int _pos = -1;
+        private bool _applying;
+        private int Extent => Orientation == Orientation.Vertical ? Width : Height;
+        private void ApplyPosition()
+        {
+            if (_pos < 0) return;
+            int d = base.FixedPanel == System.Windows.Forms.FixedPanel.Panel2 ? Extent - _pos - SplitterWidth : _pos;
+            _applying = true;
+            try { SplitterDistance = Math.Max(0, d); } catch (InvalidOperationException) { } catch (ArgumentException) { }
+            finally { _applying = false; }
+        }
+        protected override void OnSizeChanged(EventArgs e) { base.OnSizeChanged(e); ApplyPosition(); }
+
         public bool IsSplitterFixed2 { get; set; }
         public SplitPanelVisibility PanelVisibility
         {
