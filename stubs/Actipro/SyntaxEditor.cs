@@ -362,6 +362,7 @@ namespace ActiproSoftware.SyntaxEditor
 
         protected override void WndProc(ref Message m)
         {
+            if (m.Msg == 0x100 || m.Msg == 0x102) Console.Error.WriteLine("DBG WM " + m.Msg.ToString("x") + " " + m.WParam);
             base.WndProc(ref m);
             if (m.Msg == 0x000F) DrawMarks();
         }
@@ -442,6 +443,7 @@ namespace ActiproSoftware.SyntaxEditor
         // ----- keyboard -----
         protected override bool ProcessCmdKey(ref Message msg, Keys keyData)
         {
+            Console.Error.WriteLine("DBG PCK " + keyData + " focused=" + Focused);
             var ml = IntelliPrompt.MemberList;
             if (ml.Visible)
             {
@@ -502,6 +504,7 @@ namespace ActiproSoftware.SyntaxEditor
 
         protected override void OnKeyPress(KeyPressEventArgs e)
         {
+            Console.Error.WriteLine("DBG KP " + (int)e.KeyChar + " h=" + e.Handled + " ro=" + _document.ReadOnly);
             base.OnKeyPress(e);
             if (e.Handled || _document.ReadOnly) return;
             char c = e.KeyChar == '\r' ? '\n' : e.KeyChar;
