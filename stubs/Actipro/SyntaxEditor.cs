@@ -362,7 +362,6 @@ namespace ActiproSoftware.SyntaxEditor
 
         protected override void WndProc(ref Message m)
         {
-            if (m.Msg == 0x100 || m.Msg == 0x102) Console.Error.WriteLine("DBG WM " + m.Msg.ToString("x") + " " + m.WParam);
             base.WndProc(ref m);
             if (m.Msg == 0x000F) DrawMarks();
         }
@@ -443,7 +442,6 @@ namespace ActiproSoftware.SyntaxEditor
         // ----- keyboard -----
         protected override bool ProcessCmdKey(ref Message msg, Keys keyData)
         {
-            Console.Error.WriteLine("DBG PCK " + keyData + " focused=" + Focused);
             var ml = IntelliPrompt.MemberList;
             if (ml.Visible)
             {
@@ -504,7 +502,6 @@ namespace ActiproSoftware.SyntaxEditor
 
         protected override void OnKeyPress(KeyPressEventArgs e)
         {
-            Console.Error.WriteLine("DBG KP " + (int)e.KeyChar + " h=" + e.Handled + " ro=" + _document.ReadOnly);
             base.OnKeyPress(e);
             if (e.Handled || _document.ReadOnly) return;
             char c = e.KeyChar == '\r' ? '\n' : e.KeyChar;
@@ -557,6 +554,7 @@ namespace ActiproSoftware.SyntaxEditor
             var args = new EditorViewMouseEventArgs(SelectedView, e.Button, e.Clicks, e.X, e.Y, e.Delta, HitTest(e.Location));
             ViewMouseDown?.Invoke(this, args);
             if (!args.Cancel) base.OnMouseDown(e);
+            if (!Focused) Focus(); // Mono leaves the focus on a closed window's control (e.g. the find form's) and a click does not take it back
         }
 
         protected override void OnMouseUp(MouseEventArgs e)

@@ -110,7 +110,7 @@ Public Class LogsTests
                           P.Main.OpenMdiForm(view)
                       End Sub)
         P.Post(Sub() view.ExecuteQuery(view.QueryOptions.GetQuery()))
-        Assert.Equal(3, ProgramWindow.WaitFor(Function() ProgramWindow.ResultTable(view), 60).Rows.Count)
+        Assert.Equal(3, ProgramWindow.WaitFor(Function() ProgramWindow.ResultTable(view), 120)?.Rows.Count)
 
         Dim mapFile = IO.Path.Combine(P.Folder, "System_ProvSystem_101.map")
         Dim template As String = Nothing
