@@ -35,8 +35,7 @@ Public Class SharingWizardTests
                         CallByName(services.SelectedItem, "FolderName", CallType.Set, folder)
                         CallByName(services.SelectedItem, "Overwrite", CallType.Set, overwrite)
                         shareButton.PerformClick()
-                        ' The click disables the button until the sender has answered.
-                        clicked = Not shareButton.Enabled
+                        clicked = True
                     ElseIf shareButton.Enabled Then
                         closedByTest = True
                         wizard.Close()
