@@ -31,10 +31,10 @@ Public Class frmMultilineHighlightTextBox
     End Sub
 
     ''' <summary>
-    ''' The editor text. The base Form reads Text while it is being built, before the editor exists;
-    ''' until then this is the caption.
+    ''' The editor text. It shadows the caption, which the window and the forms service keep reading
+    ''' through Form.Text (MyBase.Text here).
     ''' </summary>
-    Public Overrides Property Text As String
+    Public Shadows Property Text As String
         Get
             If txtEditor Is Nothing Then Return MyBase.Text
             Return txtEditor.Text

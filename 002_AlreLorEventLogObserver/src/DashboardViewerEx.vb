@@ -53,6 +53,8 @@ Public Class DashboardViewerEx
             If value IsNot Me.Dashboard Then
                 Me.DisposeDashboard()
                 MyBase.Dashboard = value
+                ' A layout reopened after Edit in Designer names its sources as SetDataSet did (DataSource1...), not ExcelData: give them the rows again.
+                If m_DataSet IsNot Nothing Then SetDataSet(m_DataSet)
             End If
         End Set
     End Property

@@ -99,14 +99,15 @@ Module Main
                     S = "AlreLor Software offers " & CommonServiceProviders.AppContext.Extensions.TrialPeriod & " days evaluation for the users to test and evaluate " & CommonServiceProviders.AppContext.ApplicationName & ". If you want to use it further you will have to buy the license from www.alrelor.com. Do you have a license code?"
                     If CommonServiceProviders.MessageBox.ShowConfirm(S, "") Then
                         Dim fEntr As New frmRegisterProduct
-                        If System.Environment.UserInteractive Then fEntr.ShowDialog()
+                        If System.Environment.UserInteractive OrElse Type.GetType("Mono.Runtime") IsNot Nothing Then fEntr.ShowDialog()
                     Else
                         Dim sf As New frmAbout
-                        If System.Environment.UserInteractive Then sf.ShowDialog()
+                        If System.Environment.UserInteractive OrElse Type.GetType("Mono.Runtime") IsNot Nothing Then sf.ShowDialog()
                     End If
                     ' Registration is checked again after either dialog, and if it is still
                     ' missing, Main returns. When the session is not interactive no dialog is
-                    ' shown, so an unregistered copy past its trial always stops here.
+                    ' shown, so an unregistered copy past its trial always stops here. (Mono's
+                    ' UserInteractive is always False, so under Mono the dialogs are shown.)
                     If CommonServiceProviders.AppContext.Extensions.License.IsRegisteredProduct = False Then Return
                 End If
             End If
@@ -267,10 +268,15 @@ Module Main
         ' This runs after every successful connection open, so each connection gets the parsing
         ' module and the extensions. The first extension that throws skips all the ones after it,
         ' but the connection stays open.
+        ' Each connection's module is disposed when that connection closes, while SQLite still holds
+        ' it: a database kept open by an undisposed command would otherwise outlive the module, whose
+        ' finalizer then calls SQLite with callbacks already collected.
+        Dim connectionModules As New System.Runtime.CompilerServices.ConditionalWeakTable(Of System.Data.SQLite.SQLiteConnection, PortableLogParser.Common.ParsingModule)
         Dim afterSucesfullConnectionOpen As Action(Of System.Data.SQLite.SQLiteConnection) = Sub(_cnn)
                                                                                Try
                                                                                    Dim _pm As New PortableLogParser.Common.ParsingModule()
                                                                                    _cnn.CreateModule(_pm)
+                                                                                   connectionModules.Add(_cnn, _pm)
                                                                                    _cnn.LoadExtension("SQLite.Interop.dll", "sqlite3_completion_init")
                                                                                    _cnn.LoadExtension("SQLite.Interop.dll", "sqlite3_xml_init")
                                                                                    _cnn.LoadExtension("SQLite.Interop.dll", "sqlite3_json_init")
@@ -308,6 +314,13 @@ Module Main
                                                                                End Try
                                                                            End Sub
         AddHandler System.Data.SQLite.SQLiteConnection.Changed, Sub(sender, e) If e.EventType = System.Data.SQLite.SQLiteConnectionEventType.Opened Then afterSucesfullConnectionOpen(CType(sender, System.Data.SQLite.SQLiteConnection))
+        AddHandler System.Data.SQLite.SQLiteConnection.Changed, Sub(sender, e)
+                                                                    Dim _pm As PortableLogParser.Common.ParsingModule = Nothing
+                                                                    If e.EventType = System.Data.SQLite.SQLiteConnectionEventType.Closing AndAlso connectionModules.TryGetValue(CType(sender, System.Data.SQLite.SQLiteConnection), _pm) Then
+                                                                        connectionModules.Remove(CType(sender, System.Data.SQLite.SQLiteConnection))
+                                                                        _pm.Dispose()
+                                                                    End If
+                                                                End Sub
 
 
     End Sub

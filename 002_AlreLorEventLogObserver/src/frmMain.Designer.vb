@@ -293,6 +293,7 @@ Partial Class frmMain
         Me.grpTools.ItemLinks.Add(Me.BarButtonItem9)
         Me.grpTools.ItemLinks.Add(Me.BarButtonItem16)
         Me.grpTools.ItemLinks.Add(BarButtonItem22)
+        Me.grpTools.ItemLinks.Add(New DevExpress.XtraBars.BarButtonItem(Me.RibbonControl1.Manager, "Edit Data Connection"))
         Me.grpTools.Name = "grpTools"
         Me.grpTools.Text = "Tools"
         '

@@ -132,7 +132,7 @@ Public Class frmMain
         End Try
     End Sub
     Private Sub EditDataConnection()
-        Dim fi As String = GlobalProperties.CommonFileDialogs.ShowOpenFile(String.Format("Encrypted data connection file|*.{0}", ".dtasrccfgllenc"), 0, WinForms.XtraDataSources.FileDataSourcesStorageSercive.GlobalDbConnectionStorageLocation)
+        Dim fi As String = GlobalProperties.CommonFileDialogs.ShowOpenFile(String.Format("Encrypted data connection file|*{0}", ".dtasrccfgllenc"), 0, WinForms.XtraDataSources.FileDataSourcesStorageSercive.GlobalDbConnectionStorageLocation)
         If Not String.IsNullOrEmpty(fi) Then
             WinForms.XtraDataSources.XtraDataSourcesHelpers.EditSavedConnection(fi, Me)
         End If

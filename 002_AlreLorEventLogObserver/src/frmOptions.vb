@@ -26,8 +26,8 @@ Public Class frmOptions
         pgPreferences.Controls.Add(chkWriteOutputToLogFile)
         tabs.TabPages.AddRange({pgOptions, pgPreferences})
 
-        btnOk = New Button With {.Text = "OK", .Width = 90}
-        btnCancel = New Button With {.Text = "Cancel", .Width = 90}
+        btnOk = New Button With {.Text = "OK", .Width = 90, .AutoSize = True}
+        btnCancel = New Button With {.Text = "Cancel", .Width = 90, .AutoSize = True}
         Dim pnlButtons As New FlowLayoutPanel With {.Dock = DockStyle.Bottom, .Height = 40, .FlowDirection = FlowDirection.RightToLeft, .Padding = New Padding(6)}
         pnlButtons.Controls.AddRange({btnCancel, btnOk})
 

@@ -30,8 +30,8 @@ Public Class frmConditionsEditor
         btnRemove = New SimpleButton() With {.Text = "Remove", .Location = New Point(115, 320), .Width = 97, .Anchor = AnchorStyles.Left Or AnchorStyles.Bottom}
         ConditionsItem1 = New ConditionsItem() With {.Location = New Point(224, 12), .Size = New Size(420, 300), .Anchor = AnchorStyles.Left Or AnchorStyles.Top Or AnchorStyles.Right Or AnchorStyles.Bottom}
         btnClose = New SimpleButton() With {.Text = "Close", .DialogResult = DialogResult.OK, .Location = New Point(569, 320), .Width = 75, .Anchor = AnchorStyles.Right Or AnchorStyles.Bottom}
-        Me.Controls.AddRange({lstConditions, btnAdd, btnRemove, ConditionsItem1, btnClose})
         Me.ClientSize = New Size(656, 354)
+        Me.Controls.AddRange({lstConditions, btnAdd, btnRemove, ConditionsItem1, btnClose})
         Me.AcceptButton = btnClose
         Me.CancelButton = btnClose
         Me.Text = "Conditional formatting: " & If(m_Column Is Nothing, "", If(String.IsNullOrEmpty(m_Column.Caption), m_Column.FieldName, m_Column.Caption))

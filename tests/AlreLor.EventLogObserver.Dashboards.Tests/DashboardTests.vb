@@ -112,6 +112,64 @@ Public Class DashboardTests
     End Sub
 
     <Fact>
+    Public Sub DashboardSavedByEditInDesignerShowsTheLogRowsAgain()
+        Dim path = IO.Path.Combine(m_Program.Folder, Guid.NewGuid().ToString("N") & ".EventLogObserver")
+        Using designer = NewDashboardWithGrid(LogRows("EventId", "Source"))
+            designer.OpendedFile = New EventLogObserverFile With {.Path = path}
+            Using answers As New ModalAnswers("")
+                ProgramServices.Member(Of DashboardDesigner)(designer, "DashboardDesigner1").SaveDashboard(DashboardSaveCommand.Save)
+            End Using
+        End Using
+        ' As a log grid opens a dashboard file: the package, then the grid's rows.
+        Using viewer As New frmDashboardView(), answers As New ModalAnswers("")
+            viewer.OpenFile(path)
+            Dim vx = ProgramServices.Member(Of DashboardViewerEx)(viewer, "ucDashboardViewerEx")
+            Dim rows = LogRows("EventId", "Source")
+            rows.Rows.Add(7, "second")
+            vx.SetDataSet(rows)
+            answers.Before = Function(f)
+                                 If Not TypeOf f Is frmDashboardEdit Then Return False
+                                 f.BeginInvoke(Sub()
+                                                   ProgramServices.Member(Of DevExpress.XtraBars.BarButtonItem)(f, "BarButtonItem1").PerformClick()
+                                                   ProgramServices.Member(Of DashboardDesigner)(f, "DashboardDesigner1").SaveDashboard(DashboardSaveCommand.Save)
+                                                   f.Close()
+                                               End Sub)
+                                 Return True
+                             End Function
+            ProgramServices.Member(Of DevExpress.XtraBars.BarButtonItem)(viewer, "BarButtonItem2").PerformClick()
+            Assert.Equal(2, vx.Dashboard.Items.Count)
+            For Each item In vx.Dashboard.Items
+                Assert.Equal(2, vx.GetUnderlyingData(item.ComponentName).RowCount)
+                Assert.Equal({"EventId", "Source"}, GridFields(item))
+            Next
+        End Using
+    End Sub
+
+    <Theory>
+    <InlineData("xlsx")>
+    <InlineData("xls")>
+    <InlineData("csv")>
+    Public Sub DesignerOpensALogGridExportAsItsDataSource(ext As String)
+        ' The file is the log grid's own "Save View As" export.
+        Dim path = IO.Path.Combine(m_Program.Folder, Guid.NewGuid().ToString("N") & "." & ext)
+        Using grid As New AlreLor.WinForms.DataGridControl()
+            Dim rows = LogRows("EventId", "Source", "Message")
+            rows.Rows.Add(7, "second", "message two")
+            grid.DataSource = rows
+            grid.Save(path, False)
+        End Using
+        Using designer As New frmDashboardEdit(New Dashboard())
+            designer.OpenFile(path)
+            ProgramServices.Member(Of DevExpress.XtraBars.BarButtonItem)(designer, "BarButtonItem1").PerformClick()
+            Dim item = Assert.IsType(Of GridDashboardItem)(designer.Dashboard.Items.Single())
+            Assert.Equal({"EventId", "Source", "Message"}, GridFields(item))
+            Dim data = Assert.IsType(Of DashboardExcelDataSource)(item.DataSource).Result
+            Assert.Equal(2, data.Rows.Count)
+            Assert.Equal("message two", data.Rows(1)("Message"))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub EmptyPasswordEntryCancelsTheOpen()
         Dim path = IO.Path.Combine(m_Program.Folder, Guid.NewGuid().ToString("N") & ".EventLogObserver")
         Dim db As New Dashboard()

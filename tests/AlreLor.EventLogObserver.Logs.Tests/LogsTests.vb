@@ -67,6 +67,25 @@ Public Class LogsTests
     End Sub
 
     <Fact>
+    Public Sub EditCommandLineOpensTheDashboardFileInTheDesigner()
+        Dim dashboard = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "UserDocs", "DefaultDashboard.EventLogObserver")
+        Dim ctx = AlreLor.CommonServiceProviders.AppContext
+        Dim started = ctx.CommandLine
+        ctx.CommandLine = New AlreLor.RunningApplication.CommandLineArguments({"-edit:" & dashboard})
+        Try
+            P.Post(Sub() ProgramWindow.CallPrivate(P.Main, "ProcessCommandLine"))
+            Dim designer = ProgramWindow.WaitFor(Function() Application.OpenForms.OfType(Of frmDashboardEdit)().FirstOrDefault(Function(f) f.OpendedFile?.Path = dashboard), 60)
+            Assert.NotNull(designer)
+            Dim items = DirectCast(ProgramWindow.Member(designer, "DashboardDesigner1"), DevExpress.DashboardWin.DashboardDesigner).Dashboard.Items
+            Assert.Equal(EventLogObserverCommon.EventLogObserverFile.OpenFile(dashboard, "").DashboardObjects(0).Items.Count, items.Count)
+            Assert.NotEmpty(items)
+            P.Main.Invoke(Sub() designer.Close())
+        Finally
+            ctx.CommandLine = started
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub EventLogViewPreprocessesSplitsAndCancelsQueries()
         Dim view As frmEventLogView = Nothing
         P.Main.Invoke(Sub()

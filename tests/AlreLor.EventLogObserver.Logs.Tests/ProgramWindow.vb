@@ -35,7 +35,7 @@ Public Class ProgramWindow
         Dim cfg As New ConfigurationManagerService(ctx.ApplicationName)
         cfg.SetConfig($"EulaIsAccepted_{ctx.ApplicationNameAndVersion}", "True")
         cfg.SetConfig("ApplicationDefaults", AlreLor.Utilities.SerializationHelpers.DumpObject(opts))
-        cfg.SetConfig("Preferences", CLng(MyAppSettings.PreferencesEnum.FastStart).ToString())
+        cfg.SetConfig("_Preferences", CLng(MyAppSettings.PreferencesEnum.FastStart).ToString())
 
         Dim mainMethod = GetType(MyAppContext).Assembly.GetType("AlreLor.EventLogObserver.Main").GetMethod("Main")
         Dim ui As New Thread(Sub() mainMethod.Invoke(Nothing, New Object() {New String() {"-test:logs"}})) With {.IsBackground = True}

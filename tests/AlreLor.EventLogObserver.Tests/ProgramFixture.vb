@@ -21,7 +21,7 @@ Public Class ProgramFixture
         cfg.SetConfig($"EulaIsAccepted_{ctx.ApplicationNameAndVersion}", "True")
         cfg.SetConfig("ApplicationDefaults", AlreLor.Utilities.SerializationHelpers.DumpObject(opts))
         ' No splash screen for the runs started with arguments.
-        cfg.SetConfig("Preferences", CLng(AlreLor.EventLogObserver.MyAppSettings.PreferencesEnum.FastStart).ToString())
+        cfg.SetConfig("_Preferences", CLng(AlreLor.EventLogObserver.MyAppSettings.PreferencesEnum.FastStart).ToString())
     End Sub
 
     ''' <summary>The program's settings file, read afresh.</summary>

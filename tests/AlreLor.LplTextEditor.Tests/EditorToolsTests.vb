@@ -82,4 +82,31 @@ Partial Public Class EditorTests
             Assert.Equal("SELECT 42", ran)
         End Using
     End Sub
+
+    <Fact>
+    Public Sub ReopenedEditorDialogKeepsOneMenuAndItsCaption()
+        ' Each ShowDialog of the query dialog loads the editor again under Mono (a closed dialog's
+        ' handle is destroyed).
+        Using frm As New frmMultilineHighlightTextBox()
+            frm.Text = "SELECT 1"
+            Dim menuItems As New List(Of Integer)
+            For i = 1 To 2
+                Dim t As New Timer With {.Interval = 300}
+                AddHandler t.Tick, Sub()
+                                       t.Stop()
+                                       menuItems.Add(AllControls(frm).OfType(Of ToolStrip)().Sum(Function(s) s.Items.Count))
+                                       frm.DialogResult = DialogResult.Cancel
+                                   End Sub
+                t.Start()
+                frm.ShowDialog()
+            Next
+            Assert.Equal(menuItems(0), menuItems(1))
+            Assert.Equal("SELECT 1", frm.Text)
+            Assert.Equal("Text Editor", DirectCast(frm, Form).Text)
+        End Using
+    End Sub
+
+    Private Shared Function AllControls(c As Control) As IEnumerable(Of Control)
+        Return c.Controls.Cast(Of Control)().SelectMany(Function(x) {x}.Concat(AllControls(x)))
+    End Function
 End Class

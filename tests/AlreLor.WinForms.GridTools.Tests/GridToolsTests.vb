@@ -62,6 +62,9 @@ Public Class GridToolsTests
         WithModal(Sub() Run(grid, Cmd.ConditionalFormatting),
                   Sub(f)
                       Assert.IsType(Of frmConditionsEditor)(f)
+                      For Each b In {"Add", "Remove", "Close"}
+                          Assert.True(f.ClientRectangle.Contains(FindControl(Of SimpleButton)(f, b).Bounds), b)
+                      Next
                       FindControl(Of SimpleButton)(f, "Add").PerformClick()
                       Dim item = FindControl(Of ConditionsItem)(f)
                       Dim value1 = FindControl(Of TextEdit)(item)
@@ -139,6 +142,7 @@ Public Class GridToolsTests
         view.FocusedRowHandle = 0
         Run(grid, Cmd.NextBookmark)
         Assert.Equal(1, view.FocusedRowHandle)
+        Assert.Equal({1}, view.GetSelectedRows())
         view.ClearSelection()
         view.SelectRow(3)
         Run(grid, Cmd.MarkError)
@@ -174,6 +178,11 @@ Public Class GridToolsTests
         Run(grid, Cmd.Properties)
         Assert.Same(grid.ActiveView, GlobalProperties.AppForms.PropertiesObject)
         Assert.True(GlobalProperties.AppForms.PropertiesWindowVisible)
+        ' A column, as its header menu's "Advanced Column Properties" sets it: its rows show.
+        GlobalProperties.AppForms.PropertiesObject = grid.ActiveView.Columns("Level")
+        Application.DoEvents()
+        Dim props = FindControl(Of DevExpress.XtraVerticalGrid.PropertyGridControl)(OpenForm(Of frmProperties)())
+        Assert.Equal("Level", props.GetRowByFieldName("FieldName").Properties.Value)
     End Sub
 
     <Fact>
@@ -273,6 +282,8 @@ Public Class GridToolsTests
         Assert.Contains("Second message 6", txt)
         Assert.Equal({7, 7}, XlsSheetRows(Path.Combine(dir, "all.xls")).ToArray())
         Assert.StartsWith("%PDF", File.ReadAllText(Path.Combine(dir, "all.pdf")))
+        ' One page per table, its caption on top.
+        Assert.Equal(2, System.Text.RegularExpressions.Regex.Matches(File.ReadAllText(Path.Combine(dir, "all.pdf")), "/Type\s*/Page[^s]").Count)
     End Sub
 
     <Fact>
@@ -304,6 +315,11 @@ Public Class GridToolsTests
         Assert.Contains("Error", csv)
         Assert.Contains("Error,13.5", csv)
         Assert.Contains("Grand Total,31.5", csv)
+        PresetFileDialogs.NextFile = Path.Combine(dir, "pivot.png")
+        ClickRibbonItem(pivot, "Export pivot grid")
+        Using bmp As New Bitmap(PresetFileDialogs.NextFile)
+            Assert.Contains(Enumerable.Range(0, bmp.Width * bmp.Height), Function(i) bmp.GetPixel(i Mod bmp.Width, i \ bmp.Width).R < 100)
+        End Using
         Dim grandTotals = pg.OptionsView.ShowRowGrandTotals
         ClickRibbonItem(pivot, "Show row grand totals")
         Assert.NotEqual(grandTotals, pg.OptionsView.ShowRowGrandTotals)
@@ -316,6 +332,36 @@ Public Class GridToolsTests
         Assert.NotEqual(DevExpress.XtraPivotGrid.PivotArea.RowArea, pg.Fields("Level").Area)
         ClickRibbonItem(pivot, "Load layout")
         Assert.Equal(DevExpress.XtraPivotGrid.PivotArea.RowArea, pg.Fields("Level").Area)
+        pivot.Close()
+    End Sub
+
+    <Fact>
+    Public Sub PivotWindow_FormulaFieldOverNumbersReadAsText()
+        Dim dt As New DataTable("Log")
+        dt.Columns.Add("Level", GetType(String))
+        dt.Columns.Add("Size", GetType(String))
+        dt.Rows.Add("Error", "4.5")
+        dt.Rows.Add("Error", "9")
+        dt.Rows.Add("Warning", "1.5")
+        Dim grid = ShowGrid(dt)
+        Run(grid, Cmd.PivotGrid)
+        Dim pivot = OpenForm(Of frmPivotGrid)()
+        Dim pg = FindControl(Of DevExpress.XtraPivotGrid.PivotGridControl)(pivot)
+        pg.Fields("Level").Area = DevExpress.XtraPivotGrid.PivotArea.RowArea
+        WithModal(Sub() ClickRibbonItem(pivot, "Add Formula Field"),
+                  Sub(f)
+                      FindControl(Of TextEdit)(f).Text = "Twice"
+                      f.DialogResult = DialogResult.OK
+                  End Sub,
+                  Sub(f)
+                      FindControl(Of TextBox)(f).Text = "[Size] * 2"
+                      f.DialogResult = DialogResult.OK
+                  End Sub)
+        PresetFileDialogs.NextFile = Path.Combine(NewTempFolder(), "formula.csv")
+        ClickRibbonItem(pivot, "Export pivot grid")
+        Dim csv = File.ReadAllText(PresetFileDialogs.NextFile)
+        Assert.Contains("Error,27", csv)
+        Assert.Contains("Warning,3", csv)
         pivot.Close()
     End Sub
 

@@ -100,16 +100,20 @@ Public Module Support
         Return udg
     End Function
 
-    ''' <summary>Runs an action that opens a modal window; handle gets the window once it shows.</summary>
-    Public Sub WithModal(action As Action, handle As Action(Of Form))
+    ''' <summary>Runs an action that opens modal windows one after another; each handler gets the next window once it shows.</summary>
+    Public Sub WithModal(action As Action, ParamArray handlers As Action(Of Form)())
         Dim t As New Timer() With {.Interval = 200}
         Dim failure As Exception = Nothing
+        Dim handled As Form = Nothing
+        Dim index As Integer = 0
         AddHandler t.Tick, Sub()
                                Dim f = Application.OpenForms.Cast(Of Form)().LastOrDefault(Function(x) x.Visible AndAlso x.Modal)
-                               If f Is Nothing Then Return
-                               t.Stop()
+                               If f Is Nothing OrElse f Is handled Then Return
+                               handled = f
+                               index += 1
+                               If index = handlers.Length Then t.Stop()
                                Try
-                                   handle(f)
+                                   handlers(index - 1)(f)
                                Catch ex As Exception
                                    failure = ex
                                    f.Close()

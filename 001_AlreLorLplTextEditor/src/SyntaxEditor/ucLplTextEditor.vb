@@ -279,6 +279,7 @@ Public Class ucLplTextEditor
 
 
     Private Const c_DefaultFontSize As Single = 10.0F
+    Private m_Loaded As Boolean = False
 
 #Region "Load"
     ''' <summary>
@@ -286,6 +287,9 @@ Public Class ucLplTextEditor
     ''' designer is unaffected.
     ''' </summary>
     Private Sub XtraUserControl1_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+        ' Mono destroys a closed dialog's handle, so Load comes again each time the dialog is shown.
+        If m_Loaded Then Return
+        m_Loaded = True
 
         If Not DesignMode Then
             AddHandler DevExpress.LookAndFeel.UserLookAndFeel.Default.StyleChanged, AddressOf OnStyleSkinChanged
@@ -572,7 +576,9 @@ Public Class ucLplTextEditor
                                         Dim colonIndex As Integer = path.LastIndexOf(":")
                                         If colonIndex >= 0 Then path = path.Substring(0, colonIndex)
                                     End If
-                                    Process.Start(path)
+                                    ' Mono's shell open of a link or document never reaches the desktop opener, so there it is
+                                    ' handed to xdg-open.
+                                    If Environment.OSVersion.Platform = PlatformID.Unix Then Process.Start("xdg-open", """" & path & """") Else Process.Start(path)
                                     e.Cancel = True
 
                                 End If

@@ -49,6 +49,20 @@ Namespace PivotGridOlapBrowser
             End Set
         End Property
 
+        ''' <summary>
+        ''' The field list on the left, the pivot filling the rest and the chart below; a collapsed
+        ''' group gives its room to the pivot.
+        ''' </summary>
+        Private Sub LayoutControl1_Layout(sender As Object, e As LayoutEventArgs) Handles LayoutControl1.Layout
+            If grpPivotChar Is Nothing Then Return ' still being built
+            Dim w As Integer = LayoutControl1.ClientSize.Width, h As Integer = LayoutControl1.ClientSize.Height
+            Dim fieldsWidth As Integer = If(grpFields.Expanded, Math.Min(180, w \ 3), 0)
+            Dim chartHeight As Integer = If(grpPivotChar.Expanded, h * 2 \ 5, 0)
+            lstFields.Size = New Size(fieldsWidth, h - chartHeight)
+            pivotGrid.Size = New Size(w - fieldsWidth, h - chartHeight)
+            PivotChartControl1.Size = New Size(w, chartHeight)
+        End Sub
+
         Private Sub FillFieldList()
             lstFields.Items.Clear()
             For Each f As PivotGridField In pivotGrid.Fields

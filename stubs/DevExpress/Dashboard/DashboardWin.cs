@@ -273,6 +273,8 @@ namespace DevExpress.DashboardWin
                     var caption = grid.Columns.OfType<GridDimensionColumn>().FirstOrDefault(c => c.Dimension?.DataMember == f)?.Dimension.DisplayName ?? f;
                     dgv.Columns.Add(new DataGridViewTextBoxColumn { DataPropertyName = f, HeaderText = caption, Name = f });
                 }
+                // Its own binding context: items over the same table keep their own current row, and a redraw starts at the top.
+                dgv.BindingContext = new BindingContext();
                 dgv.DataSource = data.Table;
                 AxisPoint[] PointAt(int x, int y)
                 {
@@ -700,7 +702,7 @@ namespace DevExpress.DashboardWin
             using (var form = new Form { Text = "New Data Source", Width = 560, Height = 360, StartPosition = FormStartPosition.CenterParent })
             {
                 var name = new TextBox { Dock = DockStyle.Top, Text = "Data Source " + ((Dashboard?.DataSources.Count ?? 0) + 1) };
-                var file = new RadioButton { Text = "Spreadsheet or text file (xlsx, csv, tsv)", Dock = DockStyle.Top, Checked = true };
+                var file = new RadioButton { Text = "Spreadsheet or text file (xlsx, xls, csv, tsv)", Dock = DockStyle.Top, Checked = true };
                 var sql = new RadioButton { Text = "SQL query over a stored connection", Dock = DockStyle.Top, Enabled = connections.Count > 0 };
                 var conn = new ComboBox { Dock = DockStyle.Top, DropDownStyle = ComboBoxStyle.DropDownList };
                 foreach (var c in connections) conn.Items.Add(c.Name);
@@ -715,7 +717,7 @@ namespace DevExpress.DashboardWin
                 if (form.ShowDialog(FindForm()) != DialogResult.OK) return;
                 if (file.Checked)
                 {
-                    using (var dlg = new OpenFileDialog { Filter = "Data files (*.xlsx;*.csv;*.tsv)|*.xlsx;*.csv;*.tsv|All files (*.*)|*.*" })
+                    using (var dlg = new OpenFileDialog { Filter = "Data files (*.xlsx;*.xls;*.csv;*.tsv)|*.xlsx;*.xls;*.csv;*.tsv|All files (*.*)|*.*" })
                         if (dlg.ShowDialog(FindForm()) == DialogResult.OK) AddFileDataSource(dlg.FileName, name.Text);
                     return;
                 }

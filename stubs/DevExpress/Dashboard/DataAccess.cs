@@ -102,6 +102,7 @@ namespace DevExpress.DataAccess.Sql
         public SqlDataConnection(string name, DataConnectionParametersBase connectionParameters) { Name = name; ConnectionParameters = connectionParameters; }
         public string Name { get; set; }
         public bool StoreConnectionNameOnly { get; set; }
+        [TypeConverter(typeof(ExpandableObjectConverter))]
         public DataConnectionParametersBase ConnectionParameters { get; set; }
         public string ConnectionString => ConnectionParameters?.GetConnectionString();
         public DataConnectionParametersBase CreateDataConnectionParameters() =>
@@ -268,19 +269,19 @@ namespace DevExpress.DataAccess.Excel
         /// <summary>An empty table with the columns of the last fill (also kept in the dashboard XML).</summary>
         internal DataTable Schema { get; set; }
 
-        /// <summary>Reads the file: a sheet of an xlsx workbook (through the export engine's Open XML reader) or a delimited text file.</summary>
+        /// <summary>Reads the file: a sheet of an xlsx or .xls workbook (through the export engine's Open XML and BIFF8 readers) or a delimited text file.</summary>
         public void Fill()
         {
             var ext = Path.GetExtension(FileName ?? "").ToLowerInvariant();
             List<object[]> rows;
-            if (ext == ".xlsx")
+            if (ext == ".xlsx" || ext == ".xls")
             {
-                List<DevExpress.XtraPrinting.SheetModel> sheets;
-                using (var fs = File.OpenRead(FileName)) sheets = DevExpress.XtraPrinting.TableWriters.ReadWorkbook(fs);
+                var data = File.ReadAllBytes(FileName);
+                var sheets = DevExpress.XtraPrinting.XlsBiff.IsCompoundFile(data) ? DevExpress.XtraPrinting.XlsBiff.Read(data)
+                    : DevExpress.XtraPrinting.TableWriters.ReadWorkbook(new MemoryStream(data));
                 var sheet = sheets.FirstOrDefault(x => string.Equals(x.Name, SourceOptions.WorksheetName, StringComparison.OrdinalIgnoreCase)) ?? sheets.FirstOrDefault();
                 rows = sheet?.Rows ?? new List<object[]>();
             }
-            else if (ext == ".xls") throw new NotSupportedException("Binary .xls workbooks cannot be read; save the file as .xlsx or .csv.");
             else rows = ReadText(FileName, string.IsNullOrEmpty(SourceOptions.ValueSeparator) ? (ext == ".tsv" ? '\t' : ',') : SourceOptions.ValueSeparator[0])
                     .Select(r => r.Cast<object>().ToArray()).ToList();
             bool Empty(object v) => v == null || (v is string str && string.IsNullOrWhiteSpace(str));

@@ -177,8 +177,16 @@ namespace DevExpress.XtraPivotGrid
             t = t.Copy();
             foreach (var f in Fields.Where(f => !string.IsNullOrEmpty(f.UnboundExpression) && !t.Columns.Contains(f.FieldName ?? "")))
             {
-                try { t.Columns.Add(f.FieldName, typeof(decimal) == UnboundClr(f) ? typeof(decimal) : typeof(object), f.UnboundExpression); }
-                catch (Exception) { t.Columns.Add(f.FieldName, typeof(object)); }
+                // The expression is in the criteria language, as the grid's calculated columns: each row's value, null where it fails.
+                var col = t.Columns.Add(f.FieldName, UnboundClr(f));
+                DevExpress.Data.Filtering.CriteriaOperator op = null;
+                try { op = DevExpress.Data.Filtering.CriteriaOperator.Parse(f.UnboundExpression); } catch (Exception) { }
+                foreach (DataRow r in t.Rows)
+                {
+                    object v = null;
+                    try { v = op?.Evaluate(n => t.Columns.Contains(n) && !(r[n] is DBNull) ? r[n] : null); if (v != null && col.DataType == typeof(decimal)) v = Convert.ToDecimal(v, System.Globalization.CultureInfo.InvariantCulture); } catch (Exception) { v = null; }
+                    r[col] = v ?? DBNull.Value;
+                }
             }
             return t;
         }
@@ -455,7 +463,7 @@ namespace DevExpress.XtraPivotGrid
             int w = Math.Max(Width, 200), h = Math.Max(Height, 100);
             using (var bmp = new Bitmap(w, h))
             {
-                DrawToBitmap(bmp, new Rectangle(0, 0, w, h));
+                Grid.DrawToBitmap(bmp, new Rectangle(0, 0, w, h)); // Mono draws no child controls into a parent's bitmap
                 bmp.Save(path, ImageFormat.Png);
             }
         }

@@ -304,12 +304,12 @@ namespace DevExpress.XtraGrid.Views.Grid
         public void MoveToNextScrollAnnotation(DevExpress.XtraEditors.Annotations.ScrollAnnotationKind kind)
         {
             var next = GetScrollAnnotations().FirstOrDefault(a => a.RowHandle > FocusedRowHandle);
-            if (next != null) FocusedRowHandle = next.RowHandle;
+            if (next != null) { ClearSelection(); FocusedRowHandle = next.RowHandle; SelectRow(next.RowHandle); }
         }
         public void MoveToPrevScrollAnnotation(DevExpress.XtraEditors.Annotations.ScrollAnnotationKind kind)
         {
             var prev = GetScrollAnnotations().LastOrDefault(a => a.RowHandle < FocusedRowHandle);
-            if (prev != null) FocusedRowHandle = prev.RowHandle;
+            if (prev != null) { ClearSelection(); FocusedRowHandle = prev.RowHandle; SelectRow(prev.RowHandle); }
         }
 
         /// <summary>Raises PopupMenuShowing and shows the menu the handlers left; false when nothing was shown.</summary>

@@ -36,6 +36,7 @@ namespace DevExpress.XtraBars.Docking
             _caption.Controls.Add(_close);
             _close.Click += (s, e) => { var c = new DockPanelCancelEventArgs(this); ClosingPanel?.Invoke(this, c); if (!c.Cancel) { Visibility = DockVisibility.Hidden; ClosedPanel?.Invoke(this, new DockPanelEventArgs(this)); } };
             Controls.Add(_caption);
+            _caption.Click += (s, e) => { if (_visibility == DockVisibility.AutoHide) Visibility = DockVisibility.Visible; };
             base.Dock = System.Windows.Forms.DockStyle.Left;
             Size = new Size(200, 200);
         }
@@ -76,9 +77,16 @@ namespace DevExpress.XtraBars.Docking
                 if (_visibility == value && (value == DockVisibility.Hidden || Parent != null)) return;
                 _visibility = value;
                 if (value == DockVisibility.Hidden) Visible = false;
-                else { DockManager?.Place(this); Visible = true; }
+                else { DockManager?.Place(this); Visible = true; Collapse(value == DockVisibility.AutoHide); }
                 VisibilityChanged?.Invoke(this, new VisibilityChangedEventArgs(this, value));
             }
+        }
+        // An auto-hidden panel shrinks to its caption bar; a click on the caption shows it again.
+        private Size _shownSize = Size.Empty;
+        private void Collapse(bool collapse)
+        {
+            if (collapse && _shownSize.IsEmpty) { _shownSize = Size; if (_dock == DockingStyle.Top || _dock == DockingStyle.Bottom) Height = _caption.Height; else Width = _caption.Height; }
+            else if (!collapse && !_shownSize.IsEmpty) { Size = _shownSize; _shownSize = Size.Empty; }
         }
         public new void Show() => Visibility = DockVisibility.Visible;
         public new void Hide() => Visibility = DockVisibility.Hidden;
@@ -158,7 +166,9 @@ namespace DevExpress.XtraBars.Docking2010
         private Views.BaseView _view;
         public DocumentManager() { }
         public DocumentManager(IContainer container) { container?.Add(this); }
-        public Form MdiParent { get; set; }
+        private Form _mdiParent;
+        // Every MDI child the form shows becomes a document of the view, as the manager does with the children of its MdiParent.
+        public Form MdiParent { get => _mdiParent; set { _mdiParent = value; if (value != null) value.MdiChildActivate += (s, e) => { var c = value.ActiveMdiChild; if (c != null && c.Visible && _view != null && !_view.Documents.Any(d => d.Control == c)) _view.AddDocument(c); }; } }
         public ContainerControl ContainerControl { get; set; }
         public object MenuManager { get; set; }
         public Views.BaseView View { get => _view; set { _view = value; if (value != null) value.Manager = this; } }
@@ -210,6 +220,7 @@ namespace DevExpress.XtraBars.Docking2010.Views
                 if (f.MdiParent != null) f.WindowState = FormWindowState.Maximized;
                 f.TextChanged += (s, e) => UpdateTabs();
                 f.Activated += (s, e) => UpdateTabs();
+                f.VisibleChanged += (s, e) => { if (!f.Visible && Documents.Remove(doc)) UpdateTabs(); };
                 f.FormClosed += (s, e) => { Documents.Remove(doc); UpdateTabs(); DocumentClosed?.Invoke(this, new DocumentEventArgs(doc)); };
             }
             DocumentAdded?.Invoke(this, new DocumentEventArgs(doc));

@@ -571,7 +571,8 @@ namespace DevExpress.XtraVerticalGrid
         public void RetrieveFields() => _grid.Refresh();
         public void UpdateRows() => _grid.Refresh();
         public void ExpandAllRows() => _grid.ExpandAllGridItems();
-        public void CollapseAllRows() => _grid.CollapseAllGridItems();
+        // Mono's CollapseAllGridItems walks every child of every item and never ends on object graphs that point back to themselves (a column's View).
+        public void CollapseAllRows() { foreach (var r in Rows.All().Reverse().ToList()) if (r.GridItem.Expandable && r.GridItem.GridItemType != GridItemType.Category) r.GridItem.Expanded = false; }
         public void BeginInit() { }
         public void EndInit() { }
         public void ApplyFindFilter(string text)
@@ -651,7 +652,7 @@ namespace DevExpress.XtraVerticalGrid.Rows
             {
                 var g = stack.Pop();
                 yield return Wrap(g);
-                foreach (GridItem c in g.GridItems.Cast<GridItem>().Reverse()) stack.Push(c);
+                if (g.Expanded || g.GridItemType == GridItemType.Category) foreach (GridItem c in g.GridItems.Cast<GridItem>().Reverse()) stack.Push(c);
             }
         }
         internal BaseRow Find(string fieldName) => All().FirstOrDefault(r => r.Properties.FieldName == fieldName);

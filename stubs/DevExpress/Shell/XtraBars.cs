@@ -939,6 +939,9 @@ namespace DevExpress.XtraBars.Helpers
         {
             if (gallery == null) return;
             var group = new GalleryItemGroup { Caption = "Palettes" };
+            // The palettes apply to every skin here, so the gallery (disabled in designers until a skin is known) is enabled.
+            gallery.Enabled = true;
+            if (string.IsNullOrEmpty(gallery.Caption)) gallery.Caption = "Palette";
             foreach (var p in Palettes) group.Items.Add(new GalleryItem { Caption = p, Tag = p, Checked = p == LookAndFeel.UserLookAndFeel.Default.ActivePaletteName });
             gallery.Gallery.Groups.Clear();
             gallery.Gallery.Groups.Add(group);

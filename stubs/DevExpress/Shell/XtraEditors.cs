@@ -460,6 +460,8 @@ namespace DevExpress.XtraEditors
     public class SimpleButton : BaseButton
     {
         public SimpleButton() { ImageOptions = new SimpleButtonImageOptions(this); UseVisualStyleBackColor = true; }
+        // Mono draws no text in a button too low for its text line, so a larger font makes the button taller.
+        protected override void OnFontChanged(EventArgs e) { base.OnFontChanged(e); if (Height < Font.Height + 9) Height = Font.Height + 9; }
         public SimpleButtonImageOptions ImageOptions { get; }
         public bool AllowHtmlDraw { get; set; }
     }
@@ -714,10 +716,12 @@ namespace DevExpress.XtraEditors
                 Controls.Add(new PictureBox { Image = args.Icon.ToBitmap(), Location = new Point(12, 12), Size = new Size(32, 32), SizeMode = PictureBoxSizeMode.CenterImage });
                 left = 56;
             }
-            var label = new LabelControl { Text = text, Location = new Point(left, 14), MaximumSize = new Size(560, 0), AutoSize = true, Anchor = AnchorStyles.Left | AnchorStyles.Top | AnchorStyles.Right };
+            var label = new LabelControl { Text = text, Location = new Point(left, 14), AutoSize = false, Anchor = AnchorStyles.Left | AnchorStyles.Top | AnchorStyles.Right };
+            // Wrapped at 560 pixels (Mono's auto-sized label does not wrap at its MaximumSize).
+            var size = TextRenderer.MeasureText(text.Length == 0 ? " " : text, label.Font, new Size(560, int.MaxValue), TextFormatFlags.WordBreak);
+            label.Size = size;
             Controls.Add(label);
             var results = args.Buttons == null || args.Buttons.Length == 0 ? new[] { DialogResult.OK } : args.Buttons;
-            var size = label.GetPreferredSize(new Size(560, 0));
             int top = Math.Max(52, 14 + size.Height + 16);
             int bw = 80, gap = 8, total = results.Length * bw + (results.Length - 1) * gap;
             int width = Math.Max(Math.Max(left + size.Width + 20, total + 24), 260);
