@@ -243,7 +243,7 @@ Public Class frmMain
     End Sub
     Private Sub LabelControl1_HyperlinkClick(sender As Object, e As DevExpress.Utils.HyperlinkClickEventArgs) Handles lnkStaticBuyUpgrade.HyperlinkClick
         Try
-            Process.Start(e.Link)
+            AlreLor.Utilities.ShellHelpers.Open(e.Link)
         Catch ex As Exception
             CommonServiceProviders.ExceptionHandler.HandleWarningException(ex)
         End Try
@@ -556,21 +556,21 @@ Public Class frmMain
                     frmAbout.Owner = Me
                     frmAbout.ShowDialog()
                 Case "AlreLor Web Site"
-                    Process.Start(GlobalAppProperties.MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.CompanySite))
+                    AlreLor.Utilities.ShellHelpers.Open(GlobalAppProperties.MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.CompanySite))
                 Case "Support Portal"
-                    Process.Start(GlobalAppProperties.MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.KnowledgeBase))
+                    AlreLor.Utilities.ShellHelpers.Open(GlobalAppProperties.MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.KnowledgeBase))
                 Case "Other Web Resources"
 
                 Case "Buy Now"
-                    Process.Start(GlobalAppProperties.MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.ActivateProduct))
+                    AlreLor.Utilities.ShellHelpers.Open(GlobalAppProperties.MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.ActivateProduct))
                 Case "Facebook Share"
-                    Process.Start(GlobalAppProperties.MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.FacebookShare))
+                    AlreLor.Utilities.ShellHelpers.Open(GlobalAppProperties.MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.FacebookShare))
                 Case "Linkedin Share"
-                    Process.Start(GlobalAppProperties.MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.LinkedInShare))
+                    AlreLor.Utilities.ShellHelpers.Open(GlobalAppProperties.MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.LinkedInShare))
                 Case "Tweet"
-                    Process.Start(GlobalAppProperties.MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.TweetFollowUs))
+                    AlreLor.Utilities.ShellHelpers.Open(GlobalAppProperties.MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.TweetFollowUs))
                 Case "Please like our Facebook page"
-                    Process.Start(GlobalAppProperties.MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.LikeOurFacebookPage))
+                    AlreLor.Utilities.ShellHelpers.Open(GlobalAppProperties.MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.LikeOurFacebookPage))
                 Case "Options"
                     Dim frmOptions As New frmOptions
                     frmOptions.Owner = Me
@@ -588,9 +588,9 @@ Public Class frmMain
                 Case "ShowOutputWindow"
                     Me.pnlOutputWindow.Visibility = DevExpress.XtraBars.Docking.DockVisibility.Visible
                 Case "Open Data Folder"
-                    Process.Start(CommonServiceProviders.AppContext.UserDocsFolder)
+                    AlreLor.Utilities.ShellHelpers.Open(CommonServiceProviders.AppContext.UserDocsFolder)
                 Case "Open System Logs Folder"
-                    Process.Start(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Windows), "System32\winevt\Logs"))
+                    AlreLor.Utilities.ShellHelpers.Open(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Windows), "System32\winevt\Logs"))
                 Case "New Dashboard"
                     OpenDesigner()
                 Case "OpenLogFile"

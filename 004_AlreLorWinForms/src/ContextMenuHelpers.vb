@@ -628,7 +628,7 @@ Public Class ContextMenuHelpers
                 newMItem.Caption = "Open this URL in default browser or application"
                 AddHandler newMItem.Click, Sub(send, evt)
                                                Try
-                                                   Diagnostics.Process.Start(textString)
+                                                   AlreLor.Utilities.ShellHelpers.Open(textString)
                                                Catch ex As Exception
                                                    CommonServiceProviders.ExceptionHandler.HandleAppException(ex)
                                                End Try

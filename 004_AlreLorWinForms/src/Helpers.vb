@@ -44,13 +44,13 @@ Public Class HelpersUI
         ElseIf NavigateUri.ToLower.StartsWith("showinfolder:") Then
             WinHelpers.ExternalWinPrograms.ShowInWinExplorer(uriWithoutPrefix)
         ElseIf NavigateUri.ToLower.StartsWith("start:") Then
-            Process.Start(uriWithoutPrefix)
+            AlreLor.Utilities.ShellHelpers.Open(uriWithoutPrefix)
         ElseIf NavigateUri.ToLower.StartsWith("builtinedit:") Then
             OpenInTextEditor(uriWithoutPrefix)
         ElseIf NavigateUri.ToLower.StartsWith("opendocument:") Then
             OpenTextDocument(uriWithoutPrefix)
         Else
-            Process.Start(NavigateUri)
+            AlreLor.Utilities.ShellHelpers.Open(NavigateUri)
         End If
     End Sub
 

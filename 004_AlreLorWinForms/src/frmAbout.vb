@@ -19,7 +19,7 @@ Public Class frmAbout
 
     Private Sub LinkLabel1_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs)
         Try
-            Process.Start(AppContext.Extensions.Marketing.GetUrl(IMarketingHelperService.MarketingHelperType.AlreLorWebSite))
+            AlreLor.Utilities.ShellHelpers.Open(AppContext.Extensions.Marketing.GetUrl(IMarketingHelperService.MarketingHelperType.AlreLorWebSite))
         Catch ex As Exception
             ExceptionHandler.HandleAppException(ex)
         End Try
@@ -27,7 +27,7 @@ Public Class frmAbout
 
     Private Sub LinkLabel2_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs)
         Try
-            Process.Start("mailto:support@vendor.example")
+            AlreLor.Utilities.ShellHelpers.Open("mailto:support@vendor.example")
         Catch ex As Exception
             ExceptionHandler.HandleAppException(ex)
         End Try
@@ -120,7 +120,7 @@ Public Class frmAbout
             If e.Hyperlink.NavigateUri = "file://open-source-software" Then
                 RichEditControl1.LoadDocument(GetCallingAssemblyResourceStream("OpenSourceInfo.rtf"))
             Else
-                Process.Start(e.Hyperlink.NavigateUri)
+                AlreLor.Utilities.ShellHelpers.Open(e.Hyperlink.NavigateUri)
             End If
         Catch ex As Exception
             ExceptionHandler.HandleAppException(ex)
@@ -129,7 +129,7 @@ Public Class frmAbout
 
     Private Sub HyperlinkLabelControl1_Click(sender As Object, e As EventArgs) Handles HyperlinkLabelControl1.Click
         Try
-            Process.Start(MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.Purchase))
+            AlreLor.Utilities.ShellHelpers.Open(MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.Purchase))
         Catch ex As Exception
             ExceptionHandler.HandleAppException(ex)
         End Try
@@ -137,7 +137,7 @@ Public Class frmAbout
 
     Private Sub SimpleButton1_Click(sender As Object, e As EventArgs) Handles SimpleButton1.Click
         Try
-            Process.Start(MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.TweetAboutApp))
+            AlreLor.Utilities.ShellHelpers.Open(MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.TweetAboutApp))
         Catch ex As Exception
             ExceptionHandler.HandleAppException(ex)
         End Try
@@ -145,7 +145,7 @@ Public Class frmAbout
 
     Private Sub SimpleButton3_Click(sender As Object, e As EventArgs) Handles SimpleButton3.Click
         Try
-            Process.Start(MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.ShareOnFacebook))
+            AlreLor.Utilities.ShellHelpers.Open(MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.ShareOnFacebook))
         Catch ex As Exception
             ExceptionHandler.HandleAppException(ex)
         End Try
@@ -153,7 +153,7 @@ Public Class frmAbout
 
     Private Sub SimpleButton2_Click(sender As Object, e As EventArgs) Handles SimpleButton2.Click
         Try
-            Process.Start(MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.ShareOnLinkedIn))
+            AlreLor.Utilities.ShellHelpers.Open(MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.ShareOnLinkedIn))
         Catch ex As Exception
             ExceptionHandler.HandleAppException(ex)
         End Try

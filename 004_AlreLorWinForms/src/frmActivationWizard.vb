@@ -192,7 +192,7 @@ Public Class frmActivationWizard
                 ClipboardThreadSafe.SetText(e.Link)
                 CommonServiceProviders.MessageBox.ShowInfo(String.Format("The URL '{0}' is copied to the clipboard. Please enter this URL in your browser to request a free trial key.", e.Link), "")
             Else
-                Process.Start(e.Link)
+                AlreLor.Utilities.ShellHelpers.Open(e.Link)
             End If
         Catch ex As Exception
             CommonServiceProviders.ExceptionHandler.HandleAppException(ex)
@@ -201,7 +201,7 @@ Public Class frmActivationWizard
 
     Private Sub lblPurchadingInfo_HyperlinkClick(sender As Object, e As DevExpress.Utils.HyperlinkClickEventArgs) Handles lblPurchasingInfo.HyperlinkClick
         Try
-            Process.Start(e.Link)
+            AlreLor.Utilities.ShellHelpers.Open(e.Link)
         Catch ex As Exception
             CommonServiceProviders.ExceptionHandler.HandleAppException(ex)
         End Try

@@ -50,7 +50,7 @@ Public Class frmClosingForm
 
     Private Sub btnBuy_Click(sender As Object, e As EventArgs) Handles btnBuy.Click
         Try
-            Process.Start(GlobalProperties.MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.BuyNow))
+            AlreLor.Utilities.ShellHelpers.Open(GlobalProperties.MarketingHelpers.GetUrl(IMarketingHelperService.MarketingHelperType.BuyNow))
         Catch ex As Exception
             GlobalProperties.ExceptionHandler.HandleAppException(ex)
         End Try

@@ -64,7 +64,7 @@ Public Class frmDocumentViewer
                 RichEditControl1.LoadDocument(Helpers.GetCallingAssemblyResourceStream("OpenSourceInfo.rtf"))
             Else
                 ' Goes to the shell, so the URI opens with its default handler.
-                Process.Start(e.Hyperlink.NavigateUri)
+                AlreLor.Utilities.ShellHelpers.Open(e.Hyperlink.NavigateUri)
             End If
 
         Catch ex As Exception

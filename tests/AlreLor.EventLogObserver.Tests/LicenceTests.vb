@@ -123,6 +123,37 @@ Public Class LicenceTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub BuyNowAndOpenDataFolderHandTheirAddressToTheDesktop()
+        ' A desktop opener on the PATH that notes what it is given.
+        Dim bin = Path.Combine(m_Program.Folder, "bin")
+        Directory.CreateDirectory(bin)
+        Dim opened = Path.Combine(bin, "opened.txt")
+        File.WriteAllText(Path.Combine(bin, "xdg-open"), $"#!/bin/sh{vbLf}echo ""$1"" >> ""{opened}""{vbLf}")
+        Process.Start("chmod", $"+x ""{Path.Combine(bin, "xdg-open")}""").WaitForExit()
+        Dim oldPath = Environment.GetEnvironmentVariable("PATH")
+        Environment.SetEnvironmentVariable("PATH", bin & ":" & oldPath)
+        Try
+            Dim ui = StartMain("-test:desktop")
+            Dim frm = WaitForForm(Of frmMain)(90)
+            Thread.Sleep(1000)
+            For Each tag In {"Buy Now", "Open Data Folder"}
+                Dim item = frm.Ribbon.Items.Cast(Of DevExpress.XtraBars.BarItem)().First(Function(i) CStr(i.Tag) = tag)
+                frm.Invoke(New Action(AddressOf item.PerformClick))
+            Next
+            Dim sw = Stopwatch.StartNew()
+            Do Until (File.Exists(opened) AndAlso File.ReadAllLines(opened).Length >= 2) OrElse sw.Elapsed.TotalSeconds > 30
+                Thread.Sleep(200)
+            Loop
+            frm.BeginInvoke(New Action(AddressOf frm.Close))
+            Assert.True(ui.Join(30000))
+            Assert.Equal({CommonServiceProviders.AppContext.Extensions.Marketing.GetUrl(IMarketingHelperService.MarketingHelperType.ActivateProduct),
+                          CommonServiceProviders.AppContext.UserDocsFolder}, File.ReadAllLines(opened))
+        Finally
+            Environment.SetEnvironmentVariable("PATH", oldPath)
+        End Try
+    End Sub
+
     Private Shared Function StartMain(arg As String) As Thread
         Dim mainMethod = GetType(MyAppContext).Assembly.GetType("AlreLor.EventLogObserver.Main").GetMethod("Main")
         Dim ui As New Thread(Sub() mainMethod.Invoke(Nothing, New Object() {New String() {arg}})) With {.IsBackground = True}

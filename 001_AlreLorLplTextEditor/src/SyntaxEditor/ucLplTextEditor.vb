@@ -400,7 +400,7 @@ Public Class ucLplTextEditor
                         item.Caption = "Open this URL in default browser or application"
                         AddHandler item.Click, Sub(send, evt)
                                                    Try
-                                                       Process.Start(token.Item1)
+                                                       AlreLor.Utilities.ShellHelpers.Open(token.Item1)
 
                                                    Catch ex As Exception
                                                        CommonServiceProviders.ExceptionHandler.HandleAppException(ex)
@@ -423,7 +423,7 @@ Public Class ucLplTextEditor
                                                    Try
                                                        ' The token text is appended to the lookup site's
                                                        ' address and opened in the default browser.
-                                                       Process.Start("https://db-ip.com/" & token.Item1)
+                                                       AlreLor.Utilities.ShellHelpers.Open("https://db-ip.com/" & token.Item1)
 
                                                    Catch ex As Exception
                                                        CommonServiceProviders.ExceptionHandler.HandleAppException(ex)
@@ -576,9 +576,7 @@ Public Class ucLplTextEditor
                                         Dim colonIndex As Integer = path.LastIndexOf(":")
                                         If colonIndex >= 0 Then path = path.Substring(0, colonIndex)
                                     End If
-                                    ' Mono's shell open of a link or document never reaches the desktop opener, so there it is
-                                    ' handed to xdg-open.
-                                    If Environment.OSVersion.Platform = PlatformID.Unix Then Process.Start("xdg-open", """" & path & """") Else Process.Start(path)
+                                    AlreLor.Utilities.ShellHelpers.Open(path)
                                     e.Cancel = True
 
                                 End If
@@ -1612,14 +1610,14 @@ Public Class ucLplTextEditor
 
                         editor.Document.HeaderText = "Created with Sample Software - www.texteditor.example"
                         editor.Document.SaveFileAsHtml(path, HtmlExportType.Complete, LineTerminator.CrLf, "www.texteditor.example")
-                        Process.Start(path)
+                        AlreLor.Utilities.ShellHelpers.Open(path)
 
                     End If
                 Case AppAction.FileSaveAsRtf
                     Dim path As String = ServiceProviders.Instance.GetProvider(Of AlreLor.Services.UI.ICommonDialogsService)().ShowSaveFile(System.IO.Path.GetFileNameWithoutExtension(editor.Document.Filename), "RTF Documents (*.rtf)|*.rtf|All Documents (*.*)|*.*", Nothing, 0)
                     If path IsNot Nothing Then
                         editor.Document.SaveFileAsRtf(path, editor.Font)
-                        Process.Start(path)
+                        AlreLor.Utilities.ShellHelpers.Open(path)
                     End If
                 Case AppAction.ViewToggleOutlining
                     Dim expand As Boolean = True

@@ -18,7 +18,7 @@ Namespace Services
 
                     ' Starting a file path opens it with its associated application. Any failure,
                     ' such as a missing association, is swallowed outside the debugger.
-                    Process.Start(fname)
+                    AlreLor.Utilities.ShellHelpers.Open(fname)
                 End If
             Catch ex As Exception
                 If Debugger.IsAttached Then

@@ -74,7 +74,7 @@ Namespace WinHelpers
                 If IsWindows Then
                     Process.Start("notepad.exe", """" & fname & """")
                 Else
-                    Process.Start(fname)
+                    AlreLor.Utilities.ShellHelpers.Open(fname)
                 End If
             Catch ex As Exception
                 ServiceProviders.Instance.GetProvider(Of AlreLor.Services.UI.ICommonDialogsService)().OpenFileEditor(fname, 0)
@@ -92,7 +92,7 @@ Namespace WinHelpers
                     Process.Start("explorer.exe", """" & fileOrFolderPath & """")
                 End If
             Else
-                Process.Start(If(File.Exists(fileOrFolderPath), Path.GetDirectoryName(Path.GetFullPath(fileOrFolderPath)), fileOrFolderPath))
+                AlreLor.Utilities.ShellHelpers.Open(If(File.Exists(fileOrFolderPath), Path.GetDirectoryName(Path.GetFullPath(fileOrFolderPath)), fileOrFolderPath))
             End If
         End Sub
     End Class
