@@ -63,8 +63,7 @@ Public Class LicenceTests
             reg.Invoke(Sub() reg.Close())
             Dim output = frm.Output.HtmlText
             Dim registered = CommonServiceProviders.AppContext.Extensions.License.IsRegisteredProduct
-            frm.BeginInvoke(New Action(AddressOf frm.Close))
-            Assert.True(ui.Join(30000))
+            Assert.True(CloseMain(frm, ui))
 
             Assert.Contains("The registration failed", message)
             Assert.Contains("The registration was refused: REFUSED", output)
@@ -136,7 +135,6 @@ Public Class LicenceTests
         Try
             Dim ui = StartMain("-test:desktop")
             Dim frm = WaitForForm(Of frmMain)(90)
-            Thread.Sleep(1000)
             For Each tag In {"Buy Now", "Open Data Folder"}
                 Dim item = frm.Ribbon.Items.Cast(Of DevExpress.XtraBars.BarItem)().First(Function(i) CStr(i.Tag) = tag)
                 frm.Invoke(New Action(AddressOf item.PerformClick))
@@ -145,14 +143,21 @@ Public Class LicenceTests
             Do Until (File.Exists(opened) AndAlso File.ReadAllLines(opened).Length >= 2) OrElse sw.Elapsed.TotalSeconds > 30
                 Thread.Sleep(200)
             Loop
-            frm.BeginInvoke(New Action(AddressOf frm.Close))
-            Assert.True(ui.Join(30000))
+            Assert.True(CloseMain(frm, ui))
             Assert.Equal({CommonServiceProviders.AppContext.Extensions.Marketing.GetUrl(IMarketingHelperService.MarketingHelperType.ActivateProduct),
                           CommonServiceProviders.AppContext.UserDocsFolder}, File.ReadAllLines(opened))
         Finally
             Environment.SetEnvironmentVariable("PATH", oldPath)
         End Try
     End Sub
+
+    ''' <summary>Closes the main window once the messages queued before have run, and waits for Main to end.</summary>
+    Private Shared Function CloseMain(frm As frmMain, ui As Thread) As Boolean
+        Thread.Sleep(1000)
+        frm.Invoke(New Action(AddressOf Application.DoEvents))
+        frm.BeginInvoke(New Action(AddressOf frm.Close))
+        Return ui.Join(30000)
+    End Function
 
     Private Shared Function StartMain(arg As String) As Thread
         Dim mainMethod = GetType(MyAppContext).Assembly.GetType("AlreLor.EventLogObserver.Main").GetMethod("Main")
