@@ -151,39 +151,4 @@ Public Class LicenceTests
         End Try
     End Sub
 
-    ''' <summary>Closes the main window once the messages queued before have run, and waits for Main to end.</summary>
-    Private Shared Function CloseMain(frm As frmMain, ui As Thread) As Boolean
-        Thread.Sleep(1000)
-        frm.Invoke(New Action(AddressOf Application.DoEvents))
-        frm.BeginInvoke(New Action(AddressOf frm.Close))
-        Return ui.Join(30000)
-    End Function
-
-    Private Shared Function StartMain(arg As String) As Thread
-        Dim mainMethod = GetType(MyAppContext).Assembly.GetType("AlreLor.EventLogObserver.Main").GetMethod("Main")
-        Dim ui As New Thread(Sub() mainMethod.Invoke(Nothing, New Object() {New String() {arg}})) With {.IsBackground = True}
-        ui.SetApartmentState(ApartmentState.STA)
-        ui.Start()
-        Return ui
-    End Function
-
-    ''' <summary>The first shown form of type T (that matches, when a test is given), waited for.</summary>
-    Private Shared Function WaitForForm(Of T As Form)(seconds As Integer, Optional test As Func(Of T, Boolean) = Nothing) As T
-        Dim sw = Stopwatch.StartNew()
-        Do
-            Try
-                Dim f = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(x) x.IsHandleCreated AndAlso x.Visible AndAlso (test Is Nothing OrElse test(x)))
-                If f IsNot Nothing Then Return f
-            Catch ex As InvalidOperationException
-                ' The UI thread changed the open forms while they were read.
-            End Try
-            If sw.Elapsed.TotalSeconds > seconds Then Throw New TimeoutException($"No {GetType(T).Name} was shown within {seconds} s.")
-            Thread.Sleep(200)
-        Loop
-    End Function
-
-    Private Shared Function Texts(parent As Control) As String
-        Return String.Join(" ", parent.Controls.Cast(Of Control)().Select(Function(c) c.Text & " " & Texts(c)))
-    End Function
-
 End Class

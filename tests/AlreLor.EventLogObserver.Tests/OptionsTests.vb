@@ -24,14 +24,6 @@ Public Class OptionsTests
         GetType(MyAppSettings).GetField("_Preferences", BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, -1L)
     End Sub
 
-    Private Shared Iterator Function AllControls(parent As Control) As IEnumerable(Of Control)
-        For Each c As Control In parent.Controls
-            Yield c
-            For Each child In AllControls(c)
-                Yield child
-            Next
-        Next
-    End Function
 
     <Fact>
     Public Sub SettingsDialogSavesWhatTheNextStartReadsBack()

@@ -1,3 +1,4 @@
+Imports System.Threading
 Imports AlreLor.Services.RunningApplication
 
 ''' <summary>
@@ -65,3 +66,52 @@ End Class
 Public Class ProgramCollection
     Implements ICollectionFixture(Of ProgramFixture)
 End Class
+
+''' <summary>The program started in this process (Main on its own UI thread) and the windows it shows.</summary>
+Public Module ProgramUi
+
+    ''' <summary>Closes the main window once the messages queued before have run, and waits for Main to end.</summary>
+    Public Function CloseMain(frm As AlreLor.EventLogObserver.frmMain, ui As Thread) As Boolean
+        Thread.Sleep(1000)
+        frm.Invoke(New Action(AddressOf Application.DoEvents))
+        frm.BeginInvoke(New Action(AddressOf frm.Close))
+        Return ui.Join(30000)
+    End Function
+
+    Public Function StartMain(arg As String) As Thread
+        Dim mainMethod = GetType(AlreLor.EventLogObserver.MyAppContext).Assembly.GetType("AlreLor.EventLogObserver.Main").GetMethod("Main")
+        Dim ui As New Thread(Sub() mainMethod.Invoke(Nothing, New Object() {New String() {arg}})) With {.IsBackground = True}
+        ui.SetApartmentState(ApartmentState.STA)
+        ui.Start()
+        Return ui
+    End Function
+
+    ''' <summary>The first shown form of type T (that matches, when a test is given), waited for.</summary>
+    Public Function WaitForForm(Of T As Form)(seconds As Integer, Optional test As Func(Of T, Boolean) = Nothing) As T
+        Dim sw = Stopwatch.StartNew()
+        Do
+            Try
+                Dim f = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(x) x.IsHandleCreated AndAlso x.Visible AndAlso (test Is Nothing OrElse test(x)))
+                If f IsNot Nothing Then Return f
+            Catch ex As InvalidOperationException
+                ' The UI thread changed the open forms while they were read.
+            End Try
+            If sw.Elapsed.TotalSeconds > seconds Then Throw New TimeoutException($"No {GetType(T).Name} was shown within {seconds} s.")
+            Thread.Sleep(200)
+        Loop
+    End Function
+
+    Public Function Texts(parent As Control) As String
+        Return String.Join(" ", parent.Controls.Cast(Of Control)().Select(Function(c) c.Text & " " & Texts(c)))
+    End Function
+
+    Public Iterator Function AllControls(parent As Control) As IEnumerable(Of Control)
+        For Each c As Control In parent.Controls
+            Yield c
+            For Each child In AllControls(c)
+                Yield child
+            Next
+        Next
+    End Function
+
+End Module

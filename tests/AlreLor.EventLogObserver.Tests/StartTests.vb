@@ -35,19 +35,9 @@ Public Class StartTests
 
     <Fact>
     Public Sub MainWindowOpensWithRibbonEventLogTreeAndStartLine()
-        Dim mainMethod = GetType(AlreLor.EventLogObserver.MyAppContext).Assembly.GetType("AlreLor.EventLogObserver.Main").GetMethod("Main")
         ' A run started with arguments closes without the closing form (frmMain_Closing).
-        Dim ui As New Thread(Sub() mainMethod.Invoke(Nothing, New Object() {New String() {"-test:start"}})) With {.IsBackground = True}
-        ui.SetApartmentState(ApartmentState.STA)
-        ui.Start()
-
-        Dim frm As AlreLor.EventLogObserver.frmMain = Nothing
-        Dim sw = Stopwatch.StartNew()
-        Do While frm Is Nothing AndAlso sw.Elapsed.TotalSeconds < 90
-            Thread.Sleep(250)
-            frm = Application.OpenForms.OfType(Of AlreLor.EventLogObserver.frmMain)().FirstOrDefault(Function(f) f.IsHandleCreated AndAlso f.Visible)
-        Loop
-        Assert.NotNull(frm)
+        Dim ui = StartMain("-test:start")
+        Dim frm = WaitForForm(Of AlreLor.EventLogObserver.frmMain)(90)
         Thread.Sleep(1000)
 
         ' Main turns off the cross-thread checks, so the window is read from this thread (a
@@ -66,17 +56,8 @@ Public Class StartTests
         ' A first start is inside the 20-day trial.
         Assert.Contains("Free trial expires in 20 days", state.Item4)
 
-        frm.BeginInvoke(New Action(AddressOf frm.Close))
-        Assert.True(ui.Join(30000))
+        Assert.True(CloseMain(frm, ui))
     End Sub
 
-    Private Shared Iterator Function AllControls(parent As Control) As IEnumerable(Of Control)
-        For Each c As Control In parent.Controls
-            Yield c
-            For Each child In AllControls(c)
-                Yield child
-            Next
-        Next
-    End Function
 
 End Class
