@@ -183,7 +183,7 @@ Public Class UltimateNumbersTable
     Public Sub OpenInput(fromText As String) Implements ILogParserInputContext.OpenInput
         ' "DEFAULT", in any case, keeps the property values; otherwise a comma list "from,to,step"
         ' with spaces and quotes trimmed overrides as many as are given.
-        If fromText.ToUpper() <> "DEFAULT" Then
+        If fromText.Trim(" "c, "'"c).ToUpper() <> "DEFAULT" Then
             Dim s = fromText.Split(","c)
             If s.Count >= 1 Then
                 Me.From = Long.Parse(s(0).Trim(" "c, "'"c))

@@ -9,6 +9,12 @@ Public Class TableFormatTests
     End Sub
 
     <Fact>
+    Public Sub Numbers_DefaultKeepsTheOptions()
+        Dim dt = Query("DEFAULT", "-i:Numbers", "SELECT MIN(Number) AS lo, MAX(Number) AS hi FROM t")
+        Assert.Equal(New Object() {1L, 10000L}, dt.Rows(0).ItemArray)
+    End Sub
+
+    <Fact>
     Public Sub Dates_OneRowPerDay()
         Dim dt = Query("2026-02-01,2026-02-28", "-i:Dates", "SELECT Day, DayName, IsWeekend FROM t WHERE IsWeekend = 1")
         Assert.Equal(8, dt.Rows.Count)

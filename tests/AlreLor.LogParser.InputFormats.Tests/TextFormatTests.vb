@@ -49,6 +49,13 @@ Public Class TextFormatTests
     End Sub
 
     <Fact>
+    Public Sub RegEx_DefaultPatternUsesTheShippedGrokAliases()
+        Dim dt = Query(WriteFile("a.log", "2026-01-01 10:00:00 42 [7] INFO Main ctx - started" & vbLf), "-i:RegEx")
+        Assert.Equal("2026-01-01 10:00:00", dt.Rows(0)("datetime_TIME"))
+        Assert.Equal(New Object() {"7", "INFO", "Main", "started"}, {dt.Rows(0)("thread_INT"), dt.Rows(0)("level"), dt.Rows(0)("logger"), dt.Rows(0)("Message")})
+    End Sub
+
+    <Fact>
     Public Sub Log4jXml_OneRowPerEvent()
         Dim xml = "<log4j:event logger=""app.Main"" timestamp=""1767261600000"" level=""WARN"" thread=""7""><log4j:message>low disk</log4j:message>" &
                   "<log4j:locationInfo class=""app.Main"" method=""run"" file=""Main.java"" line=""42""/></log4j:event>" & vbLf &

@@ -35,5 +35,12 @@ namespace AlreLor.PortableLogParserCommon.Tests
             var r = Row(@"Rx_Is_Match('user=bob id=42', 'id=\d+'), Rx_Replace('a1b22', '\d+', '#'), Rx_Get_Group_Value('id=42', 'id=(?<n>\d+)', 'n'), Rx_Matches_Count('a1b22c333', '\d+'), Rx_Is_Match('abc', '^\d+$')");
             Assert.Equal(new object[] { 1L, "a#b#", "42", 3L, 0L }, r);
         }
+
+        [Fact]
+        public void GrokAliases_FromTheShippedPatterns()
+        {
+            var r = Row("GROK('user=alice id=42', '%{WORD:k}=%{WORD:v}'), Rx_Get_Group_Value('id=42', 'id=%{INT:num}', 'num'), Rx_Grok_To_RegEx('%{INT}') = '%{INT}'");
+            Assert.Equal(new object[] { 1L, "42", 0L }, r);
+        }
     }
 }
