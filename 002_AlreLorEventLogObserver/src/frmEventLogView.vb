@@ -487,11 +487,6 @@ Public Class frmEventLogView
         m_imgAbort = GlobalProperties.GlobalImages.GetImage16x16("Exit")
         m_imgReload = GlobalProperties.GlobalImages.GetImage16x16("Reload")
 
-        If Not Debugger.IsAttached Then
-            Dim importFromFile = RibbonMenuHelpers.GetRibonItemById(UcDatasetGridView1.Ribbon, 11)
-            importFromFile.Visibility = DevExpress.XtraBars.BarItemVisibility.Never
-        End If
-
         ' The default dashboard button is hidden when no dashboard name is set, because the
         ' command builds its file path from that name.
         If String.IsNullOrWhiteSpace(DefaultDashboardName) Then

@@ -456,12 +456,14 @@ Public Class ucDatasetGridView
     End Sub
 
     Private Sub ExportToExcelXlsx(fpath As String, xlsxeo As XlsxExportOptionsEx)
-        ' Whole-DataSet export is used only when not saving the selection and the source is a
-        ' DataSet. Otherwise each grid is exported and merged sheet by sheet.
+        ' Whole-DataSet export is used only when not saving the selection, the source is a
+        ' DataSet and no grid has calculated fields (they are not in the DataSet). Otherwise each
+        ' grid is exported and merged sheet by sheet.
         Dim DoCombineGrids2Worksheets = Not ActiveGridControl?.SaveSelectionOnly
 
 
-        DoCombineGrids2Worksheets = DoCombineGrids2Worksheets AndAlso TypeOf Me.DataSource Is DataSet
+        DoCombineGrids2Worksheets = DoCombineGrids2Worksheets AndAlso TypeOf Me.DataSource Is DataSet AndAlso
+            Not AllGrids.Any(Function(g) g.ActiveView.Columns.Cast(Of DevExpress.XtraGrid.Columns.GridColumn).Any(Function(c) c.UnboundType <> DevExpress.Data.UnboundColumnType.Bound))
         If DoCombineGrids2Worksheets Then
             ' The code below is better in terms of performance but does not save the totals, as it does not allow to set the XLSX export properties
 

@@ -177,6 +177,17 @@ Public Class LogsTests
     End Sub
 
     <Fact>
+    Public Sub AdvancedGridPropertiesFromTheRibbonShowTheGridInThePropertiesPanel()
+        OpenThroughDialog(P.MakeFile("props.csv", "Name,Value" & vbLf & "a,1" & vbLf))
+        Dim view = Application.OpenForms.OfType(Of frmEventLogView)().Last(Function(f) f.Text = "props.csv")
+        Dim grid = ProgramWindow.GridOf(view)
+        Dim item = grid.Ribbon.Items.Cast(Of DevExpress.XtraBars.BarItem)().Single(Function(i) i.Caption = "Advanced Grid Properties")
+        Assert.NotEqual(DevExpress.XtraBars.BarItemVisibility.Never, item.Visibility)
+        P.Main.Invoke(Sub() item.PerformClick())
+        Assert.Same(grid.ActiveGridControl.ActiveView, P.Main.PropertiesObject)
+    End Sub
+
+    <Fact>
     Public Sub ConfigureDataSourceRunsTheQueryItBuilds()
         Dim csv = OpenThroughDialog(P.MakeFile("cfg.csv", "Name,Value" & vbLf & "a,1" & vbLf & "b,5" & vbLf & "c,9" & vbLf))
         Dim view = Application.OpenForms.OfType(Of frmEventLogView)().Last(Function(f) f.Text = "cfg.csv")

@@ -287,6 +287,27 @@ Public Class GridToolsTests
     End Sub
 
     <Fact>
+    Public Sub Export_CalculatedFieldGoesToExcelAsToText()
+        Dim udg = ShowDatasetView(Events())
+        Dim col = udg.ActiveGridControl.ActiveView.AddUnboundColumn("Double", "Double")
+        col.UnboundExpression = "[Size] * 2"
+        Dim dir = NewTempFolder()
+        For Each ext In {"xlsx", "xls", "csv"}
+            PresetFileDialogs.NextFile = Path.Combine(dir, "calc." & ext)
+            udg.ExecuteToolbarCommand(Cmd.SaveAs.ToString())
+        Next
+        Assert.StartsWith("Id,Level,Time,Size,Message,Double", File.ReadAllLines(Path.Combine(dir, "calc.csv"))(0))
+        For Each ext In {"xlsx", "xls"}
+            Using fs = File.OpenRead(Path.Combine(dir, "calc." & ext)), reader = ExcelDataReader.ExcelReaderFactory.CreateReader(fs)
+                reader.Read()
+                Assert.Equal("Double", reader.GetValue(5))
+                reader.Read()
+                Assert.Equal(3.0, Convert.ToDouble(reader.GetValue(5)))
+            End Using
+        Next
+    End Sub
+
+    <Fact>
     Public Sub PrintPreview_ShowsTheGridRows()
         Dim grid = ShowGrid()
         Dim shown As String = Nothing
