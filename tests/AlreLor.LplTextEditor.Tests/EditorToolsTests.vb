@@ -39,6 +39,33 @@ Partial Public Class EditorTests
     End Sub
 
     <Fact>
+    Public Sub FindFormStaysOnTopAndApartAfterItsMessageBox()
+        _form.Text = "SELECT 1"
+        ClickMenu("Find And Replace")
+        Dim find = Application.OpenForms.OfType(Of FindReplaceForm)().Single()
+        find.findTextBox.Text = "missing"
+        Dim box As Form = Nothing
+        Dim t As New Timer With {.Interval = 200}
+        AddHandler t.Tick, Sub()
+                               box = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Modal)
+                               If box Is Nothing Then Return
+                               t.Stop()
+                               box.Close()
+                           End Sub
+        t.Start()
+        find.Controls.OfType(Of DevExpress.XtraEditors.SimpleButton)().First(Function(b) b.Text = "&Find Next").PerformClick()
+        t.Dispose()
+        Assert.NotNull(box)
+        ClickMenu("Find And Replace")
+        Assert.Same(find, Application.OpenForms.OfType(Of FindReplaceForm)().Single())
+        ' Kept above the modal query dialog, and with an application context of its own, which Mono
+        ' needs to let the form have the keyboard after a message box (see KeepOwnApplicationContext).
+        Assert.True(find.Visible AndAlso find.TopMost)
+        Assert.NotNull(GetType(Form).GetField("context", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(find))
+        find.Dispose()
+    End Sub
+
+    <Fact>
     Public Sub SaveAndOpenRoundTripThroughTheFileMenu()
         Dim dialogs As New FixedPathDialogs With {.PathToAnswer = Path.Combine(_dir, "saved.sql")}
         Dim before = AlreLor.ServiceProviders.Instance.GetProvider(Of AlreLor.Services.UI.ICommonDialogsService)()

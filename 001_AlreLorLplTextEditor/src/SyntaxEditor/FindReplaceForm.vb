@@ -55,6 +55,24 @@ Public Class FindReplaceForm
 
     ' Copy settings from options object
     UpdateUIFromFindReplaceOptions()
+
+    ' The actions may show message boxes; after each one the form keeps a context of its own.
+    For Each actionButton In {findButton, markAllButton, replaceButton, replaceAllButton}
+      AddHandler actionButton.Click, AddressOf KeepOwnApplicationContext
+    Next
+  End Sub
+
+  '''
+  ''' <summary>
+  ''' Under Mono a modal dialog shown while the modal owner runs (this form's message boxes among
+  ''' them) clears the owner's application context, and Mono then hands every activation of a form
+  ''' with the same, empty, context back to the modal owner, so this form never got the keyboard
+  ''' again. A context of its own keeps it apart. Other runtimes have no such field.
+  ''' </summary>
+  '''
+  Private Sub KeepOwnApplicationContext(sender As Object, e As EventArgs)
+    Dim contextField = GetType(Form).GetField("context", Reflection.BindingFlags.Instance Or Reflection.BindingFlags.NonPublic)
+    If contextField?.FieldType Is GetType(ApplicationContext) Then contextField.SetValue(Me, New ApplicationContext())
   End Sub
 
   Private Sub closeButton_Click(sender As Object, e As EventArgs) Handles closeButton.Click
@@ -330,6 +348,7 @@ Public Class FindReplaceForm
       ' The UI is reloaded from the options each time the form is shown, so edits the user made
       ' but never applied with a button are lost.
       UpdateUIFromFindReplaceOptions()
+      KeepOwnApplicationContext(Me, e)
     End If
   End Sub
 

@@ -1651,8 +1651,10 @@ Public Class ucLplTextEditor
                 Case AppAction.SearchFindAndReplace
 
                     ' The form is created once per control and reused. Owner is set on every use,
-                    ' because the parent form can change.
-                    If findReplaceForm Is Nothing Then findReplaceForm = New FindReplaceForm(editor, findReplaceOptions)
+                    ' because the parent form can change. It is kept on top: under X11 the window
+                    ' manager raises a modal owner over its owned windows when the find form's
+                    ' message boxes close, and activating the find form again raises the owner too.
+                    If findReplaceForm Is Nothing Then findReplaceForm = New FindReplaceForm(editor, findReplaceOptions) With {.TopMost = True}
                     findReplaceForm.Owner = Me.ParentForm
 
 
