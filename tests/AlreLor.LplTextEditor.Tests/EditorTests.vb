@@ -133,6 +133,22 @@ Public Class EditorTests
     End Sub
 
     <Fact>
+    Public Sub TypedSlashInAQuotedPathListsItsFiles()
+        File.WriteAllText(Path.Combine(_dir, "alpha.log"), "a")
+        For Each view In {ucLplTextEditor.ViewAsMenu.SQL, ucLplTextEditor.ViewAsMenu.LogParserLizardSQL}
+            _form.txtEditor.SetViewAs(view)
+            _form.Text = "SELECT * FROM '" & _dir
+            Editor.Caret.Offset = Editor.Document.Length
+            Editor.SelectedView.ReplaceSelectedText(DocumentModificationType.Typing, "/")
+            GetType(Control).GetMethod("OnKeyPress", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Editor, {New KeyPressEventArgs("/"c)})
+            Application.DoEvents()
+            Assert.True(Editor.IntelliPrompt.MemberList.Visible, view.ToString())
+            Assert.Equal({"alpha.log"}, MemberListTexts())
+            Editor.IntelliPrompt.MemberList.Abort()
+        Next
+    End Sub
+
+    <Fact>
     Public Sub FindAndReplaceReplacesTheFoundText()
         _form.Text = "SELECT a FROM x" & vbLf & "SELECT b FROM x"
         Dim options As New FindReplaceOptions With {.FindText = "FROM x", .ReplaceText = "FROM y"}

@@ -144,7 +144,8 @@ Namespace SyntaxEditor.Languages
                             If Not InteliPromptFilePathSupport OrElse Not IntelliPromptMemberListSupported Then Return
                             Select Case textStream.Token.Key
                                 Case "DocumentEndToken", "LineTerminatorToken", "WhitespaceToken", "DoubleQuoteStringEndToken", "StringDefaultToken", "SingleQuoteStringEndToken"
-                                    If textStream.ReadTokenReverse IsNot Nothing Then Return
+                                    ' The caret is past the path: the token before it is the one completed.
+                                    If textStream.ReadTokenReverse Is Nothing OrElse Not textStream.Token.Key.IsIn({"FilePathToken", "StringDefaultToken"}) Then Return
                                 Case "FilePathToken", "StringDefaultToken"
                                 Case Else
                                     Return
