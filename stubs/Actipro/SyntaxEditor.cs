@@ -211,6 +211,7 @@ namespace ActiproSoftware.SyntaxEditor
                 if (IsHandleCreated && _document.Length <= MaxHighlightLength) { SafeReplace(true); _colored = true; }
                 else { SafeReplace(false); _colored = false; }
                 _runs = _colored ? BuildRuns() : null; _runsLength = _document.Length; _marksVersion = _colored ? MarksVersion() : -1;
+                _editedStart = _editedEndFromEnd = int.MaxValue;
                 int c = Math.Max(0, Math.Min(caret, TextLength));
                 Select(c, Math.Max(0, Math.Min(length, TextLength - c)));
             }
@@ -229,12 +230,31 @@ namespace ActiproSoftware.SyntaxEditor
                 if (SelectedText != e.DeletedText) return false;
                 SelectedText = e.InsertedText;
                 if (base.Text != _document.Text) return false;
+                DropTagsPastLineEnd(e.Offset);
+                MarkEdited(e.Offset, e.InsertedText.Length);
                 int c = Math.Max(0, Math.Min(caret, TextLength));
                 Select(c, Math.Max(0, Math.Min(length, TextLength - c)));
                 ScheduleRecolor();
                 return true;
             }
             finally { _syncing = false; }
+        }
+
+        /// <summary>
+        /// Mono's text box does not always move a line's format tags when the end of the line is deleted (seen with an
+        /// empty tag at the line end); its paint then reads past the line's text. Cuts the tags that start past the end.
+        /// </summary>
+        private void DropTagsPastLineEnd(int offset)
+        {
+            const System.Reflection.BindingFlags any = System.Reflection.BindingFlags.Instance | System.Reflection.BindingFlags.Public | System.Reflection.BindingFlags.NonPublic;
+            var doc = typeof(TextBoxBase).GetField("document", any)?.GetValue(this);
+            var line = doc?.GetType().GetMethod("GetLine", any)?.Invoke(doc, new object[] { GetLineFromCharIndex(offset) + 1 });
+            object tag = line?.GetType().GetField("tags", any)?.GetValue(line), after;
+            if (tag == null) return;
+            int end = ((System.Text.StringBuilder)line.GetType().GetField("text", any).GetValue(line)).Length + 1;
+            var next = tag.GetType().GetProperty("Next", any);
+            for (; (after = next.GetValue(tag)) != null; tag = after)
+                if ((int)after.GetType().GetProperty("Start", any).GetValue(after) > end) { next.SetValue(tag, null); return; }
         }
 
         private string BuildRtf() => _document.ToRtf(Font, ForeColor, true);
@@ -261,7 +281,17 @@ namespace ActiproSoftware.SyntaxEditor
         }
 
         private System.Collections.Generic.List<Run> _runs;
-        private int _runsLength = -1, _marksVersion = -1;
+        private int _runsLength = -1, _marksVersion = -1, _editedStart = int.MaxValue, _editedEndFromEnd = int.MaxValue;
+
+        /// <summary>Notes the lines of a change made in the box: their colours there no longer follow the old runs.</summary>
+        private void MarkEdited(int offset, int insertedLength)
+        {
+            string text = _document.Text;
+            int end = text.IndexOf('\n', Math.Min(offset + insertedLength, text.Length));
+            _editedStart = Math.Min(_editedStart, offset == 0 ? 0 : text.LastIndexOf('\n', offset - 1) + 1);
+            _editedEndFromEnd = Math.Min(_editedEndFromEnd, end < 0 ? 0 : text.Length - end);
+        }
+
         private readonly System.Collections.Generic.Dictionary<FontStyle, Font> _styleFonts = new System.Collections.Generic.Dictionary<FontStyle, Font>();
 
         /// <summary>Coloured stretches of the text, adjacent tokens of one look merged.</summary>
@@ -308,7 +338,7 @@ namespace ActiproSoftware.SyntaxEditor
                     if (first > 0 && first < TextLength) { Select(first, 0); ScrollToCaret(); }
                     Select(Math.Min(start, TextLength), Math.Max(0, Math.Min(len, TextLength - Math.Min(start, TextLength))));
                 }
-                _runs = runs; _runsLength = _document.Length; _marksVersion = marks;
+                _runs = runs; _runsLength = _document.Length; _marksVersion = marks; _editedStart = _editedEndFromEnd = int.MaxValue;
             }
             finally { _syncing = false; }
         }
@@ -317,10 +347,10 @@ namespace ActiproSoftware.SyntaxEditor
         {
             var old = _runs;
             int shift = _document.Length - _runsLength;
-            int p = 0;
-            while (p < old.Count && p < runs.Count && old[p].Same(runs[p], 0)) p++;
+            int p = 0, editedEnd = _document.Length - _editedEndFromEnd;
+            while (p < old.Count && p < runs.Count && old[p].Same(runs[p], 0) && runs[p].End <= _editedStart) p++;
             int q = 0;
-            while (q < old.Count - p && q < runs.Count - p && old[old.Count - 1 - q].Same(runs[runs.Count - 1 - q], shift)) q++;
+            while (q < old.Count - p && q < runs.Count - p && old[old.Count - 1 - q].Same(runs[runs.Count - 1 - q], shift) && runs[runs.Count - 1 - q].Start >= editedEnd) q++;
             int count = runs.Count - p - q;
             if (count > 40) return false;
             for (int i = p; i < p + count; i++)
@@ -414,6 +444,8 @@ namespace ActiproSoftware.SyntaxEditor
                 _syncing = true;
                 try { _document.Modify(p, removed, inserted, type, false, inserted.Length == 1 && removed == 0); }
                 finally { _syncing = false; }
+                if (removed > 0) DropTagsPastLineEnd(p);
+                MarkEdited(p, inserted.Length);
                 ScheduleRecolor();
                 CheckSelectionChanged();
             }

@@ -50,6 +50,26 @@ Public Class EditorTests
         GetType(Control).GetMethod("OnKeyDown", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Editor, {New KeyEventArgs(Keys.Control Or Keys.Space)})
     End Sub
 
+    ''' <summary>Sends characters to the editor as the keyboard does (ChrW(8) is Backspace), then waits for the colours.</summary>
+    Private Sub TypeKeys(keys As String)
+        For Each c In keys
+            GetType(RichTextBox).GetMethod("WndProc", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Editor, {Message.Create(Editor.Handle, &H102, New IntPtr(AscW(c)), IntPtr.Zero)})
+        Next
+        Dim until = DateTime.Now.AddMilliseconds(400)
+        While DateTime.Now < until
+            Application.DoEvents()
+        End While
+    End Sub
+
+    ''' <summary>Paints the editor and tells whether the keyword colour shows on the line.</summary>
+    Private Function KeywordColourShowsOnLine(line As Integer) As Boolean
+        Using bmp As New Drawing.Bitmap(Editor.Width, Editor.Height)
+            Editor.DrawToBitmap(bmp, New Drawing.Rectangle(Drawing.Point.Empty, bmp.Size))
+            Dim top = Editor.GetPositionFromCharIndex(Editor.GetFirstCharIndexFromLine(line)).Y
+            Return Enumerable.Range(0, bmp.Width).Any(Function(x) Enumerable.Range(top, Editor.Font.Height).Any(Function(y) bmp.GetPixel(x, y).ToArgb() = Drawing.Color.Blue.ToArgb()))
+        End Using
+    End Function
+
     Private Function MemberListTexts() As List(Of String)
         Return Editor.IntelliPrompt.MemberList.Cast(Of IntelliPromptMemberListItem).Select(Function(i) i.Text).ToList()
     End Function
@@ -146,6 +166,22 @@ Public Class EditorTests
             Assert.Equal({"alpha.log"}, MemberListTexts())
             Editor.IntelliPrompt.MemberList.Abort()
         Next
+    End Sub
+
+    <Fact>
+    Public Sub TypingBackspaceAndReplaceAllKeepTheQueryPaintedAndColoured()
+        _form.txtEditor.SetViewAs(ucLplTextEditor.ViewAsMenu.SQL)
+        _form.Text = "SELECT * FROM logs" & vbLf
+        Editor.Caret.Offset = Editor.Document.Length
+        TypeKeys("SELECT 8 x")
+        For i = 1 To 3
+            TypeKeys(ChrW(8))
+        Next
+        Assert.Equal("SELECT * FROM logs" & vbLf & "SELECT ", _form.Text)
+        Assert.True(KeywordColourShowsOnLine(1))
+        Editor.SelectedView.FindReplace.ReplaceAll(New FindReplaceOptions With {.FindText = "logs", .ReplaceText = "t"})
+        TypeKeys("")
+        Assert.True(KeywordColourShowsOnLine(0))
     End Sub
 
     <Fact>
