@@ -716,7 +716,7 @@ namespace DevExpress.XtraEditors
                 Controls.Add(new PictureBox { Image = args.Icon.ToBitmap(), Location = new Point(12, 12), Size = new Size(32, 32), SizeMode = PictureBoxSizeMode.CenterImage });
                 left = 56;
             }
-            var label = new LabelControl { Text = text, Location = new Point(left, 14), AutoSize = false, Anchor = AnchorStyles.Left | AnchorStyles.Top | AnchorStyles.Right };
+            var label = new LabelControl { Text = text, Location = new Point(left, 14), AutoSize = false };
             // Wrapped at 560 pixels (Mono's auto-sized label does not wrap at its MaximumSize).
             var size = TextRenderer.MeasureText(text.Length == 0 ? " " : text, label.Font, new Size(560, int.MaxValue), TextFormatFlags.WordBreak);
             label.Size = size;
