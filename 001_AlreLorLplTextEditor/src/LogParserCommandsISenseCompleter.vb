@@ -5,6 +5,7 @@ Friend Class LogParserCommandsISenseCompleter
     Inherits ISenseCompleterBase
 
     Private m_Language As SqlLikeDynamicSyntaxLanguageBase
+    Private m_Unbinding As Boolean
     Private Shared _memberListImages As ImageList = ActiproSoftware.SyntaxEditor.SyntaxEditor.ReflectionImageList
 
     Sub New(editor As ActiproSoftware.SyntaxEditor.SyntaxEditor, startCompleteText As String)
@@ -78,7 +79,13 @@ Friend Class LogParserCommandsISenseCompleter
 
     Protected Overrides Sub Unbind()
         ' Closes the member list before the base restores the editor state.
-        _editor.IntelliPrompt.MemberList.Abort()
-        MyBase.Unbind()
+        If m_Unbinding Then Return
+        m_Unbinding = True
+        Try
+            _editor.IntelliPrompt.MemberList.Abort()
+            MyBase.Unbind()
+        Finally
+            m_Unbinding = False
+        End Try
     End Sub
 End Class
