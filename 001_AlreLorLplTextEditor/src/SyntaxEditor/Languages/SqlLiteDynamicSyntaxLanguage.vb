@@ -84,16 +84,16 @@ Namespace SyntaxEditor.Languages
                 m_sqLiteFunctions = New DataTable
 
                 Dim lpsSource = TryCast(LexicalStates("DefaultState"), DynamicLexicalState)?.LexicalPatternGroups
+                m_sqLiteFunctions.Columns.Add("Type")
+                m_sqLiteFunctions.Columns.Add("Keyword")
+                m_sqLiteFunctions.Columns.Add("Description")
+                m_sqLiteFunctions.Columns.Add("Example")
+                m_sqLiteFunctions.Columns.Add("Code Insight")
+                ' No row added here sets Exclude, so every row keeps False.
+                m_sqLiteFunctions.Columns.Add("Exclude", GetType(Boolean)).DefaultValue = False
                 If lpsSource IsNot Nothing Then
-                    ' Columns are only added when the default lexical state supplies pattern
+                    ' Keyword rows are only added when the default lexical state supplies pattern
                     ' groups.
-                    m_sqLiteFunctions.Columns.Add("Type")
-                    m_sqLiteFunctions.Columns.Add("Keyword")
-                    m_sqLiteFunctions.Columns.Add("Description")
-                    m_sqLiteFunctions.Columns.Add("Example")
-                    m_sqLiteFunctions.Columns.Add("Code Insight")
-                    ' No row added here sets Exclude, so every row keeps False.
-                    m_sqLiteFunctions.Columns.Add("Exclude", GetType(Boolean)).DefaultValue = False
                     Dim excludeGroups() As String = {"OperatorTokenPaternGroup", "DataTypePaternGroup"}
                     ' Get the all disctinct Commands
                     Try
@@ -160,9 +160,10 @@ Namespace SyntaxEditor.Languages
 
                 For Each vTable As DataRow In vSchema.Rows
                     Dim values As DataRow = m_sqLiteFunctions.NewRow()
-                    ' Only rows labelled "aggregate" go to the aggregate group; every other type
-                    ' goes to the function group.
-                    values("Type") = If(vTable("type").ToString() = "aggregate", "AgregateFunctionPaternGroup", "FunctionPaternGroup")
+                    ' The query above labels SQLite's window-capable functions (the built-in
+                    ' aggregates such as count and sum) "aggregate" and plain aggregates "window";
+                    ' both go to the aggregate group, every other type to the function group.
+                    values("Type") = If(vTable("type").ToString() = "aggregate" OrElse vTable("type").ToString() = "window", "AgregateFunctionPaternGroup", "FunctionPaternGroup")
                     values("Keyword") = vTable("name").ToString()
 
                     Dim StringBuilderCI = New Text.StringBuilder()
@@ -210,9 +211,9 @@ Namespace SyntaxEditor.Languages
 
             End Using
 
-            ' The first call returns a copy with rows that match in all six columns removed; the
-            ' cached table itself keeps them.
-            Return New DataView(m_sqLiteFunctions).ToTable(True, "Type", "Keyword", "Description", "Example", "Code Insight", "Exclude")
+            ' Rows that match in all six columns are removed once, and that table is the one cached.
+            m_sqLiteFunctions = New DataView(m_sqLiteFunctions).ToTable(True, "Type", "Keyword", "Description", "Example", "Code Insight", "Exclude")
+            Return m_sqLiteFunctions
         End Function
     End Class
 End Namespace
