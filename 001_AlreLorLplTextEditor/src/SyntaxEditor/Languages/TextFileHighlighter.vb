@@ -255,12 +255,13 @@ Namespace SyntaxEditor.Languages
                             ' as 7.
                             sb.AppendLine(FormatQuickInfo("Day of Week", dto.DayOfWeek + 1))
                             sb.AppendLine(FormatQuickInfo("Day of Year", dto.DayOfYear))
-                            ' With FirstDay, week 1 is the week holding January 1 and weeks start
-                            ' on Monday. If January 1 is a Sunday, it is week 1 on its own and
-                            ' January 2 starts week 2.
+                            ' ISO 8601 weeks start on Monday and week 1 holds the year's first
+                            ' Thursday. FirstFourDayWeek alone gives 53 for a Monday to Wednesday
+                            ' that already belongs to week 1 of the next year, so those days are
+                            ' counted by a later day of their week.
                             sb.AppendLine(FormatQuickInfo("Week of Year ISO",
-                                                          m_MyCalendar.GetWeekOfYear(dto,
-                                                                                     CalendarWeekRule.FirstDay,
+                                                          m_MyCalendar.GetWeekOfYear(If(dto.DayOfWeek >= DayOfWeek.Monday AndAlso dto.DayOfWeek <= DayOfWeek.Wednesday, dto.AddDays(3), dto),
+                                                                                     CalendarWeekRule.FirstFourDayWeek,
                                                                                      DayOfWeek.Monday)))
 
                             sb.AppendLine(FormatQuickInfo("Days in Month", m_MyCalendar.GetDaysInMonth(dto.Year,
@@ -298,8 +299,8 @@ Namespace SyntaxEditor.Languages
                             ' "Unexpected error".
                             lng = Convert.ToInt64(text, 16)
                             isValid = True
-                        ElseIf key = "IntegerToken" AndAlso Long.TryParse(text, NumberStyles.Any, cultureInfo, lng) OrElse
-                               Long.TryParse(text.Replace(",", ""), NumberStyles.Any, cultureInfo, lng) Then
+                        ElseIf key = "IntegerToken" AndAlso (Long.TryParse(text, NumberStyles.Any, cultureInfo, lng) OrElse
+                               Long.TryParse(text.Replace(",", ""), NumberStyles.Any, cultureInfo, lng)) Then
                             isValid = True
                         ElseIf Long.TryParse(text.Replace(".", ""), NumberStyles.Any, cultureInfo, lng) Then
                             isValid = True
