@@ -1886,8 +1886,6 @@ Public Class ucLplTextEditor
 
                         End If
 
-                        LoadLanguageWithMergedSemanticParsing()
-
                     End If
 
 
