@@ -177,12 +177,14 @@ Public Class DashboardViewerEx
                     ' Missing columns are collected first and removed after the loop, because
                     ' removing from a collection while For Each walks it throws.
                     Dim columnsThatDontExist As New List(Of GridColumnBase)
-                    For Each column As GridDimensionColumn In GridDashboardItem.Columns
+                    For Each column As GridColumnBase In GridDashboardItem.Columns
+                        Dim dimensionColumn As GridDimensionColumn = TryCast(column, GridDimensionColumn)
+                        If dimensionColumn Is Nothing Then Continue For
                         Try
                             ' A field counts as missing both when its type lookup returns
                             ' Nothing and when the lookup throws. Any doubt therefore removes
                             ' the field instead of leaving the item in an error state.
-                            If GridDashboardItem.DataSource.GetFieldSourceType(column.Dimension.DataMember, GridDashboardItem.DataMember) Is Nothing Then
+                            If GridDashboardItem.DataSource.GetFieldSourceType(dimensionColumn.Dimension.DataMember, GridDashboardItem.DataMember) Is Nothing Then
                                 columnsThatDontExist.Add(column)
                             End If
                         Catch ex As Exception
