@@ -96,11 +96,13 @@ Public Class DataGridControlHelper
         Get
             If m_frmFilterHistory Is Nothing Then
                 m_frmFilterHistory = New frmGridFiltersHistory
+                m_OwnsFilterHistory = True
             End If
             Return m_frmFilterHistory
         End Get
         Set(value As frmGridFiltersHistory)
             m_frmFilterHistory = value
+            m_OwnsFilterHistory = False
         End Set
     End Property
 
@@ -434,11 +436,11 @@ Public Class DataGridControlHelper
         If m_BookmarkRowColors?.Count = 0 Then Exit Sub
 
         Dim gv As GridView = TryCast(sender, GridView)
-        If gv IsNot Nothing Then
+        If gv IsNot Nothing AndAlso m_BookmarkRowColors.ContainsKey(gv) Then
 
             e.Annotations = New List(Of GridScrollAnnotationInfo)()
 
-            For Each lookupCollor As KeyValuePair(Of Color, HashSet(Of Integer)) In Me.BookmarkRowColors
+            For Each lookupCollor As KeyValuePair(Of Color, HashSet(Of Integer)) In m_BookmarkRowColors(gv)
                 Dim markColor As Color = lookupCollor.Key
                 If markColor = Color.Transparent Then
                     markColor = SkinHelpers.Instance.BlackSkinColor
@@ -587,7 +589,7 @@ Public Class DataGridControlHelper
                     End Try
 
                 Case ToolbarCommands.GroupPanel
-                    ActiveView.OptionsView.ShowGroupPanel = Not GridView.OptionsView.ShowGroupPanel
+                    ActiveView.OptionsView.ShowGroupPanel = Not ActiveView.OptionsView.ShowGroupPanel
 
                 Case ToolbarCommands.ExpandAllGroups
                     ActiveView.ExpandAllGroups()
@@ -602,7 +604,7 @@ Public Class DataGridControlHelper
                     ActiveView.ShowFindPanel()
 
                 Case ToolbarCommands.AutoFilterRow
-                    ActiveView.OptionsView.ShowAutoFilterRow = Not GridView.OptionsView.ShowAutoFilterRow
+                    ActiveView.OptionsView.ShowAutoFilterRow = Not ActiveView.OptionsView.ShowAutoFilterRow
 
                 Case ToolbarCommands.ClearFilter
                     ActiveView.ClearColumnsFilter()
@@ -658,7 +660,7 @@ Public Class DataGridControlHelper
                     End If
 
                 Case ToolbarCommands.SingleRowSelection
-                    ActiveView.OptionsSelection.MultiSelect = Not GridView.OptionsSelection.MultiSelect
+                    ActiveView.OptionsSelection.MultiSelect = Not ActiveView.OptionsSelection.MultiSelect
 
                 Case ToolbarCommands.SelectAll
                     If Not ActiveView.OptionsSelection.MultiSelect Then
@@ -701,26 +703,26 @@ Public Class DataGridControlHelper
                     ClearLayout()
 
                 Case ToolbarCommands.ColumnHeaders
-                    ActiveView.OptionsView.ShowColumnHeaders = Not GridView.OptionsView.ShowColumnHeaders
+                    ActiveView.OptionsView.ShowColumnHeaders = Not ActiveView.OptionsView.ShowColumnHeaders
 
                 Case ToolbarCommands.Footer
-                    ActiveView.OptionsView.ShowFooter = Not GridView.OptionsView.ShowFooter
+                    ActiveView.OptionsView.ShowFooter = Not ActiveView.OptionsView.ShowFooter
 
                 Case ToolbarCommands.GroupFooter
                     ActiveView.OptionsView.GroupFooterShowMode =
-                        If(GridView.OptionsView.GroupFooterShowMode = GroupFooterShowMode.Hidden, GroupFooterShowMode.VisibleAlways, GroupFooterShowMode.Hidden)
+                        If(ActiveView.OptionsView.GroupFooterShowMode = GroupFooterShowMode.Hidden, GroupFooterShowMode.VisibleAlways, GroupFooterShowMode.Hidden)
 
                 Case ToolbarCommands.RowIndicator
-                    ActiveView.OptionsView.ShowIndicator = Not GridView.OptionsView.ShowIndicator
+                    ActiveView.OptionsView.ShowIndicator = Not ActiveView.OptionsView.ShowIndicator
 
                 Case ToolbarCommands.GroupedColumns
-                    ActiveView.OptionsView.ShowGroupedColumns = Not GridView.OptionsView.ShowGroupedColumns
+                    ActiveView.OptionsView.ShowGroupedColumns = Not ActiveView.OptionsView.ShowGroupedColumns
 
                 Case ToolbarCommands.OddEvenRow
-                    GridView.OptionsView.EnableAppearanceOddRow = Not GridView.OptionsView.EnableAppearanceOddRow
-                    ActiveView.OptionsView.EnableAppearanceEvenRow = Not GridView.OptionsView.EnableAppearanceEvenRow
-                    ActiveView.OptionsPrint.EnableAppearanceOddRow = GridView.OptionsView.EnableAppearanceOddRow
-                    ActiveView.OptionsPrint.EnableAppearanceEvenRow = GridView.OptionsView.EnableAppearanceEvenRow
+                    ActiveView.OptionsView.EnableAppearanceOddRow = Not ActiveView.OptionsView.EnableAppearanceOddRow
+                    ActiveView.OptionsView.EnableAppearanceEvenRow = Not ActiveView.OptionsView.EnableAppearanceEvenRow
+                    ActiveView.OptionsPrint.EnableAppearanceOddRow = ActiveView.OptionsView.EnableAppearanceOddRow
+                    ActiveView.OptionsPrint.EnableAppearanceEvenRow = ActiveView.OptionsView.EnableAppearanceEvenRow
 
                 Case ToolbarCommands.HorizontalLines
                     If (ActiveView.OptionsView.ShowHorizontalLines = DefaultBoolean.Default) OrElse ActiveView.OptionsView.ShowHorizontalLines = DefaultBoolean.True Then
@@ -817,8 +819,10 @@ Public Class DataGridControlHelper
             PivotGrid.MdiParent = GridControl.FindForm?.MdiParent
 
             AddHandler PivotGrid.FormClosing, Sub(s, e)
-                                                  CType(s, Form).Visible = False
-                                                  e.Cancel = True
+                                                  If e.CloseReason = CloseReason.UserClosing Then
+                                                      CType(s, Form).Visible = False
+                                                      e.Cancel = True
+                                                  End If
                                               End Sub
 
             PivotGrid.Text = String.Format("{0} [Pivot Table {1}]", Me.Caption, m_PivotGrids.Count + 1)
@@ -1363,6 +1367,7 @@ Public Class DataGridControlHelper
 
         Dim DefaultFileName = Me.Caption.Trim.ReplaceAll(Path.GetInvalidFileNameChars, " ")
         Dim exportFunctions = New List(Of frmFileSharingWizard.FileExportDelegate)
+        Dim savedFileName As String = m_SavedFileName
         Try
             Dim tmpFile As String = Path.Combine(Path.GetTempPath(), DefaultFileName)
 
@@ -1377,6 +1382,7 @@ Public Class DataGridControlHelper
 
             CommonUiDialogs.ShowFileSharingWizard(exportFunctions, False)
         Finally
+            m_SavedFileName = savedFileName
             For Each exportRec In exportFunctions
                 If IO.File.Exists(exportRec.FilePath) Then
                     IO.File.Delete(exportRec.FilePath)
@@ -1387,12 +1393,14 @@ Public Class DataGridControlHelper
     Private Sub OpenSendMailDialogBox()
 
         Dim tmpFile As String = Me.Caption.Trim.ReplaceAll(Path.GetInvalidFileNameChars, " ") & ".xlsx"
+        Dim savedFileName As String = m_SavedFileName
 
         Try
             tmpFile = Path.Combine(Path.GetTempPath(), tmpFile)
             Save(tmpFile, True)
             CommonUiDialogs.ShowEmailClient(tmpFile, True)
         Finally
+            m_SavedFileName = savedFileName
             If IO.File.Exists(tmpFile) Then
                 IO.File.Delete(tmpFile)
             End If
@@ -1408,7 +1416,7 @@ Public Class DataGridControlHelper
                     m_dontAskForHyperlinkOpen = True
                     Dim p As New Process
                     Dim value = view.GetRowCellValue(info.RowHandle, info.Column)
-                    p.StartInfo.FileName = CStr(IIf(IsNothing(value), String.Empty, value.ToString()))
+                    p.StartInfo.FileName = If(value Is Nothing, String.Empty, value.ToString())
                     p.StartInfo.Verb = "open"
                     p.StartInfo.WindowStyle = ProcessWindowStyle.Normal
                     p.Start()
@@ -1437,10 +1445,10 @@ Public Class DataGridControlHelper
                         Dim value As String = info.View.GetRowCellValue(info.RowHandle, c)?.ToString()
                         Dim text As String = info.View.GetRowCellDisplayText(info.RowHandle, c)
 
-                        cmd = StringHelpers.ReplaceString(cmd, "{" & c.Name & "}", value, False)
+                        cmd = StringHelpers.ReplaceString(cmd, "{" & c.GetCaption() & "}", value, False)
                         cmd = StringHelpers.ReplaceString(cmd, "{" & colIndex & "}", value, False)
                         cmd = StringHelpers.ReplaceString(cmd, "{" & colIndex & "_Text}", text, False)
-                        cmd = StringHelpers.ReplaceString(cmd, "{" & c.Name & "_Text}", text, False)
+                        cmd = StringHelpers.ReplaceString(cmd, "{" & c.GetCaption() & "_Text}", text, False)
                         colIndex += 1
                     End If
                 Next
@@ -1807,7 +1815,7 @@ Public Class DataGridControlHelper
 
             ElseIf hi.HitTest = GridHitTest.RowCell Then
                 Dim cellValue As Object = hi.View.GetRowCellValue(hi.RowHandle, hi.Column)
-                Dim cellText As String = hi.View.GetRowCellValue(hi.RowHandle, hi.Column)?.ToString()
+                Dim cellText As String = hi.View.GetRowCellDisplayText(hi.RowHandle, hi.Column)
                 Dim m = New DevExpress.Utils.Menu.SkinMenuManager(UserLookAndFeel.Default)
                 m.ShowPopupMenu(Await CreateCellContextMenu(hi.Column, cellValue, cellText), mouseControl.GridControl, e.Location)
             End If
@@ -2098,6 +2106,8 @@ Public Class DataGridControlHelper
 
 #Region "VERY IMPORTANT"
     Private m_frmFilterHistory As frmGridFiltersHistory = Nothing
+    ' Only a form this helper created is disposed with it; one handed in may serve other grids.
+    Private m_OwnsFilterHistory As Boolean = False
 
     Private Sub GridView_ColumnPositionChanged(sender As Object, e As EventArgs) Handles GridView.ColumnPositionChanged
         Try
@@ -2144,6 +2154,31 @@ Public Class DataGridControlHelper
         If Not Me.disposedValue Then
             If disposing Then
                 DataGridControl_Disposed()
+                If GridControl IsNot Nothing Then
+                    For Each bv As BaseView In GridControl.Views
+                        Dim v As GridView = TryCast(bv, GridView)
+                        If v IsNot Nothing Then
+                            ' Added twice in RegisterViewEventHandlers, so removed twice.
+                            RemoveHandler v.CustomDrawRowIndicator, AddressOf gridView1_CustomDrawRowIndicator
+                            RemoveHandler v.CustomDrawRowIndicator, AddressOf gridView1_CustomDrawRowIndicator
+                            RemoveHandler v.KeyDown, AddressOf GridView1_KeyDown
+                            RemoveHandler v.DoubleClick, AddressOf GridView1_DoubleClick
+                            RemoveHandler v.PopupMenuShowing, AddressOf GridView1_PopupMenuShowing
+                            RemoveHandler v.MouseDown, AddressOf GridView1_MouseDown
+                            RemoveHandler v.CustomScrollAnnotation, AddressOf GridView1_CustomScrollAnnotation
+                            RemoveHandler v.RowStyle, AddressOf GridView1_RowStyle
+                            If m_frmFilterHistory IsNot Nothing Then
+                                RemoveHandler v.ColumnFilterChanged, AddressOf m_frmFilterHistory.GridView_ColumnFilterChangedHandler
+                            End If
+                            RemoveHandler v.MouseUp, AddressOf Me.View_MouseUp
+                        End If
+                    Next
+                End If
+                If m_frmFilterHistory IsNot Nothing AndAlso m_OwnsFilterHistory Then m_frmFilterHistory.Dispose()
+                m_frmFilterHistory = Nothing
+                ' Unhooks the Handles GridView.* and GridControl.* handlers.
+                GridView = Nothing
+                GridControl = Nothing
             End If
             disposedValue = True
         End If
