@@ -162,7 +162,7 @@ Partial Class ucComputerEventLogsTreeBrowser
         Me.colRecordCount.Caption = "Record Count"
         Me.colRecordCount.ColumnEdit = Me.repDisabledTextEdit
         Me.colRecordCount.FieldName = "RecordCount"
-        Me.colRecordCount.Format.FormatString = "#.##0"
+        Me.colRecordCount.Format.FormatString = "#,##0"
         Me.colRecordCount.Format.FormatType = DevExpress.Utils.FormatType.Numeric
         Me.colRecordCount.Name = "colRecordCount"
         Me.colRecordCount.OptionsColumn.AllowEdit = False
