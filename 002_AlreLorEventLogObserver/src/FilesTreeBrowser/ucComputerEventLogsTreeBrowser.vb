@@ -252,7 +252,7 @@ Public Class ucComputerEventLogsTreeBrowser
                 Dim dr1 = dt1.NewRow
                 dr1("LogName") = "(all logs)"
                 dr1("ComputerName") = dt1.Rows(0)("ComputerName")
-                Dim ToltalRecordCount As Long = Convert.ToInt32(dt1.Compute("SUM(RecordCount)", String.Empty))
+                Dim ToltalRecordCount As Long = Convert.ToInt64(dt1.Compute("SUM(RecordCount)", String.Empty))
                 dr1("RecordCount") = ToltalRecordCount
                 dr1("StatusDescription") = "Ok"
                 dt1.Rows.InsertAt(dr1, 0)
