@@ -117,7 +117,9 @@ Public Class MyAppFormsService
 				' Check if this is a form opened as many window forms (example is Notes form)
 				' for those, we shall pass the control to the main MDI form
 				' In this case we also want to create new tab in tabbed view tab control, otherwise, icon is missing
-				If TypeOf frm Is WinForms.frmNotesWindow Then
+				If m_MainForm Is Nothing Then
+					' Without the main window there is no tabbed view, so the form is only shown.
+				ElseIf TypeOf frm Is WinForms.frmNotesWindow Then
 					' Known form types get a tab with an icon. Other types are shown without
 					' an explicit tab.
 					Me.m_MainForm.TabbedView1.AddDocument(frm).Image = GlobalAppProperties.GlobalImages.GetImage16x16("notes")
