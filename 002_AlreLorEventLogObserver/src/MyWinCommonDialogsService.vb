@@ -30,12 +30,16 @@ Public Class MyWinCommonDialogsService
 		frmEdior.txtEditor.TryDetectViewAsLanguage()
 
 		' open as dialog
-		If AlreLor.WinForms.HelpersUI.ShowDialog(frmEdior) = DialogResult.OK Then
-			Return frmEdior.Text
-		Else
-			' Anything but OK returns Nothing, so callers can tell a cancel from empty text.
-			Return Nothing
-		End If
+		Try
+			If AlreLor.WinForms.HelpersUI.ShowDialog(frmEdior) = DialogResult.OK Then
+				Return frmEdior.Text
+			Else
+				' Anything but OK returns Nothing, so callers can tell a cancel from empty text.
+				Return Nothing
+			End If
+		Finally
+			If Not [ReadOnly] Then frmEdior.Dispose()
+		End Try
 	End Function
 
 	Public Overrides Sub OpenFileEditor(fname As String, lineNo As Integer)
