@@ -325,7 +325,9 @@ Q:
                     .SelectedObject = target
                 }
 
-                If newProps.ShowDialog(Me) = DialogResult.OK Then
+                Dim propsResult As DialogResult = newProps.ShowDialog(Me)
+                newProps.Dispose()
+                If propsResult = DialogResult.OK Then
                     'Set new options
                     Dim newOptions As New QueryBuilder With {
                         .DataSourcePath = txtStreamURI.EditValue
@@ -384,27 +386,33 @@ Q:
                     GlobalAppProperties.MessageBoxes.ShowError(ex.Message, "")
                 End Try
 
-                Dim newDlg = New frmDataView
+                Using newDlg = New frmDataView
                 With newDlg
                     .Text = "Data Preview"
                     .StartPosition = FormStartPosition.CenterScreen
 
                     ' This also rebuilds the column list and sort choices from the preview data,
                     ' which rechecks every column and resets sorting to "(none)".
-                    SetDatasourceFilter(ds)
+                    If ds.Tables.Count > 0 Then SetDatasourceFilter(ds)
 
                     QueryOptions.DataSourceOptions = newOptions.DataSourceOptions
 
-                    newDlg.UcDatasetGridView1.DataSource = ds
+                    ' ds stays the filter editor's source, so closing the preview must not clear it. With
+                    ' no table the preview opens empty, without a grid view.
+                    newDlg.UcDatasetGridView1.DisposeDataSource = False
+                    If ds.Tables.Count > 0 Then newDlg.UcDatasetGridView1.DataSource = ds
                     newDlg.UcDatasetGridView1.Ribbon.Visible = False
-                    newDlg.UcDatasetGridView1.ActiveGridView.OptionsView.ShowIndicator = False
-                    newDlg.UcDatasetGridView1.ActiveGridView.OptionsView.ShowAutoFilterRow = False
-                    newDlg.UcDatasetGridView1.ActiveGridView.OptionsView.ShowGroupPanel = False
-                    newDlg.UcDatasetGridView1.ActiveGridView.OptionsView.ShowIndicator = False
-                    newDlg.UcDatasetGridView1.ActiveGridView.HideFindPanel()
+                    If newDlg.UcDatasetGridView1.ActiveGridView IsNot Nothing Then
+                        newDlg.UcDatasetGridView1.ActiveGridView.OptionsView.ShowIndicator = False
+                        newDlg.UcDatasetGridView1.ActiveGridView.OptionsView.ShowAutoFilterRow = False
+                        newDlg.UcDatasetGridView1.ActiveGridView.OptionsView.ShowGroupPanel = False
+                        newDlg.UcDatasetGridView1.ActiveGridView.OptionsView.ShowIndicator = False
+                        newDlg.UcDatasetGridView1.ActiveGridView.HideFindPanel()
+                    End If
 
                     .ShowDialog()
                 End With
+                End Using
 
             End If
         Catch ex As Exception
