@@ -176,13 +176,15 @@ Public Class frmDashboardView
         ' One save dialog opens per data file. Cancelling skips only that file, and an existing
         ' target is overwritten.
         For Each dataSourceEtxractFilePath As String In ucDashboardViewerEx.OpenedFile.DataFiles
-            Dim fileBrowser As New SaveFileDialog()
-            fileBrowser.FileName = IO.Path.GetFileNameWithoutExtension(dataSourceEtxractFilePath)
+            Using fileBrowser As New SaveFileDialog()
+            fileBrowser.FileName = IO.Path.GetFileName(dataSourceEtxractFilePath)
+            fileBrowser.DefaultExt = IO.Path.GetExtension(dataSourceEtxractFilePath).TrimStart("."c)
             fileBrowser.AddExtension = True
             fileBrowser.Filter = "All files (*.*)|*.*"
             If fileBrowser.ShowDialog() = System.Windows.Forms.DialogResult.OK Then
                 IO.File.Copy(dataSourceEtxractFilePath, fileBrowser.FileName, True)
             End If
+            End Using
         Next
         GlobalAppProperties.MessageBoxes.ShowInfo($"All data files are saved in the chosen location", "")
     End Sub
