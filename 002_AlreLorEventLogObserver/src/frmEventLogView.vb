@@ -666,6 +666,7 @@ Public Class frmEventLogView
         Dim startAt As DateTime = DateTime.Now
         Dim summary As New StringBuilder()
         Dim errors As New StringBuilder()
+        Dim completed As Boolean = False
         Try
             ExtensionsUI.CallOnUIThread(Me.UcDatasetGridView1, AddressOf StartWork)
 
@@ -713,14 +714,15 @@ Public Class frmEventLogView
                                                    ' command. SQLite then raises the "Execution was
                                                    ' aborted by the user" error caught below, and
                                                    ' processing continues with whatever ds holds.
-                                                   m_CancelationTokenSource.Token.Register(Sub()
-                                                                                               sqlCmd.Cancel()
-                                                                                           End Sub)
+                                                   Using reg = m_CancelationTokenSource.Token.Register(Sub()
+                                                                                                           sqlCmd.Cancel()
+                                                                                                       End Sub)
 
-                                                   Using da As New SQLite.SQLiteDataAdapter(sqlCmd)
-                                                       da.FillLoadOption = System.Data.LoadOption.Upsert
-                                                       da.AcceptChangesDuringFill = True
-                                                       da.Fill(ds)
+                                                       Using da As New SQLite.SQLiteDataAdapter(sqlCmd)
+                                                           da.FillLoadOption = System.Data.LoadOption.Upsert
+                                                           da.AcceptChangesDuringFill = True
+                                                           da.Fill(ds)
+                                                       End Using
                                                    End Using
                                                End Using
                                            End Sub)
@@ -840,6 +842,7 @@ Public Class frmEventLogView
             dsResult.AcceptChanges()
             dsResult.EndInit()
             Me.UcDatasetGridView1.DataSource = dsResult
+            completed = True
         Catch COMex As System.Runtime.InteropServices.COMException When COMex.Message.Contains("Exception has been thrown by the target of an invocation. [Exception occurred.]")
             Dim exc = New Exception(GetErrorMessage(COMex).Replace("Exception has been thrown by the target of an invocation. [Exception occurred.]", ""), COMex)
             LogHelper.Log.Error("WebServer: Error while executing the query: " & GetErrorMessage(COMex), exc)
@@ -857,8 +860,8 @@ Public Class frmEventLogView
         m_CancelationTokenSource = Nothing
         ' qry holds the preprocessed text at this point. Reload therefore re-runs the output of
         ' the scripts and define substitutions and does not evaluate them again. Only a run with
-        ' no batch errors is stored.
-        If errors.Length = 0 Then m_LastQuerySucesfullyExecuted = qry
+        ' no batch errors that also completed is stored.
+        If completed AndAlso errors.Length = 0 Then m_LastQuerySucesfullyExecuted = qry
         Return errors.ToString()
 
     End Function
