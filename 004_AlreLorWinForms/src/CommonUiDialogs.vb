@@ -110,9 +110,7 @@ Public Class CommonUiDialogs
     End Sub
 
     Public Shared Sub ShowEmailClient(files As String(), Optional bDeleteFilesAfterShareing As Boolean = False)
-        Dim filesStr = files.Aggregate(Function(ByVal curr As String, ByVal nxt As String)
-                                           Return Path.GetFileName(curr) & ", " & Path.GetFileName(nxt)
-                                       End Function)
+        Dim filesStr = String.Join(", ", files.Select(Function(ByVal f As String) Path.GetFileName(f)))
         ShowEmailClient(
             files,
             "Sending files: " & filesStr,
