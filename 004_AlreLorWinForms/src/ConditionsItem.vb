@@ -80,8 +80,8 @@ Public Class ConditionsItem
             be2 = New DateEdit
             SetDateEditStyle(be1, "Value1")
             SetDateEditStyle(be2, "Value2")
-        ElseIf be1 IsNot Nothing AndAlso type.IsValueType Then
-            If TypeOf (be1) IsNot SpinEdit Then
+        ElseIf type.IsValueType Then
+            If be1 IsNot Nothing AndAlso TypeOf (be1) IsNot SpinEdit Then
                 Me.Controls.Remove(be1)
                 Me.Controls.Remove(be2)
                 be1.Dispose()
@@ -116,6 +116,8 @@ Public Class ConditionsItem
         Else
             be1.Location = New Point(Me.icbCondition.Location.X, Me.lbVal1.Location.Y)
             be2.Location = New Point(Me.icbCondition.Location.X, Me.lbVal2.Location.Y)
+            Me.lbVal1.Visible = True
+            Me.lbVal2.Visible = True
         End If
         AddHandler be1.Validated, AddressOf val1_Validate
         AddHandler be2.Validated, AddressOf val2_Validate
