@@ -310,12 +310,11 @@ Public Class ContextMenuHelpers
             Dim bIsFilePath As Boolean = False
             Dim bIsDirectoryPath As Boolean = False
             If System.IO.File.Exists(strFilePath0) Then bIsFilePath = True
-            ' GetDirectoryName returns Nothing for a root such as "C:\", and Directory.Exists
-            ' returns False for Nothing, so a bare drive root gets no entries.
-            Dim dirPathFromFilePath0 As String = System.IO.Path.GetDirectoryName(strFilePath0)
-            ' The existence test is on the parent directory, not on the path itself. A missing
-            ' file in an existing folder, or an existing folder path, therefore gets the
-            ' folder entries for its parent.
+            ' An existing folder path is kept as it is. Otherwise GetDirectoryName gives the
+            ' parent, and Directory.Exists returns False for Nothing.
+            Dim dirPathFromFilePath0 As String = If(System.IO.Directory.Exists(strFilePath0), strFilePath0, System.IO.Path.GetDirectoryName(strFilePath0))
+            ' A missing file in an existing folder gets the folder entries for its parent; an
+            ' existing folder path gets the folder entries for itself.
             If System.IO.Directory.Exists(dirPathFromFilePath0) Then bIsDirectoryPath = True
 
             If Not bIsFilePath Then
@@ -452,19 +451,19 @@ Public Class ContextMenuHelpers
             newMItem = New DXMenuItem() With {
                    .BeginGroup = True,
                    .Caption = $"Search '{strItemText}' on Google",
-                   .Tag = "https://www.google.com/search?q=" & Uri.EscapeUriString(strItemText2)
+                   .Tag = "https://www.google.com/search?q=" & Uri.EscapeDataString(strItemText2)
                }
             AddHandler DirectCast(newMItem, DXMenuItem).Click, handlerForStrings : dxMenu.Items.Add(newMItem)
 
             newMItem = New DXMenuItem() With {
             .Caption = $"Search '{strItemText}' on Bing",
-            .Tag = "https://www.bing.com/search?q=" & Uri.EscapeUriString(strItemText2)
+            .Tag = "https://www.bing.com/search?q=" & Uri.EscapeDataString(strItemText2)
         }
             AddHandler DirectCast(newMItem, DXMenuItem).Click, handlerForStrings : dxMenu.Items.Add(newMItem)
 
             newMItem = New DXMenuItem() With {
             .Caption = $"Search '{strItemText}' on Stack Exchange",
-            .Tag = "https://stackexchange.com/search?q=" & Uri.EscapeUriString(strItemText2)
+            .Tag = "https://stackexchange.com/search?q=" & Uri.EscapeDataString(strItemText2)
         }
             AddHandler DirectCast(newMItem, DXMenuItem).Click, handlerForStrings : dxMenu.Items.Add(newMItem)
         End If
