@@ -259,7 +259,7 @@ Partial Public Class CreateExcelFile
             .DataType = CellValues.Boolean
         }
         Dim valueElement As New CellValue() With {
-            .Text = If(cellVal.HasValue, cellVal.Value.ToString.ToLower, Nothing)
+            .Text = If(cellVal.HasValue, If(cellVal.Value, "1", "0"), Nothing)
         }
 
         newCell.Append(valueElement)
@@ -348,7 +348,7 @@ Partial Public Class CreateExcelFile
         }
 
         Dim valueElement As New CellValue() With {
-            .Text = If(cellVal.HasValue, cellVal.Value.ToString(), Nothing)
+            .Text = If(cellVal.HasValue, cellVal.Value.ToString(Globalization.CultureInfo.InvariantCulture), Nothing)
         }
         newCell.CellValue = valueElement
         writer.WriteElement(newCell)
