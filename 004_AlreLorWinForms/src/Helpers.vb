@@ -65,10 +65,12 @@ Public Class HelpersUI
     End Sub
 
     Public Shared Sub OpenTextDocument(rtfEmbededResource As String)
-        Dim s = Helpers.GetEntryOrCallingAssemblyResourceStream(rtfEmbededResource, True)
-        Dim frm As New frmDocumentViewer
-        frm.LoadDocument(s)
-        frm.ShowDialog()
+        Using s = Helpers.GetEntryOrCallingAssemblyResourceStream(rtfEmbededResource, True)
+            Using frm As New frmDocumentViewer
+                frm.LoadDocument(s)
+                frm.ShowDialog()
+            End Using
+        End Using
     End Sub
 
     Public Shared Sub CheckForUpdates()
@@ -202,7 +204,7 @@ Public Class HelpersUI
             Dim csb = New SqlClient.SqlConnectionStringBuilder(strConnection)
             If Not csb.IntegratedSecurity AndAlso String.IsNullOrWhiteSpace(csb.Password) Then
                 Dim pwd = m_SavedSqlServerConnectionStrings.GetOrAdd(strConnection)
-                csb.Password = pwd.ToPlainString()
+                csb.Password = New SqlClient.SqlConnectionStringBuilder(pwd.ToPlainString()).Password
             End If
             Return csb.ToString()
         Catch ex As Exception
@@ -234,11 +236,18 @@ Public NotInheritable Class IconUtil
     Private Shared Function ColorToGrey(ByVal color__1 As Color) As Color
         Dim gscolor As Integer = CInt(Fix((color__1.R * 0.3) + (color__1.G * 0.59) + (color__1.B * 0.11)))
 
-        Return Color.FromArgb(gscolor, gscolor, gscolor)
+        Return Color.FromArgb(color__1.A, gscolor, gscolor, gscolor)
     End Function
 
     Public Shared Function ConvertToGreyScale(ByVal Icon As System.Drawing.Icon) As System.Drawing.Icon
-        Return System.Drawing.Icon.FromHandle(ConvertToGreyScale(Icon.ToBitmap()).GetHicon())
+        Using src As Bitmap = Icon.ToBitmap(), grey As Bitmap = ConvertToGreyScale(src)
+            Dim hIcon As IntPtr = grey.GetHicon()
+            Try
+                Return CType(System.Drawing.Icon.FromHandle(hIcon).Clone(), System.Drawing.Icon)
+            Finally
+                DestroyIcon(hIcon)
+            End Try
+        End Using
     End Function
 
 
@@ -285,7 +294,9 @@ Public NotInheritable Class IconUtil
         Public hIcon As IntPtr
         Public iIcon As IntPtr
         Public dwAttributes As UInteger
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=260)>
         Public szDisplayName As String
+        <MarshalAs(UnmanagedType.ByValTStr, SizeConst:=80)>
         Public szTypeName As String
     End Structure
 
