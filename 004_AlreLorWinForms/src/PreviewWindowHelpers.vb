@@ -14,7 +14,7 @@ Public Class PreviewWindowHelpers
 
 
     Shared Sub AppendTableHeader(sb As StringBuilder)
-        sb.AppendLine($"<table style='width=100%; border-bottom: solid 1px gray;border-left: dashed 1px gray;'>")
+        sb.AppendLine($"<table style='width: 100%; border-bottom: solid 1px gray;border-left: dashed 1px gray;'>")
     End Sub
 
 
