@@ -9,8 +9,9 @@ Public Class PrintingHelpers
     ''' extension at all, gets tab-separated UTF-8 text options. A name of Nothing fails at ToLower.
     ''' </summary>
     Public Shared Function GetPrintingOptions(fname As String) As ExportOptionsBase
-        ' Because the whole name is lowered, every Title taken from it below is also in lower
-        ' case.
+        ' The name is lowered only for the extension checks; every Title below keeps the
+        ' original case.
+        Dim title As String = Path.GetFileNameWithoutExtension(fname)
         fname = fname.ToLower()
         Dim options As ExportOptionsBase
 
@@ -27,7 +28,7 @@ Public Class PrintingHelpers
 
             ' Title, Author and Application are stored in the document properties of the workbook.
             With CType(options, XlsxExportOptionsEx).DocumentOptions
-                .Title = Path.GetFileNameWithoutExtension(fname)
+                .Title = title
                 .Author = GlobalProperties.AppContext.ApplicationName & " - AlreLor Software (www.alrelor.example)"
                 .Application = GlobalProperties.AppContext.ApplicationNameAndVersion
             End With
@@ -39,7 +40,7 @@ Public Class PrintingHelpers
             }
 
             With CType(options, XlsExportOptionsEx).DocumentOptions
-                .Title = Path.GetFileNameWithoutExtension(fname)
+                .Title = title
                 .Author = GlobalProperties.AppContext.ApplicationName & " - AlreLor Software (www.alrelor.example)"
                 .Application = GlobalProperties.AppContext.ApplicationNameAndVersion
             End With
@@ -53,7 +54,7 @@ Public Class PrintingHelpers
             options = New PdfExportOptions()
 
             With CType(options, PdfExportOptions).DocumentOptions
-                .Title = Path.GetFileNameWithoutExtension(fname)
+                .Title = title
                 .Author = GlobalProperties.AppContext.ApplicationName & " - AlreLor Software (www.alrelor.example)"
                 .Application = GlobalProperties.AppContext.ApplicationNameAndVersion
             End With
@@ -75,7 +76,7 @@ Public Class PrintingHelpers
             options = New DocxExportOptions()
 
             With CType(options, DocxExportOptions).DocumentOptions
-                .Title = Path.GetFileNameWithoutExtension(fname)
+                .Title = title
                 .Author = GlobalProperties.AppContext.ApplicationName & " - AlreLor Software (www.alrelor.example)"
                 ' Word options hold the application name and version in Comments, where the other
                 ' formats use Application.
@@ -86,14 +87,14 @@ Public Class PrintingHelpers
             'HTML Output
             options = New HtmlExportOptions With {
                 .ExportMode = HtmlExportMode.SingleFile,
-                .Title = Path.GetFileNameWithoutExtension(fname)
+                .Title = title
             }
 
         ElseIf (fname.EndsWith(".mht")) Then
             'MHT Output
             options = New MhtExportOptions With {
                 .ExportMode = HtmlExportMode.SingleFile,
-                .Title = Path.GetFileNameWithoutExtension(fname)
+                .Title = title
             }
         Else
             'Text Output
