@@ -424,6 +424,7 @@ Public Class PropertyHelper_CommonDialogBoxes
                         If (result = DialogResult.OK) Then
                             value = frmProperty.SelectedObject
                         End If
+                        frmProperty.Dispose()
 
                     Case PropertyExtensionDialogTypeEnum.MultilineTextBox
 
@@ -433,6 +434,7 @@ Public Class PropertyHelper_CommonDialogBoxes
                         If (result = DialogResult.OK) Then
                             value = multilineTextBox.Text
                         End If
+                        multilineTextBox.Dispose()
 
                     Case Else
                         ' Enum values outside the listed cases end up here, and the exception is
