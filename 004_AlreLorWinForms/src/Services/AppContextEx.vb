@@ -49,7 +49,7 @@ Namespace Services
             If Not String.IsNullOrWhiteSpace(KeyVaultKey) AndAlso m_CredentialsCache.TryGetValue(KeyVaultKey, cred) Then
                 Return cred
             Else
-                Dim frm As New LoginForm With {
+                Using frm As New LoginForm With {
                     .UserName = m_LastUserName
                 }
 
@@ -60,6 +60,7 @@ Namespace Services
                     ' StoreCredentials.
                     cred = New UserAndPasswordModel(frm.UserName, frm.Password.ToSecureString)
                 End If
+                End Using
 
                 ' Returns Nothing when the user cancels the dialog.
                 Return cred
@@ -83,11 +84,11 @@ Namespace Services
         End Sub
 
         ''' <summary>
-        ''' The href is the path prefixed with wincontextmenu:, and the visible text is the path
-        ''' HTML-encoded.
+        ''' The href is the HTML-encoded path prefixed with wincontextmenu: (the output window decodes
+        ''' it), and the visible text is the path HTML-encoded.
         ''' </summary>
         Public Shared Function FormatFileUrlHandler(fileOrFolderPath As String) As String
-            Return $"<a href='wincontextmenu:{fileOrFolderPath}' title='Click to open Windows Explorer context menu'>{StringHelpers.HtmlEncode(fileOrFolderPath)}</a>"
+            Return $"<a href='wincontextmenu:{System.Net.WebUtility.HtmlEncode(fileOrFolderPath)}' title='Click to open Windows Explorer context menu'>{StringHelpers.HtmlEncode(fileOrFolderPath)}</a>"
         End Function
 
         Public Sub ReportFileSaved(fname As String) Implements IReportFileSaved.ReportFileSaved
@@ -95,7 +96,8 @@ Namespace Services
 
                 ' Each action link carries the path behind its own scheme prefix: start,
                 ' sendattachment, share and showinfolder.
-                Dim fileUrl = $"<br />The file {FormatFileUrlHandler(fname)} was saved successfully [<a href='start:{fname}' title='Open: click to open file with default application'>open</a> | <a href='sendattachment:{fname}' title='E-mail: click to attach the file to email message in your default mail client'>e-mail</a> | <a href='share:{fname}' title='Share: click to open the Sharing Wizard'>share</a> | <a href='showinfolder:{fname}' title='Open file location: click to open file location in Windows Explorer'>open file location</a>]<br />"
+                Dim encName = System.Net.WebUtility.HtmlEncode(fname)
+                Dim fileUrl = $"<br />The file {FormatFileUrlHandler(fname)} was saved successfully [<a href='start:{encName}' title='Open: click to open file with default application'>open</a> | <a href='sendattachment:{encName}' title='E-mail: click to attach the file to email message in your default mail client'>e-mail</a> | <a href='share:{encName}' title='Share: click to open the Sharing Wizard'>share</a> | <a href='showinfolder:{encName}' title='Open file location: click to open file location in Windows Explorer'>open file location</a>]<br />"
 
                 ' With no output window, only the alert below is shown.
                 outputWindow?.AppendHtmlLine(fileUrl)
