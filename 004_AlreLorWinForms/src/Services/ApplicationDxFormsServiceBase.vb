@@ -32,6 +32,7 @@ Namespace Services
                 If m_ListOfForms Is Nothing Then
                     m_ListOfForms = New List(Of Form)
                 End If
+                m_ListOfForms.RemoveAll(Function(f) f.IsDisposed)
                 mdiChildren = m_ListOfForms
             End If
 
