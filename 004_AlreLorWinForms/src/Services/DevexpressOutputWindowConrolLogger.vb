@@ -30,7 +30,7 @@ Namespace Services
         Public Overloads Overrides Sub Write(type As AlreLor.Services.ILogger.MessageType, Message As String, Optional Exception As Exception = Nothing)
             Try
 
-                Dim Mes As String = (type.ToString.ToUpper & ": " & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & PrepareMessage(type, Message & If(Exception Is Nothing, "", ": " & Exception.Message), Nothing))
+                Dim Mes As String = (type.ToString.ToUpper & ": " & Date.Now.ToString("yyyy-MM-dd HH:mm:ss") & " " & PrepareMessage(type, Message & If(Exception Is Nothing, "", ": " & Exception.Message), Nothing))
 
                 If String.IsNullOrEmpty(Mes) Then
                     Return
