@@ -108,7 +108,7 @@ FilterCER)
             ' The working indicator is stopped before the modal dialog blocks the UI thread.
             WorkingIndicator.Current.StopAnimation()
             If Not UseSkinnableCommonDialogs Then
-                Dim dlg = New OpenFileDialog() With {.Multiselect = False}
+                Using dlg = New OpenFileDialog() With {.Multiselect = False}
                 ' Only Nothing falls back to All files.
                 dlg.Filter = If(Filter, FilterAll)
                 ' All files is appended unless the filter already has a "|*.*" pattern, so any
@@ -124,8 +124,9 @@ FilterCER)
                 ' A cancelled dialog returns Nothing, and callers must check for it.
                 If (dlg.ShowDialog(Form.ActiveForm) <> DialogResult.OK) Then Return Nothing
                 Return dlg.FileName
+                End Using
             Else
-                Dim dlg = New XtraOpenFileDialog() With {.Multiselect = False}
+                Using dlg = New XtraOpenFileDialog() With {.Multiselect = False}
                 dlg.Filter = If(Filter, FilterAll)
                 If Not dlg.Filter.Contains("|*.*") Then dlg.Filter += "|" + FilterAll
                 dlg.FilterIndex = FilerIndex
@@ -135,13 +136,14 @@ FilterCER)
 
                 If (dlg.ShowDialog(Form.ActiveForm) <> DialogResult.OK) Then Return Nothing
                 Return dlg.FileName
+                End Using
             End If
         End Function
 
         Public Overridable Function ShowOpenFiles(Optional Filter As String = Nothing, Optional FilerIndex As Integer = 0, Optional InitialDirectory As String = Nothing) As String() Implements ICommonDialogsService.ShowOpenFiles
             WorkingIndicator.Current.StopAnimation()
             If Not UseSkinnableCommonDialogs Then
-                Dim dlg = New OpenFileDialog() With {.Multiselect = True}
+                Using dlg = New OpenFileDialog() With {.Multiselect = True}
                 dlg.Filter = If(Filter, FilterAll)
                 If Not dlg.Filter.Contains("|*.*") Then dlg.Filter += "|" + FilterAll
                 dlg.FilterIndex = FilerIndex
@@ -152,8 +154,9 @@ FilterCER)
                 ' A cancelled dialog returns Nothing, not an empty array.
                 If (dlg.ShowDialog(Form.ActiveForm) <> DialogResult.OK) Then Return Nothing
                 Return dlg.FileNames
+                End Using
             Else
-                Dim dlg = New XtraOpenFileDialog() With {.Multiselect = True}
+                Using dlg = New XtraOpenFileDialog() With {.Multiselect = True}
                 dlg.Filter = If(Filter, FilterAll)
                 If Not dlg.Filter.Contains("|*.*") Then dlg.Filter += "|" + FilterAll
                 dlg.FilterIndex = FilerIndex
@@ -163,6 +166,7 @@ FilterCER)
 
                 If (dlg.ShowDialog(Form.ActiveForm) <> DialogResult.OK) Then Return Nothing
                 Return dlg.FileNames
+                End Using
             End If
         End Function
 
@@ -180,7 +184,7 @@ FilterCER)
                 FileName = System.IO.Path.GetFileName(FileName)
             End If
             If Not UseSkinnableCommonDialogs Then
-                Dim dlg As New SaveFileDialog
+                Using dlg As New SaveFileDialog
                 dlg.Filter = If(Filter, FilterAll)
                 If Not dlg.Filter.Contains("|*.*") Then dlg.Filter += "|" + FilterAll
                 dlg.FilterIndex = FilerIndex
@@ -195,8 +199,9 @@ FilterCER)
                 ' shows it without an owner.
                 If dlg.ShowDialog(GlobalProperties.AppForms?.MainForm) <> DialogResult.OK Then Return Nothing
                 Return dlg.FileName
+                End Using
             Else
-                Dim dlg As New XtraSaveFileDialog
+                Using dlg As New XtraSaveFileDialog
                 dlg.Filter = If(Filter, FilterAll)
                 If Not dlg.Filter.Contains("|*.*") Then dlg.Filter += "|" + FilterAll
                 dlg.FilterIndex = FilerIndex
@@ -208,6 +213,7 @@ FilterCER)
 
                 If dlg.ShowDialog(Form.ActiveForm) <> DialogResult.OK Then Return Nothing
                 Return dlg.FileName
+                End Using
             End If
         End Function
 
@@ -215,7 +221,7 @@ FilterCER)
         Public Overridable Function ShowChooseFolder(Optional SelectedPath As String = Nothing, Optional Description As String = Nothing, Optional ShowNewFolderButton As Boolean = True) As String Implements ICommonDialogsService.ShowChooseFolder
             WorkingIndicator.Current.StopAnimation()
             If Not UseSkinnableCommonDialogs Then
-                Dim dlg As New FolderBrowserDialog
+                Using dlg As New FolderBrowserDialog
                 ' This is overwritten below by the ShowNewFolderButton argument, which always
                 ' wins.
                 dlg.ShowNewFolderButton = True
@@ -229,8 +235,9 @@ FilterCER)
 
                 If dlg.ShowDialog(Form.ActiveForm) <> DialogResult.OK Then Return Nothing
                 Return dlg.SelectedPath
+                End Using
             Else
-                Dim dlg As New XtraFolderBrowserDialog
+                Using dlg As New XtraFolderBrowserDialog
                 dlg.ShowNewFolderButton = True
                 ' Compact style matches the compact skinnable folder browser registered by
                 ' UseSkinnableCommonDialogs.
@@ -243,6 +250,7 @@ FilterCER)
 
                 If dlg.ShowDialog(Form.ActiveForm) <> DialogResult.OK Then Return Nothing
                 Return dlg.SelectedPath
+                End Using
             End If
         End Function
 
@@ -251,19 +259,20 @@ FilterCER)
         ''' told otherwise.
         ''' </summary>
         Public Overridable Function ShowMultiLineTextEditor(text As String, Optional ByVal [ReadOnly] As Boolean = True) As String Implements ICommonDialogsService.ShowMultiLineTextEditor
-            Dim frm As New frmMultilineTextBox
+            Using frm As New frmMultilineTextBox
             frm.Text = text
             frm.ReadOnly = [ReadOnly]
             Dim dr = HelpersUI.ShowDialog(frm)
             If dr <> Windows.Forms.DialogResult.OK Then Return Nothing
             Return frm.Text
+            End Using
         End Function
         ''' <summary>
         ''' The whole file is loaded into an editable, maximized editor. It is written back only
         ''' after OK and a confirmation, and cancelling either step leaves the file untouched.
         ''' </summary>
         Public Overridable Sub OpenFileEditor(fname As String, lineNo As Integer) Implements ICommonDialogsService.OpenFileEditor
-            Dim frm As New frmMultilineTextBox
+            Using frm As New frmMultilineTextBox
             ' A missing or unreadable file throws here, before any form is shown.
             frm.Text = File.ReadAllText(fname)
             frm.ReadOnly = False
@@ -277,6 +286,7 @@ FilterCER)
             End If
             ' Overwrites the whole file with the edited text.
             File.WriteAllText(fname, frm.Text)
+            End Using
         End Sub
 
 
