@@ -49,7 +49,7 @@ Namespace Services
                     Return
                 End If
                 If GlobalProperties.MessageBoxes.SuppressMessageBoxes Then
-                    Return
+                    Continue For
                 End If
 
 
