@@ -95,7 +95,7 @@ Public Class FileDataSourcesStorageSercive
                         IO.File.Delete(IO.Path.ChangeExtension(fname, c_fileextensionEncrypted))
                     End If
                 Catch exRemove As Exception
-                    If Debugger.IsAttached Then GlobalProperties.Logger.Debug(ex)
+                    If Debugger.IsAttached Then GlobalProperties.Logger.Debug(exRemove)
                 End Try
             End Try
         End If
@@ -104,7 +104,7 @@ Public Class FileDataSourcesStorageSercive
     End Function
 
     Private Function GetConnection(connectionName As String) As SqlDataConnection
-        Return GetConnectionFromFile(IO.Path.ChangeExtension(IO.Path.Combine(GlobalDbConnectionStorageLocation, connectionName), c_fileextensionEncrypted))
+        Return GetConnectionFromFile(IO.Path.Combine(GlobalDbConnectionStorageLocation, StringExtensions.ReplaceAll(connectionName, IO.Path.GetInvalidFileNameChars, " ")) & c_fileextensionEncrypted)
     End Function
 
     Public Function Contains(connectionName As String) As Boolean Implements IConnectionStorageService.Contains
@@ -173,11 +173,12 @@ Public Class FileDataSourcesStorageSercive
             connectionString = Cryptography.Symmetric.QuickEncrypt(connectionString)
             ' Characters invalid in file names become spaces, e.g. "a/b" is stored as "a b".
             Dim fname As String = StringExtensions.ReplaceAll(connectionName, IO.Path.GetInvalidFileNameChars, " ")
-            fname = IO.Path.ChangeExtension(fname, c_fileextensionEncrypted)
+            fname = fname & c_fileextensionEncrypted
             IO.File.WriteAllText(IO.Path.Combine(GlobalDbConnectionStorageLocation, fname), connectionString)
         Catch ex As Exception
-            ' Failures are logged only under a debugger; the caller never sees them.
+            ' Failures are logged only under a debugger and then passed on to the caller.
             If Debugger.IsAttached Then GlobalProperties.Logger.Debug(ex)
+            Throw
         End Try
     End Sub
 
