@@ -55,7 +55,7 @@ Public NotInheritable Class HelperFunctions
                                                    ' menus leave unchanged.
                                                    If mnu Is Nothing Then Return
                                                    For Each obj As DevExpress.Utils.Menu.DXMenuItem In mnu.Items
-                                                       If gview.OptionsCustomization.AllowGroup Then
+                                                       If Not gview.OptionsCustomization.AllowGroup Then
                                                            If Object.Equals(obj.Tag, CObj(CType(37, DevExpress.XtraGrid.Localization.GridStringId))) OrElse Object.Equals(obj.Tag, CObj(CType(76, DevExpress.XtraGrid.Localization.GridStringId))) Then
                                                                obj.Visible = False
                                                            End If
@@ -371,7 +371,7 @@ Public NotInheritable Class HelperFunctions
                 Dim obj = col.View.GetRowCellValue(i, col)
                 ' DBNull cells are skipped. If no row or only nulls are sampled, dateFormat stays
                 ' empty and the full date-time editor is used.
-                If Not IsDBNull(obj) Then
+                If obj IsNot Nothing AndAlso Not IsDBNull(obj) Then
                     Dim dt As Date
                     If col.ColumnType Is GetType(TimeSpan) OrElse col.ColumnType Is GetType(TimeSpan?) Then
                         Dim ts = CType(obj, TimeSpan)
@@ -437,7 +437,7 @@ Public NotInheritable Class HelperFunctions
             ' example, with 3 rows where one is empty, the counter ends at 1 and the URL editor is
             ' not used.
             Dim monitoredRowCounter As Integer = Math.Min(maxRowsToCheck, col.View.RowCount)
-            For i As Integer = 0 To Math.Min(maxRowsToCheck, col.View.RowCount)
+            For i As Integer = 0 To Math.Min(maxRowsToCheck, col.View.RowCount) - 1
                 val = CType(col.View.GetRowCellDisplayText(i, col), String)
                 If Not String.IsNullOrEmpty(val) Then
                     allRowsEmpty = False
@@ -455,7 +455,7 @@ Public NotInheritable Class HelperFunctions
             If Not allRowsEmpty AndAlso monitoredRowCounter = 0 Then
                 col.ColumnEditName = "textUrlEdit"
             ElseIf Not useMLE Then
-                col.ColumnEditName = "textMultilineEdit"
+                col.ColumnEditName = "textEdit"
             Else
                 col.ColumnEditName = "textMultilineEdit"
             End If
