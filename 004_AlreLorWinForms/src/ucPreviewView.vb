@@ -6,6 +6,7 @@ Imports DevExpress.XtraGrid.Views.Base
 Public Class ucPreviewView
 
     Private m_cachedSelection() As Integer = {}
+    Private m_cachedGridView As GridView
 
     Public Sub SetPreviewContent(content As Object)
 
@@ -22,6 +23,7 @@ Public Class ucPreviewView
             Return
         End If
 
+        m_cachedGridView = Nothing
         ClearText()
         AppendHtmlLine(content.ToString)
 
@@ -57,6 +59,9 @@ Public Class ucPreviewView
             Dim handlesToIterate As IEnumerable(Of Integer)
             If m_cachedSelection Is Nothing Then
                 handlesToIterate = tmpSelectedHandles
+            ElseIf gridview IsNot m_cachedGridView Then
+                ClearText()
+                handlesToIterate = tmpSelectedHandles.Take(15)
             Else
                 Dim dimensionsSame As Boolean? = tmpSelectedHandles.Length = m_cachedSelection?.Length
                 ' Same count and every current handle cached means the selection is unchanged, so
@@ -80,6 +85,7 @@ Public Class ucPreviewView
 
             ' Holds the full selection, even when only 15 rows are rendered.
             m_cachedSelection = tmpSelectedHandles
+            m_cachedGridView = gridview
 
             Dim skipped = 0
             For Each rowHandle As Integer In handlesToIterate
