@@ -1,4 +1,5 @@
 Imports AlreLor.Utilities
+Imports System.Linq
 Imports System.Text
 Imports System.Text.RegularExpressions
 Imports AlreLor.DataSourceClasses.QueryHelpers
@@ -204,6 +205,7 @@ Namespace DataSourceClasses
 
             '--- run quiry
             Dim ds_final As New DataSet("QueryResults")
+            Dim errTables As New List(Of DataTable)
             Dim dbops = SplitQuery(qryPreprocessed)
 
             Dim QueryIndex As Integer = 1
@@ -243,9 +245,10 @@ Namespace DataSourceClasses
                     '--- processing
                     Dim dtCurrReseult As DataTable = Nothing
                     ' The first command that returns tables seeds ds_final. Each later command
-                    ' merges against the last table in ds_final.
-                    If ds_final?.Tables.Count > 0 Then
-                        dtCurrReseult = ds_final.Tables(ds_final.Tables.Count() - 1)
+                    ' merges against the last table in ds_final that is not an error table.
+                    Dim dtLastData As DataTable = ds_final.Tables.Cast(Of DataTable)().LastOrDefault(Function(t) Not errTables.Contains(t))
+                    If dtLastData IsNot Nothing Then
+                        dtCurrReseult = dtLastData
                     Else
                         DataSetHelpers.MoveTablesToDataSet(ds_final, ds_dbresults, Execute.TableName)
                     End If
@@ -283,6 +286,7 @@ Namespace DataSourceClasses
                                         Dim returnts = ProcessTableOperation(dtCurrReseult, dt_novi, Execute.OperationType)
                                         DataSetHelpers.MoveTablesToDataSet(ds_final, returnts, Execute.TableName)
                                         ds_final.Tables.Remove(dtCurrReseult)
+                                        dtCurrReseult = ds_final.Tables(ds_final.Tables.Count - 1)
                                     Else
                                         Dim returnts = ProcessTableOperation(dtCurrReseult, dt_novi, Execute.OperationType)
                                         DataSetHelpers.MoveTablesToDataSet(ds_final, returnts, Execute.TableName)
@@ -323,6 +327,7 @@ Namespace DataSourceClasses
                     R("Exception") = If(CommonServiceProviders.AppContext.DebugMode, exc.ToString, $"{exc.GetType.FullName}: {GetErrorMessage(exc)}")
                     dt.Rows.Add(R)
                     DataSetHelpers.MoveTablesToDataSet(ds_final, dt, Nothing)
+                    errTables.Add(dt)
                 End Try
                 If dbops.Count > 1 Then
                     Dim timeDiff = DateTime.Now.Subtract(datestart)
