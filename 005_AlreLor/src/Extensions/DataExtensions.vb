@@ -28,13 +28,13 @@ Namespace Extensions
         <Extension()>
         Public Function ToDataTable(Of T)(collection As IEnumerable(Of T)) As DataTable
             ' Columns come from the public properties of T, not of each element's runtime type.
-            ' Properties of Nullable type make Columns.Add throw.
+            ' Properties of Nullable type get a column of their underlying type.
             Dim tbl As DataTable = New DataTable()
 
             Dim props() As PropertyInfo = GetType(T).GetProperties()
 
             For Each prop In props
-                tbl.Columns.Add(prop.Name, prop.PropertyType)
+                tbl.Columns.Add(prop.Name, If(Nullable.GetUnderlyingType(prop.PropertyType), prop.PropertyType))
 
             Next
 
@@ -43,7 +43,7 @@ Namespace Extensions
                 r.BeginEdit()
                 For Each prop As PropertyInfo In props
                     Try
-                        r(prop.Name) = prop.GetValue(obj, Nothing)
+                        r(prop.Name) = If(prop.GetValue(obj, Nothing), DBNull.Value)
                     Catch ex As Exception
                         CommonServiceProviders.Logger.Warning("Error while converting IEnumerable to DataTable. Can't get value for property " & prop.Name & ": " & ex.Message, Nothing)
                     End Try
@@ -77,7 +77,7 @@ Namespace Extensions
                     props = objectType.GetProperties
 
                     For Each prop In props
-                        tbl.Columns.Add(prop.Name, prop.PropertyType)
+                        tbl.Columns.Add(prop.Name, If(Nullable.GetUnderlyingType(prop.PropertyType), prop.PropertyType))
                     Next
                 End If
 
@@ -89,7 +89,7 @@ Namespace Extensions
                 r.BeginEdit()
                 For Each prop As PropertyInfo In pp
                     Try
-                        r(prop.Name) = prop.GetValue(obj, Nothing)
+                        r(prop.Name) = If(prop.GetValue(obj, Nothing), DBNull.Value)
                     Catch ex As Exception
                         'Ignore property
                     End Try
