@@ -88,6 +88,13 @@ Namespace Extensions
             ' nothing.
             Dim fi As Reflection.FieldInfo = GetEventField(obj.GetType, eventName)
             If fi Is Nothing Then Return
+            If fi.IsStatic AndAlso Not GetType([Delegate]).IsAssignableFrom(fi.FieldType) Then
+                ' A static key field (EVENT_X) is the key into the instance's Events list; clear
+                ' that entry only.
+                Dim list As System.ComponentModel.EventHandlerList = GetHiddenProperty(Of System.ComponentModel.EventHandlerList)(obj, "Events")
+                If list IsNot Nothing Then list(fi.GetValue(Nothing)) = Nothing
+                Return
+            End If
             fi.SetValue(obj, Nothing)
         End Sub
 
