@@ -1,9 +1,12 @@
 Imports System.IO
 Imports System.Text.RegularExpressions
 Imports System.Text
+Imports System.Collections.Generic
 
 Namespace TextUtils
 Public Class TextHelpers
+
+    <ThreadStatic> Private Shared _importsInProgress As HashSet(Of String)
 
 
     ''' <summary>
@@ -13,8 +16,8 @@ Public Class TextHelpers
 
 
         '-- passwords
-        input = Regex.Replace(input, "^.*pwd\s*=.?;.*$", maskText, RegexOptions.IgnoreCase Or RegexOptions.Multiline)
-        input = Regex.Replace(input, "^.*[^\w]password[^\w].*$", maskText, RegexOptions.IgnoreCase Or RegexOptions.Multiline)
+        input = Regex.Replace(input, "^.*pwd\s*=.*;.*$", maskText, RegexOptions.IgnoreCase Or RegexOptions.Multiline)
+        input = Regex.Replace(input, "^(?:.*[^\w])?password[^\w].*$", maskText, RegexOptions.IgnoreCase Or RegexOptions.Multiline)
 
         '--remove usernames and passwords from connectionstrings
         input = Regex.Replace(input, "(?<g1>\w+:\/\/)\S+?@(?<g2>\S+)", "$1$2")
@@ -52,8 +55,15 @@ Public Class TextHelpers
                                 End If
                             Catch ex As Exception
                             End Try
-                            Dim importContent As String = InputOutput.StreamFactory.ReadAllText(filePath )
-                            importContent = ProcessImportText(importContent, comment)
+                            If _importsInProgress Is Nothing Then _importsInProgress = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+                            If Not _importsInProgress.Add(filePath) Then Throw New ApplicationException("Circular import detected")
+                            Dim importContent As String = Nothing
+                            Try
+                                importContent = InputOutput.StreamFactory.ReadAllText(filePath )
+                                importContent = ProcessImportText(importContent, comment)
+                            Finally
+                                _importsInProgress.Remove(filePath)
+                            End Try
                             fileContents.AppendLine(importContent)
                         Catch ex As Exception
                             fileContents.AppendLine($"{comment} ERROR: importing external content '{value}'. Error: {ex.Message.Replace(ControlChars.CrLf, ";")}")
@@ -163,7 +173,7 @@ Public Class TextHelpers
     End Function
 
     Public Shared Function RemoveSubTitle(title As String, subTitle As String) As String
-        Return Regex.Replace(title, "^(.+) \(.*\)$", "$1")
+        Return Regex.Replace(title, "^(.+) \(" & Regex.Escape(subTitle) & "\)$", "$1")
     End Function
 
     Public Shared Function CompactWhitespaces(input As String) As String
