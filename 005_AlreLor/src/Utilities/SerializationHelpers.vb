@@ -189,7 +189,9 @@ Public Class SerializationHelpers
                             AndAlso Not prop.PropertyType.IsEnum _
                             AndAlso prop.PropertyType IsNot GetType(String) _
                             AndAlso prop.PropertyType IsNot GetType(DateTime) _
-                            AndAlso prop.PropertyType IsNot GetType(Date) Then
+                            AndAlso prop.PropertyType IsNot GetType(Date) _
+                            AndAlso prop.PropertyType IsNot GetType(Decimal) _
+                            AndAlso prop.PropertyType IsNot GetType(Guid) Then
 
 
                         'iterate and skip arrays like a[]
@@ -251,7 +253,7 @@ Public Class SerializationHelpers
                     svalNew = prop.GetValue(obj, Nothing).ToString
                     svalNew = StringFromCSharp.ToEscapedCSharpLiteral(svalNew, False)
                     svalNew = svalNew.Replace("\""", """""")
-                    If svalNew.IndexOf(" ") > 0 Then
+                    If svalNew.IndexOf(" ") >= 0 Then
                         sb.Append("""")
                         sb.Append(svalNew)
                         sb.Append("""")
@@ -311,7 +313,9 @@ Public Class SerializationHelpers
                             AndAlso Not prop.PropertyType.IsEnum _
                             AndAlso prop.PropertyType IsNot GetType(String) _
                             AndAlso prop.PropertyType IsNot GetType(DateTime) _
-                            AndAlso prop.PropertyType IsNot GetType(Date) Then
+                            AndAlso prop.PropertyType IsNot GetType(Date) _
+                            AndAlso prop.PropertyType IsNot GetType(Decimal) _
+                            AndAlso prop.PropertyType IsNot GetType(Guid) Then
 
                     If prop.PropertyType.GetInterface(GetType(IEnumerable(Of )).FullName) IsNot Nothing Then
                         Continue For
@@ -372,7 +376,8 @@ Public Class SerializationHelpers
 
                                     If prop.PropertyType.IsEnum Then
                                         prop.SetValue(obj, System.Enum.Parse(prop.PropertyType, ss), Nothing)
-
+                                    ElseIf prop.PropertyType.IsPrimitive Then
+                                        prop.SetValue(obj, Convert.ChangeType(ss, prop.PropertyType), Nothing)
                                     End If
                                 End If
 
