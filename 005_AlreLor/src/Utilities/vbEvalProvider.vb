@@ -48,9 +48,11 @@ Public Class VBEvalProvider
                     ' Dynamic assemblies have no file on disk, and reading their Location throws.
                     If (Not asm.IsDynamic) Then
                         Dim location = ""
-                        ' GAC assemblies are given by simple name rather than by path.
+                        ' GAC assemblies are given by file name, which the compiler finds in the
+                        ' framework folder; any other GAC assembly is given by its path.
                         If (asm.GlobalAssemblyCache) Then
-                            location = asm.GetName().Name
+                            location = asm.GetName().Name & ".dll"
+                            If Not IO.File.Exists(IO.Path.Combine(Runtime.InteropServices.RuntimeEnvironment.GetRuntimeDirectory(), location)) Then location = asm.Location
                         Else
                             location = asm.Location
                         End If
@@ -209,6 +211,7 @@ Public Class VBEvalProvider
         End If
 
         cr = oVBProvider.CompileAssemblyFromSource(CompilerParameters, builder.ToString())
+        oVBProvider.Dispose()
         ' Any entry in the collection, warning or error, skips execution and the method returns
         ' Nothing. Callers must check CompilerErrors after a Nothing result.
         If (cr.Errors.Count) Then
