@@ -142,8 +142,7 @@ Public Class CustomDotNetPlugin
         Dim provider As CodeDomProvider = Nothing
         Dim IsVB As Boolean = False
         ' The language is chosen from the extension of SourceCodeFile as entered,
-        ' case-insensitively. Any other extension leaves provider Nothing, so the compile call
-        ' below throws, and the Lazy wrapper reports that.
+        ' case-insensitively. Any other extension throws here, and the Lazy wrapper reports that.
         If SourceCodeFile.ToUpper.EndsWith(".CS") Then
             IsVB = False
             provider = CodeDomProvider.CreateProvider("CSharp", options)
@@ -151,7 +150,7 @@ Public Class CustomDotNetPlugin
             IsVB = True
             provider = CodeDomProvider.CreateProvider("VisualBasic", options)
         Else
-            Console.WriteLine("Source file must have a .cs or .vb extension")
+            Throw New Exception("Source file must have a .cs or .vb extension")
         End If
 
         Dim cp As CompilerParameters = VBEvalProvider.GetDefaultCompilerParameters()
@@ -300,7 +299,7 @@ Public Class CustomDotNetPlugin
             ' properties set on it, is reused across runs. Debug mode recompiles on every
             ' OpenInput, which returns instance properties to their defaults. A Nothing
             ' instance (no source file) also triggers a retry.
-            If m_InstanceProperties.Value Is Nothing OrElse DebugMode Then
+            If DebugMode OrElse m_InstanceProperties.Value Is Nothing Then
                 ResetInstance()
             End If
             Dim instance = m_InstanceProperties.Value
