@@ -208,7 +208,7 @@ Public Class HtmlTableReader
 
       ' identifies if the HTML table has Table
       ' Headers (TH) to name the columns
-      If t.Value.Contains("<th") Then
+      If t.Value.IndexOf("<th", StringComparison.OrdinalIgnoreCase) >= 0 Then
 
         AlreadySetColumns = True
 
@@ -233,7 +233,7 @@ Public Class HtmlTableReader
       ElseIf Not FirstRowIsHeader Then
 
         ' creates the "Column N" columns number to fit all data 
-        Dim columns As Integer = Regex.Matches(Regex.Matches(Regex.Matches(t.Value, RegExpTables, RegexOptions.Singleline Or RegexOptions.Multiline Or RegexOptions.IgnoreCase)(0).ToString(), RegExpTableRows, RegexOptions.Singleline Or RegexOptions.Multiline Or RegexOptions.IgnoreCase)(0).ToString(), RegExpTableColumns, RegexOptions.Singleline Or RegexOptions.Multiline Or RegexOptions.IgnoreCase).Count
+        Dim columns As Integer = Regex.Matches(Regex.Match(Regex.Matches(t.Value, RegExpTables, RegexOptions.Singleline Or RegexOptions.Multiline Or RegexOptions.IgnoreCase)(0).ToString(), RegExpTableRows, RegexOptions.Singleline Or RegexOptions.Multiline Or RegexOptions.IgnoreCase).ToString(), RegExpTableColumns, RegexOptions.Singleline Or RegexOptions.Multiline Or RegexOptions.IgnoreCase).Count
         For counter As Integer = 1 To columns
           DT.Columns.Add("Column " & counter)
         Next
@@ -281,6 +281,7 @@ Public Class HtmlTableReader
             For Each td As Match In mtd
 
               ' adds the data for each column from Table Columns (TD)
+              If ColumnsCount >= DT.Columns.Count Then DT.Columns.Add("Column " & (ColumnsCount + 1))
               DR(ColumnsCount) = HTMLToText(td.Groups(1).ToString())
               ColumnsCount += 1
             Next
@@ -317,13 +318,13 @@ Public Class HtmlTableReader
   Private Function HTMLToText(ByVal HTMLCode As String) As String
 
     ' Remove new lines since they are not visible in HTML
-    HTMLCode = HTMLCode.Replace("\n", " ")
+    HTMLCode = HTMLCode.Replace(vbLf, " ")
 
     ' Remove tab spaces
-    HTMLCode = HTMLCode.Replace("\t", " ")
+    HTMLCode = HTMLCode.Replace(vbTab, " ")
 
     ' Remove multiple white spaces from HTML
-    HTMLCode = Regex.Replace(HTMLCode, "\\s+", "  ")
+    HTMLCode = Regex.Replace(HTMLCode, "\s+", " ")
 
     ' Remove HEAD tag
     HTMLCode = Regex.Replace(HTMLCode, "<head.*?</head>", "", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
@@ -334,15 +335,15 @@ Public Class HtmlTableReader
     ' Remove comments
     HTMLCode = Regex.Replace(HTMLCode, "<!--(.*?)-->", String.Empty, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
 
-    ' Insert double line breaks in place of <p> and <br> tags
-    Regex.Replace(HTMLCode, "<br>|<br\s|<p\s", vbCrLf, RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+    ' Insert line breaks before <p> and <br> tags
+    HTMLCode = Regex.Replace(HTMLCode, "<(br|p)\b", vbCrLf & "$0", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
 
     ' Remove all tags
     Dim sb As New StringBuilder(Regex.Replace(HTMLCode, "<[^>]*>", ""))
 
     ' Both arrays are matched by index and must stay the same length and order.
-    Dim replacement() As String = {"&nbsp;", "&amp;", "&quot;", "&lt;", "&gt;", "&reg;", "&copy;", "&bull;", "&trade;"}
-    Dim toReplace() As String = {" ", "&", ControlChars.Quote, "<", ">", "Â®", "Â©", "â€¢", "â„¢"}
+    Dim replacement() As String = {"&nbsp;", "&quot;", "&lt;", "&gt;", "&reg;", "&copy;", "&bull;", "&trade;", "&amp;"}
+    Dim toReplace() As String = {" ", ControlChars.Quote, "<", ">", ChrW(&HAE), ChrW(&HA9), ChrW(&H2022), ChrW(&H2122), "&"}
 
     ' replaces special characters
     For i As Integer = 0 To replacement.Length - 1
