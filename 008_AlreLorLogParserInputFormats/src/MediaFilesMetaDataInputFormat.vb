@@ -443,7 +443,7 @@ Public Class MediaFilesMetaDataInputFormat
                 Dim d As String = Nothing
                 Dim length As Long = 0
                 Dim readOnlyFile As Boolean = False
-                Dim f As TagLib.File
+                Dim f As TagLib.File = Nothing
                 Dim fi As FileInfo = Nothing
 
 
@@ -465,23 +465,37 @@ Public Class MediaFilesMetaDataInputFormat
                     length = fi.Length
                     readOnlyFile = fi.IsReadOnly
 
-                    f = TagLib.File.Create(fileOrURL)
+                    Try
+                        f = TagLib.File.Create(fileOrURL)
+                    Catch ufe As TagLib.UnsupportedFormatException When Not supported
+                        ' not a media format: keep the file-system fields only
+                        f = Nothing
+                    End Try
 
                 Else
                     ' use Stream factory to create stream for it 
+                    fn = fileOrURL
                     Dim mediaStream As Stream = StreamFactory.GetStream(fileOrURL)
-                    Dim streamSize As Long = mediaStream.Length
+                    Try
+                        Dim streamSize As Long = mediaStream.Length
 
-                    Dim mediaStreamAbstration = New SimpleStreamAbstraction(fileOrURL, mediaStream)
+                        Dim mediaStreamAbstration = New SimpleStreamAbstraction(fileOrURL, mediaStream)
 
-                    f = TagLib.File.Create(mediaStreamAbstration)
+                        f = TagLib.File.Create(mediaStreamAbstration)
+                    Catch ufe As TagLib.UnsupportedFormatException When Not supported
+                        mediaStream.Dispose()
+                        f = Nothing
+                    Catch
+                        mediaStream.Dispose()
+                        Throw
+                    End Try
                 End If
 
                 ' create the record
-                mediaFileMetaData = New MediaMetaDataRecord(fn, n, fi, f, f.Properties, f.Tag, supported AndAlso Me.IncludeMediaProperties, IncludeTags)
+                mediaFileMetaData = New MediaMetaDataRecord(fn, n, fi, f, If(f IsNot Nothing, f.Properties, Nothing), If(f IsNot Nothing, f.Tag, Nothing), supported AndAlso Me.IncludeMediaProperties, IncludeTags)
 
                 ' dispose 
-                f.Dispose()
+                If f IsNot Nothing Then f.Dispose()
 
 
             Catch ex As Exception
