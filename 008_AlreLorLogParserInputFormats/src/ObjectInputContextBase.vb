@@ -233,8 +233,9 @@ Public MustInherit Class ObjectInputContextBase
         Dim t As FieldType = FieldType.String
 
         Dim vt = Me.ValueExtractor.GetFieldType(index)
-        ' Nullable types map as their underlying type. Boolean and any type not listed (Char,
-        ' String, TimeSpan, objects) are reported as String.
+        If vt Is GetType(TimeSpan) OrElse vt Is GetType(TimeSpan?) Then Return FieldType.Timestamp
+        ' Nullable types map as their underlying type. TimeSpan is reported as Timestamp to match
+        ' GetValue. Boolean and any type not listed (Char, String, objects) are reported as String.
         Select Case System.Type.GetTypeCode(If(vt.IsGenericType AndAlso vt.GetGenericTypeDefinition() = GetType(System.Nullable(Of )), System.Nullable.GetUnderlyingType(vt), vt))
             Case TypeCode.DateTime
                 t = FieldType.Timestamp
