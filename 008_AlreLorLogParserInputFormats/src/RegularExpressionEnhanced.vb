@@ -281,6 +281,8 @@ Public Class RegularExpressionEnhanced
             ' Fields come from the line match only when there is no full-record regex.
             If Me._regExFullRecord Is Nothing Then
                 GetFieldsValues(match)
+            ElseIf Not Me.MultilineRecord Then
+                GetFieldsValues(Me._regExFullRecord.Matches(Me._currLine))
             End If
             Me._CurrentRecordNumber += 1
             ' CurrentLineNum is read before the reader moves on, so RowNumber is the line
@@ -344,9 +346,9 @@ Public Class RegularExpressionEnhanced
     Private Sub GetFieldsValues(m As MatchCollection)
         If m.Count = 0 Then Return
 
-        ' Starting at 1 means element 0 is never assigned to a field; in the group modes that
-        ' is group 0, the whole match.
-        Dim elementIndex As Integer = 1
+        ' The group modes start at 1, so element 0 (group 0, the whole match) is never
+        ' assigned to a field; MatchesOrder starts at the first match.
+        Dim elementIndex As Integer = If(Me.RegexFieldsMode = FieldDetection.MatchesOrder, 0, 1)
         ' Data fields start at index 3 because InitRegex always puts Filename, RowNumber and
         ' RecordNumber at 0, 1 and 2. MessageText and FullRecord, when enabled, come after all
         ' data fields.
