@@ -20,6 +20,7 @@ Public Class TextFileFullInput
     Private _lineRegex As Regex
     Private _reader As MultiFileReader
     Private _currTextContent As String = Nothing
+    Private _currFileName As String = Nothing
     Private _CurrentRecordNumber As Int32 = 0
     Private m_numInvalidRecords As Integer = 0
     ''' <summary>
@@ -159,7 +160,7 @@ Public Class TextFileFullInput
         ' _fields.
         Select Case index
             Case 0
-                Return _reader.CurrentFilename
+                Return _currFileName
             Case Else
                 Return _fields(index).Value
         End Select
@@ -171,6 +172,7 @@ Public Class TextFileFullInput
 
     Private Function ParseTextFile() As Boolean
         _CurrentRecordNumber += 1
+        _currFileName = _reader.CurrentFilename
         ' This runs before the match, so non-matching files are counted as records too.
         _fields(1).Value = _CurrentRecordNumber
         For i = 2 To _fields.Count - 1
@@ -253,10 +255,11 @@ Public Class TextFileFullInput
             configFile = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location).TrimEnd("\"c) & "\" & configFile
         End If
         Dim xs As New XmlSerializer(GetType(RegexConfig))
-        Dim fs As New FileStream(configFile, FileMode.Open, FileAccess.Read)
-        Dim reader As XmlReader = XmlReader.Create(fs)
-        Dim rc As RegexConfig = CType(xs.Deserialize(reader), RegexConfig)
-        fs.Close()
+        Dim rc As RegexConfig
+        Using fs As New FileStream(configFile, FileMode.Open, FileAccess.Read)
+            Dim reader As XmlReader = XmlReader.Create(fs)
+            rc = CType(xs.Deserialize(reader), RegexConfig)
+        End Using
 
         ' Multiline makes ^ and $ match at every line inside the file text, while '.' still stops
         ' at newlines.
