@@ -91,6 +91,7 @@ Public Class TextWordInputFormat
                 CurrentStreamName = entry.Item1
 
                 StreamRecordIndex = 0
+                Using entry.Item2
                 Using reader As New AdvancedTextReader(entry.Item2, TextReaderOptions)
                     Using recordReader As New RecordTextReader(reader, recordOptions)
                         Dim record As String = Nothing
@@ -115,6 +116,7 @@ Public Class TextWordInputFormat
                             Next
                         Loop
                     End Using
+                End Using
                 End Using
             Catch ex As Exception
                 errorCount -= 1
@@ -248,7 +250,8 @@ Public Class TextLineInputFormat
         Dim lineBuffer As New BlockingCollection(Of String)(100000)
         ' The producer runs on its own task and never updates CurrentStreamName, StreamLineNumber
         ' or StreamRecordIndex.
-        Threading.Tasks.Task.Run(Sub()
+        Dim producer = Threading.Tasks.Task.Run(Sub()
+                                     Try
                                      For Each entry In StreamFactory.GetStreams(From, Recurse)
                                          Using entry.Item2
                                              Try
@@ -268,18 +271,19 @@ Public Class TextLineInputFormat
                                              Catch ex As Exception
                                                  errorCount -= 1
                                                  If errorCount <= 0 Then
-                                                     ' CompleteAdding has to come before the rethrow, or
-                                                     ' GetConsumingEnumerable would wait forever. The
-                                                     ' exception stays inside the task and the consumer
-                                                     ' only sees the records end.
+                                                     ' Adding is completed here and in the Finally below,
+                                                     ' and the exception is rethrown to the consumer once
+                                                     ' the records end.
                                                      lineBuffer.CompleteAdding()
                                                      Throw
                                                  End If
                                              End Try
                                          End Using
                                      Next
-                                     ' Ends the consumer loop once every stream has been read.
+                                     Finally
+                                     ' Ends the consumer loop once every stream has been read or reading fails.
                                      lineBuffer.CompleteAdding()
+                                     End Try
                                  End Sub)
 
 
@@ -289,6 +293,7 @@ Public Class TextLineInputFormat
             Dim m_Text As String = record
             Yield m_Text
         Next
+        producer.GetAwaiter().GetResult()
     End Function
 
 End Class
