@@ -219,10 +219,10 @@ Public Class UltimateNumbersTable
     End Sub
 
     Public Function ReadRecord() As Boolean Implements ILogParserInputContext.ReadRecord
-        ' Ascending runs stop once the last value reached [To] or passed it; descending runs do
-        ' the same in the other direction.
+        ' Ascending runs stop once the next step would pass [To]; descending runs do the same in
+        ' the other direction.
         If From <= [To] Then
-            If m_currentNumber >= [To] Then
+            If m_currentNumber > [To] - [Step] Then
                 Return False
             Else
                 m_currentRecord += 1
@@ -230,7 +230,7 @@ Public Class UltimateNumbersTable
             End If
         Else
 
-            If m_currentNumber <= [To] Then
+            If m_currentNumber < [To] + [Step] Then
                 Return False
             Else
                 m_currentRecord += 1
