@@ -115,6 +115,7 @@ Public Class W3CLogFormatEnhanced
             fieldList = "date time s-sitename s-ip cs-method cs-uri-stem cs-uri-query s-port cs-username c-ip cs(User-Agent) cs(Cookie) cs-host sc-status sc-substatus sc-win32-status sc-bytes cs-bytes User-Client-IP"
 
             For Each sFile In StreamFactory.GetStreams(Me.From, Me.Recurse)
+                lineLimit = 1
                 Using sFile.Item2
                     'Open Text Reader
                     Using atr As New AdvancedTextReader(sFile.Item2, Me.TextReaderOptions)
@@ -136,11 +137,10 @@ Public Class W3CLogFormatEnhanced
                                         fieldList = sLine
                                     End If
 
-                                    ' The counter is declared once, so lines are counted over all
-                                    ' files together, and both data lines and #Fields lines count.
+                                    ' The counter is reset for each file, and both data lines and
+                                    ' #Fields lines count.
                                     ' It starts at 1, so the 100th such line pushes it to 101 and
-                                    ' ends that file without being used, and every later file then
-                                    ' stops at its first such line.
+                                    ' ends that file without being used.
                                     lineLimit += 1
                                     If lineLimit > 100 Then
                                         'Stop reading this file
@@ -224,10 +224,11 @@ Public Class W3CLogFormatEnhanced
                                                                      If String.IsNullOrWhiteSpace(fieldClient) Then
                                                                          Return Nothing
                                                                      Else
-                                                                         ' The last ":" splits the value, so "host:443" gives
-                                                                         ' "host", and a value with no ":" is returned whole.
+                                                                         ' A single ":", or one after "]", splits the value, so
+                                                                         ' "host:443" gives "host", and any other value is
+                                                                         ' returned whole.
                                                                          Dim ix As Int32 = fieldClient.LastIndexOf(":")
-                                                                         If ix >= 0 Then
+                                                                         If ix >= 0 AndAlso (fieldClient.IndexOf(":") = ix OrElse fieldClient.LastIndexOf("]") = ix - 1) Then
                                                                              Return fieldClient.Substring(0, ix)
                                                                          Else
                                                                              Return fieldClient
@@ -248,7 +249,7 @@ Public Class W3CLogFormatEnhanced
                                                                          Return Nothing
                                                                      Else
                                                                          Dim ix As Int32 = fieldClient.LastIndexOf(":")
-                                                                         If ix >= 0 Then
+                                                                         If ix >= 0 AndAlso (fieldClient.IndexOf(":") = ix OrElse fieldClient.LastIndexOf("]") = ix - 1) Then
                                                                              ' Text after the last ":" that is not a number makes
                                                                              ' Parse throw, and the Catch turns that into
                                                                              ' Nothing.
