@@ -291,6 +291,7 @@ Public Class WindowsEventLogXP
                         Else
                             evtLog = New EventLog(source, cname)
                         End If
+                        Using evtLog
                         evtLog.EnableRaisingEvents = False
 
                         ' The count is captured once, so entries written during the read are
@@ -317,6 +318,7 @@ Public Class WindowsEventLogXP
                             ' rather than retried forever.
                             j += 1
                         Loop
+                        End Using
                     Catch ex As Exception
                         If Not Me.IgnoreErrors Then Throw
                     End Try
