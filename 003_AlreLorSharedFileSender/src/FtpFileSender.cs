@@ -42,6 +42,9 @@ namespace AlreLor.Shared.FileSender
                             await remoteStream.WriteAsync(buffer, 0, readcount);
                         }
                     }
+                    using (WebResponse response = await req.GetResponseAsync())
+                    {
+                    }
                 }
             });
             return "Files are uploaded to the following FTP URI: \r\n" + this.Uri.ToString() + "\r\n\r\nBETA: this feature is in beta test, so please report any problems to the developer. We are sorry if it didn't worked properly.";
