@@ -14,7 +14,7 @@ namespace AlreLor.Shared.FileSender
              uint cbSize,
              [MarshalAs(UnmanagedType.LPStr)] string pwzMimeProposed,
              uint dwMimeFlags,
-             out uint ppwzMimeOut,
+             out IntPtr ppwzMimeOut,
              uint dwReserverd
         );
         public static string GetMimeFromFile(string filename)
@@ -29,9 +29,9 @@ namespace AlreLor.Shared.FileSender
             }
             try
             {
-                uint mimetype;
+                IntPtr mimetype;
                 FindMimeFromData(0, null, buffer, 256, null, 0, out mimetype, 0);
-                System.IntPtr mimeTypePtr = new IntPtr(mimetype);
+                System.IntPtr mimeTypePtr = mimetype;
                 string mime = Marshal.PtrToStringUni(mimeTypePtr);
                 Marshal.FreeCoTaskMem(mimeTypePtr);
                 return mime;
