@@ -56,7 +56,7 @@ namespace AlreLor.Imageing
                     g.Clear(Color.Transparent);
 
                     int offset = 0;
-                    foreach (Bitmap image in images)
+                    foreach (Image image in images)
                     {
                         g.DrawImage(image, new Rectangle(offset, 0, image.Width, image.Height));
                         offset += image.Width;
