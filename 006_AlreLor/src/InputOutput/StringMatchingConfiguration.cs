@@ -56,7 +56,7 @@ namespace AlreLor.InputOutput
             {
                 m_RegExConfiguration = value;
                 _FilterConditionRegEx = null;
-                if (!string.IsNullOrEmpty(m_RegExConfiguration?.RegExPattern))
+                if (!string.IsNullOrEmpty(m_RegExConfiguration?.RegExPattern) && m_matchingType != MatchingCondition.DoesNotMatchRegex)
                 {
                     m_matchingType = MatchingCondition.MatchRegularExpression;
                 }
