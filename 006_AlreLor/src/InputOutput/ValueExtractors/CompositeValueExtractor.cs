@@ -63,7 +63,7 @@ namespace AlreLor.InputOutput.ValueExtractors
 
             for (var i = 0; i < CalculatedFields.Count; i++)
             {
-                if (CalculatedFields[i].FieldName == name)
+                if (string.Compare(CalculatedFields[i].FieldName, name, true) == 0)
                 {
                     return m_FieldNames.Length + i;
                 }
@@ -168,16 +168,18 @@ namespace AlreLor.InputOutput.ValueExtractors
 
             if (this.CalculatedFields != null)
             {
+                List<string> calcFieldNames = new List<string>();
                 foreach (var calcField in CalculatedFields)
                 {
                     var newFieldName = calcField.FieldName;
                     int counter = 1;
-                    while (fieldNames.Any(x => x == newFieldName))
+                    while (fieldNames.Any(x => x == newFieldName) || calcFieldNames.Any(x => x == newFieldName))
                     {
                         newFieldName = $"{calcField.FieldName}{counter}";
                         counter++;
                     }
                     calcField.FieldName = newFieldName;
+                    calcFieldNames.Add(newFieldName);
                 }
             }
 
