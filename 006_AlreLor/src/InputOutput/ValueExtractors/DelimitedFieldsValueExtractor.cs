@@ -234,7 +234,7 @@ namespace AlreLor.InputOutput.ValueExtractors
 			{
 				this.SetFieldValue(i, token.Content);
 				++i;
-				if (i > this.Fields.Count)
+				if (i >= this.Fields.Count)
 					return;
 			}
 		}
@@ -303,6 +303,7 @@ namespace AlreLor.InputOutput.ValueExtractors
                         {
                             if (combineFieldsNames.TryGetValue(tName, out fieldName))
                             {
+                                thisFieldType = typeof(String);
                                 if (fieldName.EndsWith("__DATETIME", StringComparison.OrdinalIgnoreCase))
                                     thisFieldType = typeof(DateTime);
                                 else if (fieldName.EndsWith("__INTEGER", StringComparison.OrdinalIgnoreCase))
