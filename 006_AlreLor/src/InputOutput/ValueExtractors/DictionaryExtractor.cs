@@ -18,8 +18,8 @@ namespace AlreLor.InputOutput.ValueExtractors
         public Type[] m_valueTypes;     // schema, always there
 
         /// <summary>
-        /// Leaves m_dict null, so SetObject must supply a dictionary before GetValue, ClearValues
-        /// or GetFieldIndex are used.
+        /// Leaves m_dict null, so SetObject must supply a dictionary before GetValue or ClearValues
+        /// are used.
         /// </summary>
         public DictionaryExtractor(string[] keyNames)
         {
@@ -94,9 +94,9 @@ namespace AlreLor.InputOutput.ValueExtractors
         public int GetFieldIndex(string name)
         {
             var i = 0;
-            // Counts positions over the current dictionary's keys, not m_keyNames, so the index
-            // matches the schema only when both hold the same keys in the same order.
-            foreach (var s in m_dict.Keys)
+            // Counts positions over m_keyNames, so the index matches the schema whatever the
+            // current dictionary holds.
+            foreach (var s in m_keyNames)
             {
                 if (string.Compare(s, name, true) == 0)
                     return i;
