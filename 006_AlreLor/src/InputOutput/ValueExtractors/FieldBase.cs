@@ -1,7 +1,7 @@
 /*
  * Describes one field and turns its raw text into a typed value. GetValueFromString trims by
- * TrimMode, then either converts with Convert.ChangeType to FieldType or hands the text to a
- * ConverterBase. On the no-converter path, empty text maps to a null value decoded from NullValue.
+ * TrimMode, truncates to MaxLength, then either converts with Convert.ChangeType to FieldType or
+ * hands the text to a ConverterBase. On the no-converter path, empty text maps to a null value decoded from NullValue.
  * A conversion failure either yields that null value when IgnoreConvertExceptions is set, or is
  * rethrown as a ConvertException carrying the text, type and field name.
  */
@@ -46,6 +46,7 @@ namespace AlreLor.InputOutput.ValueExtractors
         {
             // The converter is chosen from the property's type, and its destination type is
             // recorded so ThrowConvertException can name that type in its error.
+            this.FieldName = fi.Name;
             this.FieldType = fi.PropertyType;
             this.Converter = ConvertHelpers.GetDefaultConverter(FieldName ?? fi.Name, FieldType);
             if (Converter != null) Converter.mDestinationType = FieldType;
@@ -203,7 +204,7 @@ namespace AlreLor.InputOutput.ValueExtractors
         /// </summary>
         private string TruncateString(string extractedString)
         {
-            if (MaxLength > 0 && extractedString.Length > MaxLength)
+            if (MaxLength > 0 && extractedString != null && extractedString.Length > MaxLength)
                 return extractedString.Substring(0, MaxLength);
             return extractedString;
         }
@@ -219,6 +220,7 @@ namespace AlreLor.InputOutput.ValueExtractors
             try
             {
                 extractedString = TrimString(extractedString);
+                extractedString = TruncateString(extractedString);
 
                 if (Converter == null)
                 {
