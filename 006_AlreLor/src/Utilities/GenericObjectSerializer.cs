@@ -30,6 +30,19 @@ namespace AlreLor.Utilities
 		static Lazy<Dictionary<Type, object>> m_DefaultValues = new Lazy<Dictionary<Type, object>>();
 
 		/// <summary>
+		/// Objects whose nested class-typed properties are currently being serialized on this thread.
+		/// </summary>
+		[ThreadStatic]
+		static List<object> m_Path;
+
+		private static bool IsOnPath(object owner, object val)
+		{
+			if (m_Path == null)
+				m_Path = new List<object>();
+			return ReferenceEquals(owner, val) || m_Path.Any(p => ReferenceEquals(p, val));
+		}
+
+		/// <summary>
 		/// Picks a short format that still keeps the value. A 1 January date in year 1, 1900 or
 		/// 1970 is treated as a bare time, so 1900-01-01 13:05:00 gives 13:05:00.
 		/// </summary>
@@ -208,6 +221,7 @@ namespace AlreLor.Utilities
 						{
 							sb.Append(string.Format("{0}{1}{2}{3}[{4}]{5}{6}", thisSeparator, keyMark, recursivePrefix, prop.Name, i, valueAssigner, DateTimeToReadableString(dt)));
 							i++;
+							thisSeparator = separator;
 						}
 					}
 					else if (prop.PropertyType.IsArray)
@@ -217,6 +231,7 @@ namespace AlreLor.Utilities
 						{
 							sb.Append(string.Format("{0}{1}{2}{3}[{4}]{5}{6}", thisSeparator, keyMark, recursivePrefix, prop.Name, i, valueAssigner, vs));
 							i++;
+							thisSeparator = separator;
 						}
 					}
 					else if (prop.PropertyType == typeof(string))
@@ -248,20 +263,30 @@ namespace AlreLor.Utilities
 						if (!bIgnoreDefaults || !val.Equals(myDef))
 						{
 							// Other structs, enums and bools are formatted through string.Format
-							// in the current culture; an enum prints its name, and false is
+							// in the current culture, except nullable dates, which go through
+							// DateTimeToReadableString; an enum prints its name, and false is
 							// dropped as a default.
-							sb.Append(string.Format("{0}{1}{2}{3}{4}{5}", thisSeparator, keyMark, recursivePrefix, prop.Name, valueAssigner, val));
+							sb.Append(string.Format("{0}{1}{2}{3}{4}{5}", thisSeparator, keyMark, recursivePrefix, prop.Name, valueAssigner, val is DateTime ? (object)DateTimeToReadableString((DateTime)val) : val));
 						}
 					}
-					else if (prop.PropertyType.IsClass)
+					else if (prop.PropertyType.IsClass && !IsOnPath(obj, val))
 					{
 						// Recurses with the property name appended to the prefix, as in
 						// Address.City=Paris, so nested keys stay distinct; the child is
-						// serialized a second time in order to append it.
-						if (ToSerializedString(val, separator, valueAssigner, keyMark, valueEscapeFunc, recursivePrefix + prop.Name + ".", bIgnoreDefaults).Length > 0)
+						// serialized a second time in order to append it. A value that is
+						// already being serialized higher up is skipped.
+						m_Path.Add(obj);
+						try
 						{
-							sb.Append(thisSeparator);
-							sb.Append(ToSerializedString(val, separator, valueAssigner, keyMark, valueEscapeFunc, recursivePrefix + prop.Name + ".", bIgnoreDefaults));
+							if (ToSerializedString(val, separator, valueAssigner, keyMark, valueEscapeFunc, recursivePrefix + prop.Name + ".", bIgnoreDefaults).Length > 0)
+							{
+								sb.Append(thisSeparator);
+								sb.Append(ToSerializedString(val, separator, valueAssigner, keyMark, valueEscapeFunc, recursivePrefix + prop.Name + ".", bIgnoreDefaults));
+							}
+						}
+						finally
+						{
+							m_Path.RemoveAt(m_Path.Count - 1);
 						}
 					}
 
@@ -359,20 +384,29 @@ namespace AlreLor.Utilities
 					{
 						if (!bIgnoreDefaults || !val.Equals(myDef))
 						{
-							dict.Add(recursivePrefix + prop.Name, string.Format("{0}", val));
+							dict.Add(recursivePrefix + prop.Name, val is DateTime ? DateTimeToReadableString((DateTime)val) : string.Format("{0}", val));
 						}
 					}
-					else if (prop.PropertyType.IsClass)
+					else if (prop.PropertyType.IsClass && !IsOnPath(obj, val))
 					{
 						// Child entries are merged through the indexer, so a key that is already
-						// present is overwritten rather than raising an error.
-						var tmp = ToSerializedDictionary(val, valueEscapeFunc, recursivePrefix + prop.Name + ".", bIgnoreDefaults);
-						if (tmp.Count > 0)
+						// present is overwritten rather than raising an error. A value that is
+						// already being serialized higher up is skipped.
+						m_Path.Add(obj);
+						try
 						{
-							foreach (var kvp in tmp)
+							var tmp = ToSerializedDictionary(val, valueEscapeFunc, recursivePrefix + prop.Name + ".", bIgnoreDefaults);
+							if (tmp.Count > 0)
 							{
-								dict[kvp.Key] = kvp.Value;
+								foreach (var kvp in tmp)
+								{
+									dict[kvp.Key] = kvp.Value;
+								}
 							}
+						}
+						finally
+						{
+							m_Path.RemoveAt(m_Path.Count - 1);
 						}
 					}
 				}
