@@ -497,7 +497,7 @@ namespace AlreLor.Utilities
 
             // Each matched character is replaced on its own, so with addSpace a CRLF pair becomes
             // two spaces, not one.
-            Regex regEx = new Regex(@"[\r|\n]", RegexOptions.IgnoreCase | RegexOptions.Multiline);
+            Regex regEx = new Regex(@"[\r\n]", RegexOptions.IgnoreCase | RegexOptions.Multiline);
             return regEx.Replace(input, replaceWith);
 
         }
@@ -738,7 +738,7 @@ namespace AlreLor.Utilities
 
             // A whole run of CR and LF characters becomes a single break, so "a\r\n\r\nb" gives
             // "a<br />b" and blank lines are not kept.
-            Regex regEx = new Regex(@"[\n|\r]+");
+            Regex regEx = new Regex(@"[\n\r]+");
 
             return regEx.Replace(input, "<br />");
         }
@@ -1022,12 +1022,15 @@ namespace AlreLor.Utilities
             // The shared prefix is compared ordinally, whatever comparisionType says.
             while (same < lenA && same < lenB && strA[same] == strB[same])
                 ++same;
+            // Step back to the start of any digit run that the shared prefix ends inside.
+            while (same > 0 && Char.IsDigit(strA[same - 1]))
+                --same;
 
             // starts after the common string
             int offA = same;
             int offB = same;
 
-            // Measure the digit run in each string, starting where the shared prefix ends.
+            // Measure the digit run in each string, starting where the compared part begins.
             while (offA < lenA && Char.IsDigit(strA[offA]))
                 ++offA;
             while (offB < lenB && Char.IsDigit(strB[offB]))
@@ -1038,7 +1041,7 @@ namespace AlreLor.Utilities
             long numB;
             // Only when both strings continue with digits are those runs compared as numbers:
             // "file2" and "file10" share "file", then 2 < 10 gives -1; digits inside the prefix
-            // still count, since "12" and "13" share "1" and compare 2 with 3, and a run too long
+            // are included, so "12" and "13" compare 12 with 13, and a run too long
             // for long fails TryParse and falls through.
             if (offA > same && offB > same &&
                 long.TryParse(strA.Substring(same, offA - same), out numA) &&
