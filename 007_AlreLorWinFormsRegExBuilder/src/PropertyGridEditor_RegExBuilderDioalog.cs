@@ -56,8 +56,8 @@ namespace AlreLor.WinForms.RegExBuilder
                     switch (this.m_PropertyEditorType)
                     {                        
                         case PropertyEditorType.RegularExpressionStringBuilder:
+                            using (var f = new frmRegexBuilder())
                             {
-                                var f = new frmRegexBuilder();
                                 f.EnableRegExOptions = false;
                                 f.RegExPattern = (string)value;
                                 if (m_SampleTextCache != null) f.InputBox.Text = m_SampleTextCache;
@@ -69,8 +69,8 @@ namespace AlreLor.WinForms.RegExBuilder
                             }
                             break;
                         case PropertyEditorType.RegularExpressionConfigurationBuilder:
+                            using (var f = new frmRegexBuilder())
                             {
-                                var f = new frmRegexBuilder();
                                 f.SetGrokConfiguration((GrokRegExConfiguration)value);
                                 if(m_SampleTextCache != null) f.InputBox.Text = m_SampleTextCache;
                                 if (HelpersUI.ShowDialog(f, Form.ActiveForm) == DialogResult.OK)
