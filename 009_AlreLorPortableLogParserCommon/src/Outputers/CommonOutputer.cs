@@ -48,7 +48,8 @@ namespace AlreLor.PortableLogParser.Common.Outputers
                 long recordIndex = 1;
                 CurrentSetFieldsCount = reader.FieldCount;
 
-                if (!IgnoreEmptyResults || reader.HasRows)
+                bool writeTable = !IgnoreEmptyResults || reader.HasRows;
+                if (writeTable)
                 {
                     WriteTableHeader(reader, resultIndex);
                     if (reader.IsClosed) break;
@@ -70,8 +71,11 @@ namespace AlreLor.PortableLogParser.Common.Outputers
 
                 if (reader.IsClosed) break;
 
-                WriteTableFooter(reader, resultIndex);
-                if (reader.IsClosed) break;
+                if (writeTable)
+                {
+                    WriteTableFooter(reader, resultIndex);
+                    if (reader.IsClosed) break;
+                }
 
                 hasMoreResults = reader.NextResult();
                 resultIndex++;
