@@ -81,8 +81,9 @@ namespace AlreLor.PortableLogParser.Common.Outputers
 
         protected override void WriteTableHeader(SQLiteDataReader reader, int resultIndex)
         {
-            string tableName = reader.GetTableName(resultIndex);
+            string tableName = reader.FieldCount > 0 ? reader.GetTableName(0) : null;
             if (string.IsNullOrWhiteSpace(tableName)) tableName = $"Table {resultIndex + 1}";
+            tableName = GetUniqueSheetName(tableName, resultIndex);
 
             // make sure that the sheet is present in the workbook
             WorksheetPart worksheetPart = spreadsheet.WorkbookPart.AddNewPart<WorksheetPart>();
@@ -534,7 +535,7 @@ namespace AlreLor.PortableLogParser.Common.Outputers
             cell.DataType = CellValues.Boolean;
 
             CellValue cellValue = new CellValue();
-            cellValue.Text = cellVal.HasValue ? cellVal.Value.ToString().ToLower() : null;
+            cellValue.Text = cellVal.HasValue ? (cellVal.Value ? "1" : "0") : null;
             cell.Append(cellValue);
 
             writer.WriteElement(cell);
@@ -611,6 +612,27 @@ namespace AlreLor.PortableLogParser.Common.Outputers
             cell.CellValue = cellValue;
 
             writer.WriteElement(cell);
+        }
+
+        /// <summary>
+        /// Make a valid sheet name that is not yet used in the workbook.
+        /// </summary>
+
+        private string GetUniqueSheetName(string name, int resultIndex)
+        {
+            foreach (char c in new[] { '[', ']', ':', '*', '?', '/', '\\' })
+                name = name.Replace(c, '_');
+            if (name.Length > 31) name = name.Substring(0, 31);
+            name = name.Trim('\'');
+            if (string.IsNullOrWhiteSpace(name)) name = $"Table {resultIndex + 1}";
+            string baseName = name;
+            int n = 2;
+            while (sheets.Elements<Sheet>().Any(s => string.Equals(s.Name?.Value, name, StringComparison.OrdinalIgnoreCase)))
+            {
+                string suffix = $" ({n++})";
+                name = baseName.Substring(0, Math.Min(baseName.Length, 31 - suffix.Length)) + suffix;
+            }
+            return name;
         }
 
         /// <summary>
