@@ -10,7 +10,7 @@ namespace AlreLor.PortableLogParser.Common.Outputers
 
         protected override void WriteTableHeader(SQLiteDataReader reader, int resultIndex)
         {
-            var tableName = reader.GetTableName(resultIndex);
+            var tableName = reader.FieldCount > 0 ? reader.GetTableName(0) : null;
             if(string.IsNullOrWhiteSpace(tableName))
             {
                 tableName = string.Format("Table {0}", resultIndex + 1);
