@@ -9,7 +9,7 @@ namespace AlreLor.PortableLogParser.Common.Outputers
     {
         protected override void WriteTableHeader(SQLiteDataReader reader, int resultIndex)
         {
-            string tableName = reader.GetTableName(resultIndex);
+            string tableName = reader.FieldCount > 0 ? reader.GetTableName(0) : null;
             if (string.IsNullOrWhiteSpace(tableName)) tableName = $"Table {resultIndex + 1}";
 
             TextWriter.WriteLine("---------------------------------------");
