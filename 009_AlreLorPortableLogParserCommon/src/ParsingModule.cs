@@ -163,6 +163,9 @@ namespace AlreLor.PortableLogParser.Common
                 return SQLiteErrorCode.Ok;
             }
 
+            // The table's constructor opened the input; nothing else closes it.
+            m_table.Reader.CloseInput(false);
+            m_table.Dispose();
             m_table = null;
             return SQLiteErrorCode.Error;
         }
@@ -197,6 +200,7 @@ namespace AlreLor.PortableLogParser.Common
                 return SQLiteErrorCode.Ok;
             }
 
+            m_table.Reader.CloseInput(false);
             return SQLiteErrorCode.Error;
         }
 
