@@ -33,6 +33,10 @@ namespace AlreLor.PortableLogParser.Common.SQLiteExtensions.Functions
             {
                 return null;
             }
+            if (args[1] == null || args[1] is DBNull)
+            {
+                return null;
+            }
             var occurenceIndex = Convert.ToInt32(args[1]);
             if (occurenceIndex == 0)
             {
