@@ -19,7 +19,7 @@ namespace AlreLor.PortableLogParser.Common.SQLiteExtensions
             if (args == null || index < 0 || index >= args.Length)
                 return null;
 
-            return Convert.ToInt32(args[index]);
+            return args[index] is DBNull ? (int?)null : Convert.ToInt32(args[index]);
         }
 
         public static DateTime? GetDateTimeArgument(object[] args, int index)
@@ -27,7 +27,7 @@ namespace AlreLor.PortableLogParser.Common.SQLiteExtensions
             if (args == null || index < 0 || index >= args.Length)
                 return null;
 
-            return Convert.ToDateTime(args[index]);
+            return args[index] is DBNull ? (DateTime?)null : Convert.ToDateTime(args[index]);
         }
 
         public static void BindFunction(SQLiteConnection connection, SQLiteFunction function) 
