@@ -294,9 +294,10 @@ Namespace SyntaxEditor.Languages
                         ' DayOfWeek counts Sunday as 0, so Sunday shows as 1 and Saturday as 7.
                         sb.AppendLine(FormatQuickInfo("Day of Week", CInt(time.DayOfWeek) + 1))
                         sb.AppendLine(FormatQuickInfo("Day of Year", time.DayOfYear))
-                        ' With CalendarWeekRule.FirstDay, week 1 is the week holding 1 January,
-                        ' and weeks start on Monday.
-                        sb.AppendLine(FormatQuickInfo("Week of Year ISO", m_MyCalendar.GetWeekOfYear(time, Globalization.CalendarWeekRule.FirstDay, DayOfWeek.Monday)))
+                        ' ISO 8601 weeks start on Monday and week 1 holds the year's first Thursday;
+                        ' a Monday to Wednesday is counted by a later day of its week, as
+                        ' FirstFourDayWeek alone gives 53 where ISO has week 1 of the next year.
+                        sb.AppendLine(FormatQuickInfo("Week of Year ISO", m_MyCalendar.GetWeekOfYear(If(time.DayOfWeek >= DayOfWeek.Monday AndAlso time.DayOfWeek <= DayOfWeek.Wednesday, time.AddDays(3), time), Globalization.CalendarWeekRule.FirstFourDayWeek, DayOfWeek.Monday)))
                         sb.AppendLine(FormatQuickInfo("Days in Month", m_MyCalendar.GetDaysInMonth(time.Year, time.Month)))
                         sb.AppendLine(FormatQuickInfo("Is Leap Year", If(Date.IsLeapYear(time.Year), "Yes", "No")))
                         ' IsDaylightSavingTime is judged against the local time zone of this
@@ -325,7 +326,7 @@ Namespace SyntaxEditor.Languages
                                 ' False, so no number info is shown.
                                 ret = Convert.ToInt64(tokenText, 16)
                                 parsed = True
-                            ElseIf key = "IntegerToken" AndAlso Int64.TryParse(tokenText, Globalization.NumberStyles.Any, culture, ret) OrElse Long.TryParse(tokenText.Replace(",", ""), Globalization.NumberStyles.Any, culture, ret) Then
+                            ElseIf key = "IntegerToken" AndAlso (Int64.TryParse(tokenText, Globalization.NumberStyles.Any, culture, ret) OrElse Long.TryParse(tokenText.Replace(",", ""), Globalization.NumberStyles.Any, culture, ret)) Then
                                 parsed = True
                             ElseIf (Int64.TryParse(tokenText.Replace(".", ""), Globalization.NumberStyles.Any, culture, ret)) Then
                                 parsed = True
