@@ -9,6 +9,7 @@ Friend Class FilePathISenseCompleter
     Inherits ISenseCompleterBase
 
     Private ReadOnly _quote As Char
+    Private m_Unbinding As Boolean
 
     Sub New(editor As ActiproSoftware.SyntaxEditor.SyntaxEditor, directoryText As String, quote As Char)
         MyBase.New(editor)
@@ -49,7 +50,13 @@ Friend Class FilePathISenseCompleter
 
     Protected Overrides Sub Unbind()
         ' Closes the member list before the base restores the editor state.
-        _editor.IntelliPrompt.MemberList.Abort()
-        MyBase.Unbind()
+        If m_Unbinding Then Return
+        m_Unbinding = True
+        Try
+            _editor.IntelliPrompt.MemberList.Abort()
+            MyBase.Unbind()
+        Finally
+            m_Unbinding = False
+        End Try
     End Sub
 End Class
