@@ -380,10 +380,10 @@ Public Class DataGridControl
         If m_BookmarkRowColors?.Count = 0 Then Exit Sub
 
         Dim Grid As DevExpress.XtraGrid.Views.Grid.GridView = TryCast(sender, DevExpress.XtraGrid.Views.Grid.GridView)
-        If Grid Is Nothing Then Exit Sub
+        If Grid Is Nothing OrElse Not m_BookmarkRowColors.ContainsKey(Grid) Then Exit Sub
 
         e.Annotations = New List(Of DevExpress.XtraGrid.Views.Grid.GridScrollAnnotationInfo)()
-        For Each kvp In BookmarkRowColors
+        For Each kvp In m_BookmarkRowColors(Grid)
             Dim AnnotationColor As Drawing.Color = kvp.Key
             If AnnotationColor = System.Drawing.Color.Transparent Then AnnotationColor = SkinHelpers.Instance.BlackSkinColor
             For Each rhandle In kvp.Value
@@ -740,8 +740,10 @@ Public Class DataGridControl
             pivot = New frmPivotGrid()
             pivot.MdiParent = Me.FindForm()?.MdiParent
             AddHandler pivot.FormClosing, Sub(s As Object, e As FormClosingEventArgs)
-                                              CType(s, Form).Visible = False
-                                              e.Cancel = True
+                                              If e.CloseReason = CloseReason.UserClosing Then
+                                                  CType(s, Form).Visible = False
+                                                  e.Cancel = True
+                                              End If
                                           End Sub
             pivot.Text = String.Format("{0} [Pivot Table {1}]", Me.Caption, Me.m_PivotGrids.Count + 1)
 
@@ -1032,10 +1034,11 @@ Public Class DataGridControl
         RaiseEvent GridLayoutChanged(Me, False)
     End Sub
     Public Sub ConditionalFormating()
-        Dim cFormatting As New frmConditionsEditor(CType(Me.GridControl.FocusedView, Grid.GridView).FocusedColumn, Me.ParentForm)
-        cFormatting.StartPosition = FormStartPosition.CenterScreen
-        Me.FindForm()?.Refresh()
-        HelpersUI.ShowDialog(cFormatting)
+        Using cFormatting As New frmConditionsEditor(CType(Me.GridControl.FocusedView, Grid.GridView).FocusedColumn, Me.ParentForm)
+            cFormatting.StartPosition = FormStartPosition.CenterScreen
+            Me.FindForm()?.Refresh()
+            HelpersUI.ShowDialog(cFormatting)
+        End Using
         RaiseEvent GridLayoutChanged(Me, False)
     End Sub
     Public Sub AutoResizeAndFormatColumns()
@@ -1177,6 +1180,7 @@ Public Class DataGridControl
     Private Sub OpenShareDialogBox()
         Dim fname As String = Caption.Trim.ReplaceAll(System.IO.Path.GetInvalidFileNameChars(), " ")
         Dim exportDelegates As New List(Of frmFileSharingWizard.FileExportDelegate)
+        Dim savedFileName As String = m_SavedFileName
         Try
             Dim dir = System.IO.Path.GetTempPath()
             Dim fullPath = System.IO.Path.Combine(dir, fname)
@@ -1193,6 +1197,7 @@ Public Class DataGridControl
 
             CommonUiDialogs.ShowFileSharingWizard(exportDelegates, False)
         Finally
+            m_SavedFileName = savedFileName
             For Each x In exportDelegates
                 If System.IO.File.Exists(x.FilePath) Then
                     System.IO.File.Delete(x.FilePath)
@@ -1202,12 +1207,14 @@ Public Class DataGridControl
     End Sub
     Private Sub OpenSendMailDialogBox()
         Dim fname = Caption.Trim.ReplaceAll(System.IO.Path.GetInvalidFileNameChars(), " ") & ".xlsx"
+        Dim savedFileName As String = m_SavedFileName
         Try
             Dim dir = System.IO.Path.GetTempPath()
             fname = System.IO.Path.Combine(dir, fname)
             Save(fname, False)
             CommonUiDialogs.ShowEmailClient(fname, True)
         Finally
+            m_SavedFileName = savedFileName
             If System.IO.File.Exists(fname) Then
                 System.IO.File.Delete(fname)
             End If
@@ -1676,7 +1683,7 @@ Public Class DataGridControl
         If hitInfo.HitTest <> GridHitTest.RowCell Then Return
 
         Dim cellValue As Object = hitInfo.View.GetRowCellValue(hitInfo.RowHandle, hitInfo.Column)
-        Dim cellText As String = hitInfo.View.GetRowCellValue(hitInfo.RowHandle, hitInfo.Column)?.ToString()
+        Dim cellText As String = hitInfo.View.GetRowCellDisplayText(hitInfo.RowHandle, hitInfo.Column)
         Dim cellMenuManager As New SkinMenuManager(DevExpress.LookAndFeel.UserLookAndFeel.Default)
         cellMenuManager.ShowPopupMenu(Await CreateCellContextMenu(hitInfo.Column, cellValue, cellText), view.GridControl, e.Location)
     End Sub
