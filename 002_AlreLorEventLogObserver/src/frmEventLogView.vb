@@ -233,7 +233,7 @@ Public Class frmEventLogView
             sb.AppendLine(ln.TrimEnd())
         Next
 
-        Dim frmEdit = New frmMultilineHighlightTextBox()
+        Using frmEdit = New frmMultilineHighlightTextBox()
         frmEdit.Text = sb.ToString()
         frmEdit.txtEditor.SetViewAs(SyntaxEditor.ucLplTextEditor.ViewAsMenu.EVTXECMD)
 
@@ -259,6 +259,7 @@ Public Class frmEventLogView
                 IO.File.WriteAllText(result, frmEdit.txtEditor.Text)
             End If
         End If
+        End Using
     End Sub
 
     Private Sub UcDatasetGridView1_CreateRowIndicatorContextMenuEvent(sender As DataGridControl, Menu As DevExpress.Utils.Menu.DXPopupMenu, rowHandle As Integer) Handles UcDatasetGridView1.CreateRowIndicatorContextMenuEvent
@@ -675,6 +676,7 @@ Public Class frmEventLogView
             qry = PreProcessQuery(qry) '<-- this can be expensive function.
 
             dsResult = New DataSet("QueryResults")
+            Dim errTables As New List(Of DataTable)
 
             Dim qrys = DataSourceClasses.QueryHelpers.SplitQuery(qry)
             If qrys.Count > 1 Then
@@ -746,10 +748,11 @@ Public Class frmEventLogView
                         dsResult.BeginInit()
                         Dim dtAggregateResult As DataTable = Nothing
                         ' The first batch that returns data supplies the initial tables. Each
-                        ' later batch is combined with the last table already in dsResult
-                        ' according to the separator that precedes it.
-                        If dsResult IsNot Nothing AndAlso dsResult.Tables.Count > 0 Then
-                            dtAggregateResult = dsResult.Tables(dsResult.Tables.Count - 1)
+                        ' later batch is combined with the last table in dsResult that is not an
+                        ' error table, according to the separator that precedes it.
+                        Dim dtLastData As DataTable = dsResult.Tables.Cast(Of DataTable)().LastOrDefault(Function(x) Not errTables.Contains(x))
+                        If dtLastData IsNot Nothing Then
+                            dtAggregateResult = dtLastData
                         Else
                             Utilities.DataSetHelpers.MoveTablesToDataSet(dsResult, ds, t.TableName)
                         End If
@@ -776,6 +779,7 @@ Public Class frmEventLogView
                                             Dim dtTmp = DataSourceClasses.QueryHelpers.ProcessTableOperation(dtAggregateResult, tt, t.OperationType)
                                             Utilities.DataSetHelpers.MoveTablesToDataSet(dsResult, dtTmp, t.TableName)
                                             dsResult.Tables.Remove(dtAggregateResult)
+                                            dtAggregateResult = dtTmp
                                         Else
                                             Dim dtTmp = DataSourceClasses.QueryHelpers.ProcessTableOperation(dtAggregateResult, tt, t.OperationType)
                                             Utilities.DataSetHelpers.MoveTablesToDataSet(dsResult, dtTmp, t.TableName)
@@ -821,6 +825,7 @@ Public Class frmEventLogView
                         r("Exception") = If(MyAppSettings.CheckPreferencesFlags(MyAppSettings.PreferencesEnum.DebugMode), exc.ToString(), $"{exc.GetType().FullName}: {GetErrorMessage(exc)}")
                         dt.Rows.Add(r)
                         Utilities.DataSetHelpers.MoveTablesToDataSet(dsResult, dt, Nothing)
+                        errTables.Add(dt)
                     End Try
                     ' TimeSpan.ToString() starts with hh:mm:ss, so the first 8 characters keep
                     ' whole seconds. For example, 00:01:05.1234567 becomes "00:01:05".
