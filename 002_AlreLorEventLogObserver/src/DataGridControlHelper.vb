@@ -1150,12 +1150,13 @@ Public Class DataGridControlHelper
     End Sub
 
     Public Sub ConditionalFormating()
-        Dim frm As New frmConditionsEditor(DirectCast(GridControl.FocusedView, GridView).FocusedColumn, GridControl.FindForm())
-        frm.StartPosition = FormStartPosition.CenterScreen
+        Using frm As New frmConditionsEditor(DirectCast(GridControl.FocusedView, GridView).FocusedColumn, GridControl.FindForm())
+            frm.StartPosition = FormStartPosition.CenterScreen
 
-        GridControl.FindForm?.Refresh()
+            GridControl.FindForm?.Refresh()
 
-        HelpersUI.ShowDialog(frm)
+            HelpersUI.ShowDialog(frm)
+        End Using
 
         RaiseEvent GridLayoutChanged(Me, False)
     End Sub

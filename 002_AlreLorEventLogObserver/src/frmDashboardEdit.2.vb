@@ -139,7 +139,7 @@ Partial Public Class frmDashboardEdit
         e.Handled = True
 
         'show dialog
-        Dim openDlg As New OpenFileDialog
+        Using openDlg As New OpenFileDialog
         openDlg.Multiselect = False
 
         openDlg.FileName = Path.GetFileNameWithoutExtension(If(Me.OpendedFile?.Path, ""))
@@ -151,6 +151,7 @@ Partial Public Class frmDashboardEdit
         If openDlg.ShowDialog = Windows.Forms.DialogResult.OK Then
             Me.OpenFile(openDlg.FileName)
         End If
+        End Using
     End Sub
 
 
@@ -161,7 +162,7 @@ Partial Public Class frmDashboardEdit
         Dim fPath As String = If(Me.OpendedFile?.Path, "")
         If fPath = "" OrElse e.Command = DevExpress.DashboardWin.DashboardSaveCommand.SaveAs Then
             'ask user
-            Dim saveDlg As New SaveFileDialog
+            Using saveDlg As New SaveFileDialog
             saveDlg.FileName = Path.GetFileNameWithoutExtension(fPath)
             saveDlg.DefaultExt = "EventLogObserver"
             saveDlg.AddExtension = True
@@ -174,6 +175,7 @@ Partial Public Class frmDashboardEdit
             Else
                 Exit Sub
             End If
+            End Using
         End If
 
         ' An .xml target is written as a plain layout with no options dialog, and OpendedFile and
@@ -181,7 +183,7 @@ Partial Public Class frmDashboardEdit
         If fPath.EndsWith(".xml", StringComparison.InvariantCultureIgnoreCase) Then
             Me.Dashboard.SaveToXml(fPath)
         Else
-            Dim dbOptsDlg As New frmDashboardSaveOptions()
+            Using dbOptsDlg As New frmDashboardSaveOptions()
             dbOptsDlg.Owner = Me
             ' Options start from the opened file's metadata, or from defaults when there is no
             ' file or no metadata.
@@ -205,6 +207,7 @@ Partial Public Class frmDashboardEdit
 
                 Helpers.ReportFileSavedSucesffuliy(fPath)
             End If
+            End Using
 
 
 

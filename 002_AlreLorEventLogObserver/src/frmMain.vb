@@ -651,7 +651,7 @@ Public Class frmMain
     End Sub
     Private Async Function OpenLogFile(Optional path As String = Nothing) As System.Threading.Tasks.Task
         ' Create an OpenFileDialog instance
-        Dim logFileDialog As New OpenFileDialog()
+        Using logFileDialog As New OpenFileDialog()
         logFileDialog.DefaultExt = "*" & DevExpress.XtraReports.Configuration.Settings.Default.StorageOptions.Extension
         logFileDialog.FileName = path
         logFileDialog.Multiselect = True
@@ -869,6 +869,7 @@ Public Class frmMain
         Finally
             WorkingIndicator.Current.StopAnimation()
         End Try
+        End Using
 
     End Function
 

@@ -5,9 +5,10 @@ Imports AlreLor.CommonServiceProviders
 Public Class CommonUiDialogs
     Public Shared Function ShowFileSharingWizard(filesExportDelegates As List(Of frmFileSharingWizard.FileExportDelegate), Optional bDeleteFilesAfterShareing As Boolean = False) As DialogResult
         Try
-            Dim dlg As New frmFileSharingWizard
-            dlg.Files = filesExportDelegates
-            Return HelpersUI.ShowDialog(dlg)
+            Using dlg As New frmFileSharingWizard
+                dlg.Files = filesExportDelegates
+                Return HelpersUI.ShowDialog(dlg)
+            End Using
         Finally
             If bDeleteFilesAfterShareing Then
                 For Each i In filesExportDelegates

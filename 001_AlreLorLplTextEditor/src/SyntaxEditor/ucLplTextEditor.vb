@@ -1672,7 +1672,9 @@ Public Class ucLplTextEditor
                 Case AppAction.SearchReverseIncrementalSearch
                     editor.SelectedView.FindReplace.IncrementalSearch.PerformSearch(True)
                 Case AppAction.SearchGoToLine
-                    WinForms.HelpersUI.ShowDialog(New GoToLineForm(editor), Me)
+                    Using goToLine As New GoToLineForm(editor)
+                        WinForms.HelpersUI.ShowDialog(goToLine, Me)
+                    End Using
 
                 Case AppAction.ToolsMacrosCancel
                     editor.SelectedView.RaiseEditCommand(New CancelMacroRecordingCommand)
