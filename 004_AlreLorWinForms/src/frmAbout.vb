@@ -83,8 +83,9 @@ Public Class frmAbout
 
         Me.AcceptButton = btnOK
         RichEditControl1.ReadOnly = True
-        Dim aboutStream = GetEntryOrCallingAssemblyResourceStream("About.rtf", True)
-        RichEditControl1.LoadDocument(aboutStream)
+        Using aboutStream = GetEntryOrCallingAssemblyResourceStream("About.rtf", True)
+            RichEditControl1.LoadDocument(aboutStream)
+        End Using
         Dim rtfText = RichEditControl1.RtfText.Replace("vMaj.Min.Patch", AppContext.ApplicationVersion) _
                                    .Replace("Y.E.A.R.", Date.Today.Year.ToString) _
                                    .Replace("App.Name", AppContext.ApplicationName)
@@ -118,7 +119,9 @@ Public Class frmAbout
         Try
             e.Handled = True
             If e.Hyperlink.NavigateUri = "file://open-source-software" Then
-                RichEditControl1.LoadDocument(GetCallingAssemblyResourceStream("OpenSourceInfo.rtf"))
+                Using openSourceInfo = GetCallingAssemblyResourceStream("OpenSourceInfo.rtf")
+                    RichEditControl1.LoadDocument(openSourceInfo)
+                End Using
             Else
                 AlreLor.Utilities.ShellHelpers.Open(e.Hyperlink.NavigateUri)
             End If

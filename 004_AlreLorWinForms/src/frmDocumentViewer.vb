@@ -61,7 +61,9 @@ Public Class frmDocumentViewer
             ' Verificar el tipo de vínculo y tratarlo de forma especial
             If e.Hyperlink.NavigateUri = "file://open-source-software" Then
                 'Load suitable document
-                RichEditControl1.LoadDocument(Helpers.GetCallingAssemblyResourceStream("OpenSourceInfo.rtf"))
+                Using openSourceInfo = Helpers.GetCallingAssemblyResourceStream("OpenSourceInfo.rtf")
+                    RichEditControl1.LoadDocument(openSourceInfo)
+                End Using
             Else
                 ' Goes to the shell, so the URI opens with its default handler.
                 AlreLor.Utilities.ShellHelpers.Open(e.Hyperlink.NavigateUri)
