@@ -45,9 +45,9 @@ Public Class PreviewWindowHelpers
 
         sb.Append("<div>")
         If skipPathMismatchEval AndAlso StringValidators.IsValidPath(fieldValue, True) Then
-            sb.Append($"<a href='pathmenu:{fieldValue}' title='Click to open Windows Explorer context menu for more commands on the file'>{secondaryText}</a>")
+            sb.Append($"<a href='pathmenu:{System.Net.WebUtility.HtmlEncode(fieldValue)}' title='Click to open Windows Explorer context menu for more commands on the file'>{secondaryText}</a>")
         ElseIf skipPathMismatchEval AndAlso StringValidators.IsValidUrl(fieldValue) Then
-            sb.Append($"<a href='{fieldValue}' title='Click to open in the default browser'>{secondaryText}</a>")
+            sb.Append($"<a href='{System.Net.WebUtility.HtmlEncode(fieldValue)}' title='Click to open in the default browser'>{secondaryText}</a>")
         Else
             sb.Append(secondaryText)
         End If
