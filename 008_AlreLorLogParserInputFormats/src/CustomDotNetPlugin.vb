@@ -221,6 +221,7 @@ Public Class CustomDotNetPlugin
         CommonServiceProviders.Logger.Debug("Running the following .Net script:" + vbCrLf + codeText, Nothing)
 
         Dim cr As CompilerResults = provider.CompileAssemblyFromSource(cp, {codeText})
+        provider.Dispose()
 
         If cr.Errors.Count <> 0 Then
             Dim ErrorsString As New StringBuilder("Compile Errors: " + vbCrLf)
