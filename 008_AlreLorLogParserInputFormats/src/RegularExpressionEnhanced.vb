@@ -248,6 +248,7 @@ Public Class RegularExpressionEnhanced
         If EntireFileIsOneRecord Then
             Me._CurrentRecordNumber += 1
             ' A whole-file record has no single line, so RowNumber is 0.
+            Me._fields(0).Value = Me._reader.CurrentFilename
             Me._fields(1).Value = 0
             Me._fields(2).Value = Me._CurrentRecordNumber
             If Me.IncludeFullRecord = True Or Me._regExFullRecord IsNot Nothing Then
@@ -285,8 +286,9 @@ Public Class RegularExpressionEnhanced
                 GetFieldsValues(Me._regExFullRecord.Matches(Me._currLine))
             End If
             Me._CurrentRecordNumber += 1
-            ' CurrentLineNum is read before the reader moves on, so RowNumber is the line
-            ' number of the record's first line.
+            ' The file name and CurrentLineNum are read before the reader moves on, so they are
+            ' those of the record's first line.
+            Me._fields(0).Value = Me._reader.CurrentFilename
             Me._fields(1).Value = Me._reader.CurrentLineNum
             Me._fields(2).Value = Me._CurrentRecordNumber
             Dim message As StringBuilder = Nothing
@@ -488,10 +490,10 @@ Public Class RegularExpressionEnhanced
     Public Function GetValue(index As Integer) As Object Implements ILogParserInputContext.GetValue
         Try
             Select Case index
-                ' Filename is never stored in _fields; it is read from the reader each time.
-                ' _fields(0) only reserves the slot.
+                ' Filename is stored in _fields(0) when the record is parsed, before the reader
+                ' reads ahead into the next file.
                 Case 0 'Filename
-                    Return Me._reader.CurrentFilename
+                    Return Me._fields(0).Value
                 Case Else
                     Return Me._fields(index).Value
             End Select
