@@ -235,10 +235,11 @@ Public Class RegexInputFormat
             configFile = Path.GetDirectoryName(Assembly.GetExecutingAssembly().Location).TrimEnd("\"c) & "\" & configFile
         End If
         Dim xs As New XmlSerializer(GetType(RegexConfig))
-        Dim fs As New FileStream(configFile, FileMode.Open, FileAccess.Read)
-        Dim reader As XmlReader = XmlReader.Create(fs)
-        Dim rc As RegexConfig = CType(xs.Deserialize(reader), RegexConfig)
-        fs.Close()
+        Dim rc As RegexConfig
+        Using fs As New FileStream(configFile, FileMode.Open, FileAccess.Read)
+            Dim reader As XmlReader = XmlReader.Create(fs)
+            rc = CType(xs.Deserialize(reader), RegexConfig)
+        End Using
 
         ' Singleline lets '.' match newlines, although each match covers a single line.
         _lineRegex = New Regex(rc.regex, RegexOptions.Singleline Or RegexOptions.Compiled)
