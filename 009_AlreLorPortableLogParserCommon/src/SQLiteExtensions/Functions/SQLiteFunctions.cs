@@ -353,6 +353,8 @@ namespace AlreLor.PortableLogParser.Common.SQLiteExtensions.Functions
             var value = Helpers.GetStringArgument(args, 0);
             if (string.IsNullOrEmpty(value))
                 return null;
+            if (args[1] == null || args[1] is DBNull)
+                return null;
 
             var n = Convert.ToInt32(args[1]);
             var delim = args.Length < 3 ? "," : Convert.ToString(args[2]);
@@ -426,6 +428,8 @@ namespace AlreLor.PortableLogParser.Common.SQLiteExtensions.Functions
 
             var value = Convert.ToString(args[0]);
             if (string.IsNullOrEmpty(value))
+                return null;
+            if (args[1] == null || args[1] is DBNull)
                 return null;
 
             var n = Convert.ToInt32(args[1]);
