@@ -354,6 +354,21 @@ Public Class GridToolsTests
         ClickRibbonItem(pivot, "Load layout")
         Assert.Equal(DevExpress.XtraPivotGrid.PivotArea.RowArea, pg.Fields("Level").Area)
         pivot.Close()
+
+        ' A grid in a window of the program's main window: closing the main window closes its pivot
+        ' window too, instead of the pivot only hiding and keeping the main window open.
+        Dim main As New Form() With {.IsMdiContainer = True}
+        Dim child As New Form() With {.MdiParent = main}
+        Dim mdiGrid As New DataGridControl() With {.Dock = DockStyle.Fill}
+        child.Controls.Add(mdiGrid)
+        main.Show()
+        child.Show()
+        mdiGrid.DataSource = Events()
+        Run(mdiGrid, Cmd.PivotGrid)
+        Assert.Contains(main.MdiChildren, Function(f) TypeOf f Is frmPivotGrid)
+        main.Close()
+        Application.DoEvents()
+        Assert.True(main.IsDisposed)
     End Sub
 
     <Fact>
