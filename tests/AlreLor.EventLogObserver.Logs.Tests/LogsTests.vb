@@ -94,12 +94,14 @@ Public Class LogsTests
                       End Sub)
         Dim path = IO.Path.Combine(P.LogsFolder, "Application.evtx")
         Dim include = P.MakeFile("create.sql", $"CREATE VIRTUAL TABLE logs USING ParsingModule('{path}', '-i:EVT');")
-        ' INCLUDE FILE, a define, inline VB (on by default), a UNION batch and a failing GO batch.
+        ' INCLUDE FILE, a define, inline VB (on by default), a UNION batch, a failing GO batch and a
+        ' UNION batch after it.
         Dim qry = "-- define: Lvl 2" & vbCrLf &
                   "-- INCLUDE FILE: " & include & vbCrLf &
                   "SELECT EventID FROM logs WHERE Level = #Lvl#" & vbCrLf & "UNION" & vbCrLf &
                   "SELECT EventID FROM logs WHERE EventID = <% Output.Append(100 + 4) %>" & vbCrLf & "GO" & vbCrLf &
-                  "SELECT * FROM no_such_table" & vbCrLf
+                  "SELECT * FROM no_such_table" & vbCrLf & "UNION" & vbCrLf &
+                  "SELECT 999 AS EventId" & vbCrLf
         ' ExecuteQuery continues on the UI thread, so it is started there and its grid awaited here.
         P.Post(Sub() view.ExecuteQuery(qry))
         Dim t = ProgramWindow.WaitFor(Function() ProgramWindow.ResultTable(view), 120)
@@ -107,6 +109,8 @@ Public Class LogsTests
         Assert.Equal({"101", "104"}, Values(t, "EventID").OrderBy(Function(x) x).ToArray())
         Dim ds = DirectCast(ProgramWindow.GridOf(view).DataSource, DataSet)
         Assert.Contains(ds.Tables.Cast(Of DataTable)(), Function(x) x.TableName.StartsWith("COMMAND EXECUTION ERROR ON BATCH"))
+        ' The UNION after the failed batch joins the last result, not the error table.
+        Assert.Contains(ds.Tables.Cast(Of DataTable)(), Function(x) x.Columns.Contains("EventID") AndAlso Values(x, "EventID").Contains("104") AndAlso Values(x, "EventID").Contains("999"))
 
         ' Reload while a long query runs cancels it; the next Reload runs the last good query again.
         Dim reload As New DevExpress.XtraBars.BarButtonItem With {.Tag = "Reload"}

@@ -6,12 +6,16 @@ Public Class TableFormatTests
         Assert.Equal(New Object() {10L, 7L, 4L, 1L}, Column(dt, "Number"))
         Assert.Equal("seven", dt.Rows(1)("Words"))
         Assert.Equal("IV", dt.Rows(2)("Roman"))
+        ' The last step that would pass To is not taken.
+        Assert.Equal(New Object() {1L, 5L, 9L}, Column(Query("1,10,4", "-i:Numbers", "SELECT Number FROM t"), "Number"))
     End Sub
 
     <Fact>
     Public Sub Numbers_DefaultKeepsTheOptions()
         Dim dt = Query("DEFAULT", "-i:Numbers", "SELECT MIN(Number) AS lo, MAX(Number) AS hi FROM t")
         Assert.Equal(New Object() {1L, 10000L}, dt.Rows(0).ItemArray)
+        dt = Query("DEFAULT", "-i:Numbers -From:5 -To:7", "SELECT MIN(Number) AS lo, MAX(Number) AS hi FROM t")
+        Assert.Equal(New Object() {5L, 7L}, dt.Rows(0).ItemArray)
     End Sub
 
     <Fact>

@@ -20,6 +20,8 @@ namespace AlreLor.PortableLogParserCommon.Tests
         {
             var r = Row("EXTRACT_TOKEN('a,b,c', 1), EXTRACT_TOKEN('a;b;c', -1, ';'), EXTRACT_PREFIX('a,b,c', 1), EXTRACT_SUFFIX('a,b,c', 1), EXTRACT_SUFFIX('a|b|c', 2, '|'), Is_Null_Or_Whitespace('  ')");
             Assert.Equal(new object[] { "b", "c", "a,b", "b,c", "c", 1L }, r);
+            // A NULL index gives NULL instead of failing the query.
+            Assert.Equal(new object[] { DBNull.Value, DBNull.Value, DBNull.Value }, Row("EXTRACT_TOKEN('a,b', NULL), EXTRACT_PREFIX('a,b', NULL), EXTRACT_SUFFIX('a,b', NULL)"));
         }
 
         [Fact]

@@ -49,9 +49,13 @@ Public Class TextAndQueryTests
     End Sub
 
     <Fact>
-    Public Sub MissingIncludeFileLeavesAnErrorComment()
+    Public Sub MissingOrCircularIncludeFileLeavesAnErrorComment()
         Dim result = TextHelpers.ProcessImportText("-- INCLUDE FILE: /no/such/file.sql", "--")
         Assert.Contains("-- ERROR: importing external content '/no/such/file.sql'", result)
+        ' A file that includes itself ends in an error comment, not in endless recursion.
+        Dim self = Path.Combine(NewTempFolder(), "self.sql")
+        File.WriteAllText(self, "SELECT 1" & vbLf & "-- INCLUDE FILE: " & self & vbLf)
+        Assert.Contains("Circular import", TextHelpers.ProcessImportText("-- INCLUDE FILE: " & self, "--"))
     End Sub
 
     <Fact>

@@ -46,6 +46,11 @@ Public Class ServiceTests
         ' The file is stored encrypted, not as plain text.
         Dim file = Directory.GetFiles(FileDataSourcesStorageSercive.GlobalDbConnectionStorageLocation).Single()
         Assert.DoesNotContain("Initial Catalog", IO.File.ReadAllText(file))
+        ' A name is found as it was saved, and names that differ after a dot are two connections.
+        Assert.True(storage.Contains("Logs/Main"))
+        storage.SaveConnection("Prod.A", connection, False)
+        storage.SaveConnection("Prod.B", connection, False)
+        Assert.Equal({"Logs Main", "Prod.A", "Prod.B"}, storage.GetConnections().Select(Function(c) c.Name).ToArray())
     End Sub
 
     <Fact>
