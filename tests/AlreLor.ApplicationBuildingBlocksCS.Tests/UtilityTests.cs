@@ -24,7 +24,7 @@ namespace AlreLor.ApplicationBuildingBlocksCS.Tests
         private static string Write(string name, string value)
         {
             var v = value.ToEscapedCSharpLiteral().Replace("\\\"", "\"\"");
-            if (v.IndexOf(' ') > 0) v = "\"" + v + "\"";
+            if (v.IndexOf(' ') >= 0) v = "\"" + v + "\"";
             else if (v.ToUpper() == "TRUE") v = "ON";
             else if (v.ToUpper() == "FALSE") v = "OFF";
             return " -" + name + ":" + v;
