@@ -135,14 +135,17 @@ Public Class LicenceTests
         Try
             Dim ui = StartMain("-test:desktop")
             Dim frm = WaitForForm(Of frmMain)(90)
+            Dim clicks = 0
             For Each tag In {"Buy Now", "Open Data Folder"}
                 Dim item = frm.Ribbon.Items.Cast(Of DevExpress.XtraBars.BarItem)().First(Function(i) CStr(i.Tag) = tag)
                 frm.Invoke(New Action(AddressOf item.PerformClick))
+                clicks += 1
+                ' Each opener is a process of its own, so the next click waits for this one's line.
+                Dim sw = Stopwatch.StartNew()
+                Do Until (File.Exists(opened) AndAlso File.ReadAllLines(opened).Length >= clicks) OrElse sw.Elapsed.TotalSeconds > 30
+                    Thread.Sleep(200)
+                Loop
             Next
-            Dim sw = Stopwatch.StartNew()
-            Do Until (File.Exists(opened) AndAlso File.ReadAllLines(opened).Length >= 2) OrElse sw.Elapsed.TotalSeconds > 30
-                Thread.Sleep(200)
-            Loop
             Assert.True(CloseMain(frm, ui))
             Assert.Equal({CommonServiceProviders.AppContext.Extensions.Marketing.GetUrl(IMarketingHelperService.MarketingHelperType.ActivateProduct),
                           CommonServiceProviders.AppContext.UserDocsFolder}, File.ReadAllLines(opened))
