@@ -1,5 +1,4 @@
 Imports AlreLor.Utilities
-Imports System.Linq
 Imports System.Text
 Imports System.Text.RegularExpressions
 Imports AlreLor.DataSourceClasses.QueryHelpers

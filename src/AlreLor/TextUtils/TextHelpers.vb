@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Text.RegularExpressions
 Imports System.Text
-Imports System.Collections.Generic
 
 Namespace TextUtils
 Public Class TextHelpers
