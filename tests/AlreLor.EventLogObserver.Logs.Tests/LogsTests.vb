@@ -11,6 +11,7 @@ Public Class LogsTests
 
     Public Sub New(program As ProgramWindow)
         P = program
+        P.ForgetAnswers()
     End Sub
 
     Private Function Values(t As DataTable, column As String) As String()
@@ -105,7 +106,7 @@ Public Class LogsTests
         ' ExecuteQuery continues on the UI thread, so it is started there and its grid awaited here.
         P.Post(Sub() view.ExecuteQuery(qry))
         Dim t = ProgramWindow.WaitFor(Function() ProgramWindow.ResultTable(view), 120)
-        Assert.NotNull(t)
+        Assert.True(t IsNot Nothing, P.Describe())
         Assert.Equal({"101", "104"}, Values(t, "EventID").OrderBy(Function(x) x).ToArray())
         Dim ds = DirectCast(ProgramWindow.GridOf(view).DataSource, DataSet)
         Assert.Contains(ds.Tables.Cast(Of DataTable)(), Function(x) x.TableName.StartsWith("COMMAND EXECUTION ERROR ON BATCH"))
@@ -133,7 +134,9 @@ Public Class LogsTests
                           P.Main.OpenMdiForm(view)
                       End Sub)
         P.Post(Sub() view.ExecuteQuery(view.QueryOptions.GetQuery()))
-        Assert.Equal(3, ProgramWindow.WaitFor(Function() ProgramWindow.ResultTable(view), 120)?.Rows.Count)
+        Dim rows = ProgramWindow.WaitFor(Function() ProgramWindow.ResultTable(view), 120)
+        Assert.True(rows IsNot Nothing, P.Describe())
+        Assert.Equal(3, rows.Rows.Count)
 
         Dim mapFile = IO.Path.Combine(P.Folder, "System_ProvSystem_101.map")
         Dim template As String = Nothing

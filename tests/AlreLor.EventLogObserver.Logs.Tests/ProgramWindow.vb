@@ -64,6 +64,13 @@ Public Class ProgramWindow
         End SyncLock
     End Sub
 
+    ''' <summary>Drops the answers an earlier test left unused, so a failed test answers none of the next test's dialogs.</summary>
+    Public Sub ForgetAnswers()
+        SyncLock m_Answers
+            m_Answers.Clear()
+        End SyncLock
+    End Sub
+
     ''' <summary>The next file dialog is confirmed with the file name it was given.</summary>
     Public Sub AnswerFileDialogOpen()
         AnswerFileDialog("Open", Nothing)
@@ -91,7 +98,13 @@ Public Class ProgramWindow
                     SyncLock m_Answers
                         For Each a In m_Answers.ToArray()
                             Dim handled As Boolean = False
-                            f.Invoke(Sub() handled = a(f))
+                            Try
+                                f.Invoke(Sub() handled = a(f))
+                            Catch ex As Exception
+                                ' An answer that fails on this dialog is used up, so the answers after it still run.
+                                Trace.WriteLine(ex.ToString())
+                                handled = True
+                            End Try
                             If handled Then
                                 m_Answers.Remove(a)
                                 Exit For
@@ -126,11 +139,27 @@ Public Class ProgramWindow
 
     ''' <summary>The first result table of an open event-log view whose caption is the given one, once it has rows.</summary>
     Public Function WaitForGrid(caption As String, Optional seconds As Integer = 60) As DataTable
-        Return WaitFor(Function()
-                           Dim v = Application.OpenForms.OfType(Of frmEventLogView)().LastOrDefault(Function(f) f.Text = caption)
-                           Dim t = ResultTable(v)
-                           Return If(t IsNot Nothing AndAlso t.Rows.Count > 0, t, Nothing)
-                       End Function, seconds)
+        Dim grid = WaitFor(Function()
+                               Dim v = Application.OpenForms.OfType(Of frmEventLogView)().LastOrDefault(Function(f) f.Text = caption)
+                               Dim t = ResultTable(v)
+                               Return If(t IsNot Nothing AndAlso t.Rows.Count > 0, t, Nothing)
+                           End Function, seconds)
+        Assert.True(grid IsNot Nothing, $"No rows in '{caption}': {Describe()}")
+        Return grid
+    End Function
+
+    ''' <summary>For a failure message: whether the program's window answers, its open forms and the end of its log.</summary>
+    Public Function Describe() As String
+        Dim answers = Main.BeginInvoke(New Action(Sub()
+                                                  End Sub)).AsyncWaitHandle.WaitOne(5000)
+        Dim forms = String.Join("; ", Application.OpenForms.Cast(Of Form)().ToArray().Select(Function(f) $"{f.GetType().Name} '{f.Text}'{If(f.Modal, " (modal)", "")}"))
+        Dim log = ""
+        For Each file In Directory.GetFiles(Path.Combine(Folder, "AppData", "Logs"))
+            Using reader As New StreamReader(New FileStream(file, FileMode.Open, FileAccess.Read, FileShare.ReadWrite))
+                log &= reader.ReadToEnd()
+            End Using
+        Next
+        Return $"window answers: {answers}; forms: {forms}; log: {log.Substring(Math.Max(0, log.Length - 3000))}"
     End Function
 
     Public Shared Function ResultTable(view As frmEventLogView) As DataTable
