@@ -106,7 +106,7 @@ Public Class LogsTests
         ' ExecuteQuery continues on the UI thread, so it is started there and its grid awaited here.
         P.Post(Sub() view.ExecuteQuery(qry))
         Dim t = ProgramWindow.WaitFor(Function() ProgramWindow.ResultTable(view), 120)
-        Assert.True(t IsNot Nothing, P.Describe())
+        If t Is Nothing Then Assert.Fail(P.Describe())
         Assert.Equal({"101", "104"}, Values(t, "EventID").OrderBy(Function(x) x).ToArray())
         Dim ds = DirectCast(ProgramWindow.GridOf(view).DataSource, DataSet)
         Assert.Contains(ds.Tables.Cast(Of DataTable)(), Function(x) x.TableName.StartsWith("COMMAND EXECUTION ERROR ON BATCH"))
@@ -135,7 +135,7 @@ Public Class LogsTests
                       End Sub)
         P.Post(Sub() view.ExecuteQuery(view.QueryOptions.GetQuery()))
         Dim rows = ProgramWindow.WaitFor(Function() ProgramWindow.ResultTable(view), 120)
-        Assert.True(rows IsNot Nothing, P.Describe())
+        If rows Is Nothing Then Assert.Fail(P.Describe())
         Assert.Equal(3, rows.Rows.Count)
 
         Dim mapFile = IO.Path.Combine(P.Folder, "System_ProvSystem_101.map")

@@ -41,7 +41,9 @@ Public Class ProgramWindow
         Dim ui As New Thread(Sub() mainMethod.Invoke(Nothing, New Object() {New String() {"-test:logs"}})) With {.IsBackground = True}
         ui.SetApartmentState(ApartmentState.STA)
         ui.Start()
-        Main = WaitFor(Function() Application.OpenForms.OfType(Of frmMain)().FirstOrDefault(Function(f) f.IsHandleCreated AndAlso f.Visible), 90)
+        ' Mono notes the window's thread only after the handle's creation has run, and until then
+        ' Invoke runs on the calling thread: the window is used once Invoke marshals to its thread.
+        Main = WaitFor(Function() Application.OpenForms.OfType(Of frmMain)().FirstOrDefault(Function(f) f.IsHandleCreated AndAlso f.Visible AndAlso f.InvokeRequired), 90)
         Dim answerer As New Thread(AddressOf AnswerDialogs) With {.IsBackground = True}
         answerer.Start()
     End Sub
@@ -144,7 +146,7 @@ Public Class ProgramWindow
                                Dim t = ResultTable(v)
                                Return If(t IsNot Nothing AndAlso t.Rows.Count > 0, t, Nothing)
                            End Function, seconds)
-        Assert.True(grid IsNot Nothing, $"No rows in '{caption}': {Describe()}")
+        If grid Is Nothing Then Assert.Fail($"No rows in '{caption}': {Describe()}")
         Return grid
     End Function
 

@@ -86,12 +86,16 @@ Public Module ProgramUi
         Return ui
     End Function
 
-    ''' <summary>The first shown form of type T (that matches, when a test is given), waited for.</summary>
+    ''' <summary>
+    ''' The first shown form of type T (that matches, when a test is given), waited for until Invoke
+    ''' marshals to its thread: Mono notes that thread only after the handle's creation has run, and
+    ''' until then Invoke runs on the calling thread.
+    ''' </summary>
     Public Function WaitForForm(Of T As Form)(seconds As Integer, Optional test As Func(Of T, Boolean) = Nothing) As T
         Dim sw = Stopwatch.StartNew()
         Do
             Try
-                Dim f = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(x) x.IsHandleCreated AndAlso x.Visible AndAlso (test Is Nothing OrElse test(x)))
+                Dim f = Application.OpenForms.OfType(Of T)().FirstOrDefault(Function(x) x.IsHandleCreated AndAlso x.Visible AndAlso x.InvokeRequired AndAlso (test Is Nothing OrElse test(x)))
                 If f IsNot Nothing Then Return f
             Catch ex As InvalidOperationException
                 ' The UI thread changed the open forms while they were read.
