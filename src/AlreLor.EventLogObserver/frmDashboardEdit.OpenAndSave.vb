@@ -48,9 +48,8 @@ Partial Public Class frmDashboardEdit
 
 
             Dim bits() As Byte = Convert.FromBase64String(layoutData)
-            ' The decoded bytes are read as UTF-8 text and Base64-decoded again, so the input must
-            ' be Base64 applied twice over the layout XML.
-            bits = Convert.FromBase64String(Encoding.UTF8.GetString(bits))
+            ' The decoded bytes are the UTF-8 layout XML that GetLayoutString encoded.
+            bits = Encoding.UTF8.GetBytes(Encoding.UTF8.GetString(bits))
 
 
             Using ms As New MemoryStream(bits)
@@ -243,6 +242,7 @@ Partial Public Class frmDashboardEdit
 
         If StringExtensions.IsIn(IO.Path.GetExtension(path), {".LplDashboardProps"}, True) Then
             Me.Dashboard.LoadFromXml(path)
+            Me.OpendedFile = Nothing
 
             'replace object data sources with sql data sources
             Dim objectDataSources As New List(Of DashboardObjectDataSource)
@@ -298,6 +298,8 @@ Partial Public Class frmDashboardEdit
 
         If StringExtensions.IsIn(IO.Path.GetExtension(path), {".xml"}, False) Then
             Me.Dashboard.LoadFromXml(path)
+            ' A saved layout is no dashboard file, so Save asks where to write it.
+            Me.OpendedFile = Nothing
             Exit Sub
         End If
 

@@ -215,6 +215,8 @@ namespace AlreLor.PortableLogParser.Common
 
             if ((Limit??0) > 0)
                 sbl.AppendLine($"LIMIT {Limit} ");
+            else if ((Offset ?? 0) > 0)
+                sbl.AppendLine("LIMIT -1 ");
             if ((Offset ?? 0) > 0)
                 sbl.AppendLine($"OFFSET {Offset} ");
 

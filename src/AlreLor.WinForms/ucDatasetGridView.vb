@@ -498,7 +498,7 @@ Public Class ucDatasetGridView
                     ' turned off on the table.
                     Dim table As Table = worksheet.Tables.Add(rangefrom, True)
                     table.ShowTotals = False
-                    table.Style = workbookTmp.TableStyles.Item(BuiltInTableStyleId.TableStyleLight16)
+                    table.Style = workbook.TableStyles.Item(BuiltInTableStyleId.TableStyleLight16)
                     For i = rangefrom.LeftColumnIndex To rangefrom.RightColumnIndex
 
                         Dim column = worksheet.Columns(i)
@@ -687,9 +687,9 @@ Public Class ucDatasetGridView
         Else
             Using printSystem As New PrintingSystem()
 
-                ' The link is built against printSystem. PrintDlg then prints through that same
-                ' system, so the returned link is not needed here.
-                CreateCompositePrintingLink(printSystem)
+                ' The link is built against printSystem and creates its document there, which
+                ' PrintDlg then prints.
+                CreateCompositePrintingLink(printSystem).CreateDocument()
 
                 printSystem.PrintDlg()
             End Using

@@ -58,6 +58,15 @@ namespace AlreLor.ApplicationBuildingBlocksCS.Tests
         {
             var ex = Assert.Throws<IOException>(() => StreamFactory.GetStream("/no/such/folder/file.txt"));
             Assert.NotNull(ex.InnerException);
+
+            // An archive with no file entry gives no stream, not its own compressed bytes.
+            using (var tmp = new TempFolder())
+            {
+                var zip = Path.Combine(tmp.Path, "folders.zip");
+                using (var za = new ZipArchive(File.Create(zip), ZipArchiveMode.Create))
+                    za.CreateEntry("logs/");
+                Assert.Throws<IOException>(() => StreamFactory.GetStream(zip));
+            }
         }
 
         [Fact]

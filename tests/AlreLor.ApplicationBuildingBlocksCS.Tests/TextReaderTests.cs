@@ -63,6 +63,12 @@ namespace AlreLor.ApplicationBuildingBlocksCS.Tests
             Assert.Equal("bc", r.ReadLine());
             Assert.Equal("def", r.ReadLine());
             Assert.Null(r.ReadLine());
+
+            // Read by character skips a block comment whole.
+            r = Reader("a/*x*/b/**/c", new AdvancedTextReaderOptions { MultilineCommentStart = "/*", MultilineCommentEnd = "*/" });
+            var read = new StringBuilder();
+            for (int c = r.Read(); c >= 0; c = r.Read()) read.Append((char)c);
+            Assert.Equal("abc", read.ToString());
         }
 
         [Fact]
@@ -85,7 +91,10 @@ namespace AlreLor.ApplicationBuildingBlocksCS.Tests
         {
             var options = new RecordTextReaderOptions { RecordType = RecordTextReaderOptions.RecordTextReaderTypeEnum.EntireFileIsOneRecord };
             using (var r = new RecordTextReader(new StringReader("a\nb"), options))
+            {
                 Assert.Equal("a\nb", r.ReadLine());
+                Assert.Null(r.ReadLine());
+            }
         }
 
         [Theory]

@@ -18,6 +18,7 @@ namespace AlreLor.ApplicationBuildingBlocksCS.Tests
             Assert.Equal("from A to B", StringHelpers.ReplacePlaceholders("from #x# to #y#", new Dictionary<string, string> { { "x", "A" }, { "y", "B" } }));
             Assert.Equal(new byte[] { 0x34, 0xAF, 0x01 }, "0x34AF01".FromHexString());
             Assert.Equal("34AF01", StringHelpers.ToHexString(new byte[] { 0x34, 0xAF, 0x01 }).ToUpperInvariant());
+            Assert.Equal("Hello There", StringHelpers.CaseInsenstiveReplace("Hello world", "WORLD", "There"));
         }
 
         /// <summary>Writes values the way SerializationHelpers.GetCommandLineParametersFromObject does.</summary>

@@ -58,6 +58,14 @@ namespace AlreLor.ApplicationBuildingBlocksCS.Tests
             Assert.Equal(80, Value(ve, "s-port"));
             Assert.Equal("/index.html", Value(ve, "cs-uri-stem"));
             Assert.Null(Value(ve, "sc-status"));
+
+            // A converter that leaves empty text to the field gets none of it.
+            Assert.Null(new FieldBase { FieldType = typeof(int), Converter = new PlainIntConverter() }.GetValueFromString(""));
+        }
+
+        private class PlainIntConverter : ConverterBase
+        {
+            public override object StringToField(string from) => int.Parse(from);
         }
 
         [Fact]

@@ -185,6 +185,7 @@ Public Class DashboardTests
     <Fact>
     Public Sub LayoutXmlSavedByTheDesignerOpensInTheDesigner()
         Dim path = IO.Path.Combine(m_Program.Folder, Guid.NewGuid().ToString("N") & ".XML")
+        Dim layout As String
         Using designer = NewDashboardWithGrid(LogRows("EventId", "Level"))
             designer.OpendedFile = New EventLogObserverFile With {.Path = path}
             ' A layout needs no options dialog.
@@ -193,9 +194,18 @@ Public Class DashboardTests
                 Assert.DoesNotContain(answers.Seen, Function(s) s.StartsWith("Save Dashboard Options"))
             End Using
             Assert.False(designer.DashboardModified)
+            layout = designer.GetLayoutString()
         End Using
         Using designer As New frmDashboardEdit(New Dashboard())
+            ' Opened after a package, the layout is not saved over that package.
+            designer.OpendedFile = New EventLogObserverFile With {.Path = path & ".EventLogObserver"}
             designer.OpenFile(path)
+            Assert.Equal({"EventId", "Level"}, GridFields(designer.Dashboard.Items.Single()))
+            Assert.Null(designer.OpendedFile)
+        End Using
+        ' The layout string of one designer loads in another.
+        Using designer As New frmDashboardEdit(New Dashboard()), answers As New ModalAnswers()
+            designer.SetLayoutString(layout)
             Assert.Equal({"EventId", "Level"}, GridFields(designer.Dashboard.Items.Single()))
         End Using
     End Sub

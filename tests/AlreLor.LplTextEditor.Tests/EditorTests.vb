@@ -135,6 +135,16 @@ Public Class EditorTests
     End Sub
 
     <Fact>
+    Public Sub QuickInfoDescribesANumber()
+        _form.txtEditor.SetViewAs(ucLplTextEditor.ViewAsMenu.LogParserLizardSQL)
+        _form.Text = "SELECT 255"
+        Editor.Caret.Offset = Editor.Document.Length
+        Dim ctrlI As Message = Message.Create(Editor.Handle, &H100, New IntPtr(Keys.I), IntPtr.Zero)
+        GetType(ActiproSoftware.SyntaxEditor.SyntaxEditor).GetMethod("ProcessCmdKey", BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Editor, {ctrlI, Keys.Control Or Keys.I})
+        Assert.True(Editor.IntelliPrompt.QuickInfo.Visible)
+    End Sub
+
+    <Fact>
     Public Sub CompletionListsTheFilesOfATypedPath()
         File.WriteAllText(Path.Combine(_dir, "alpha.log"), "a")
         File.WriteAllText(Path.Combine(_dir, "beta.log"), "b")

@@ -40,5 +40,12 @@ namespace AlreLor.PortableLogParserCommon.Tests
             }
             Assert.Equal(new object[] { 2L, 4L }, rows.Select(r => r["EventId"]).ToArray());
         }
+
+        [Fact]
+        public void OffsetWithoutLimitSkipsTheFirstRows()
+        {
+            var query = new QueryBuilder { DataSourcePath = "1,5", InputType = "Numbers", Limit = 0, Offset = 2 }.GetQuery();
+            Assert.Equal(3, Db.Query(query).Rows.Count);
+        }
     }
 }

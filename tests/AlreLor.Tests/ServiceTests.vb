@@ -121,6 +121,14 @@ Public Class ServiceTests
             Assert.Equal(42, again.GetValue(Of Integer)("n", 0))
             Assert.Equal({"x"}, DirectCast(again.GetValue("list"), List(Of String)))
             Assert.Equal("none", again.GetValue("missing", "none"))
+
+            ' A file that cannot be read for a while is not replaced by reading a missing key.
+            Dim reader As New SimpleApplicationPersistentState("StateTest")
+            Using IO.File.Open(Directory.GetFiles(folder).Single(), FileMode.Open, FileAccess.ReadWrite, FileShare.None)
+                Assert.Empty(reader.GetValue(Of List(Of String))("absent"))
+            End Using
+            reader.SetValue("m", 1)
+            Assert.Equal(42, New SimpleApplicationPersistentState("StateTest").GetValue(Of Integer)("n", 0))
         Finally
             Environment.SetEnvironmentVariable("XDG_DATA_HOME", old)
         End Try

@@ -67,7 +67,7 @@ Public Class TextAndQueryTests
             "-- LPL PROPS: -x:1",
             "-- TABLE NAME: Second",
             "SELECT 2 AS a",
-            "merge",
+            "merge -- second into first",
             "SELECT 3 AS a",
             "GO -- UNION_ALL",
             "SELECT 4 AS a",
@@ -82,6 +82,8 @@ Public Class TextAndQueryTests
         Assert.Equal("1", splits(1).QueryProperies("x"))
         Assert.Equal("2", splits(0).BatchProperies("b"))
         Assert.Equal("2", splits(1).BatchProperies("b"))
+        ' A separator's comment stays on a line of its own.
+        Assert.Contains(Environment.NewLine & "SELECT 3 AS a", splits(2).Query)
         Assert.Equal("SELECT 5 AS a", splits(4).Query)
     End Sub
 

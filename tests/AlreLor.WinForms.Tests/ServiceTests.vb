@@ -51,6 +51,9 @@ Public Class ServiceTests
         storage.SaveConnection("Prod.A", connection, False)
         storage.SaveConnection("Prod.B", connection, False)
         Assert.Equal({"Logs Main", "Prod.A", "Prod.B"}, storage.GetConnections().Select(Function(c) c.Name).ToArray())
+        ' Saved without credentials, the password is not stored.
+        storage.SaveConnection("Secured", New DevExpress.DataAccess.Sql.SqlDataConnection("S", New DevExpress.DataAccess.ConnectionParameters.CustomStringConnectionParameters("XpoProvider=MSSqlServer;Data Source=db;User ID=me;Password=secret")), False)
+        Assert.DoesNotContain("secret", storage.GetConnections().Single(Function(c) c.Name = "Secured").ConnectionString)
     End Sub
 
     <Fact>

@@ -319,14 +319,14 @@ namespace AlreLor.InputOutput
 
             if (this.Match(Options?.MultilineCommentStartChars))
             {
-                for (int i = 0; i < Options.MultilineCommentStartChars.Length - 1 && !EndOfStream; i++)
+                for (int i = 0; i < Options.MultilineCommentStartChars.Length && !EndOfStream; i++)
                 {
                     ReadInternal();
                 }
                 while (!EndOfStream && !Match(Options.MultilineCommentEndChars))
                     ReadInternal();
                 if(!EndOfStream)
-                    for (int i = 0; i < Options.MultilineCommentEndChars.Length - 1 && !EndOfStream; i++)
+                    for (int i = 0; i < Options.MultilineCommentEndChars.Length && !EndOfStream; i++)
                     {
                         ReadInternal();
                     }

@@ -176,6 +176,8 @@ namespace AlreLor.InputOutput
             }
             if (Options.RecordType == RecordTextReaderOptions.RecordTextReaderTypeEnum.EntireFileIsOneRecord)
             {
+                if (CurrentRecordNumber == 1)
+                    return null;
                 CurrentLineNumber = 1;
                 CurrentRecordNumber = 1;
                 return source.ReadToEnd();

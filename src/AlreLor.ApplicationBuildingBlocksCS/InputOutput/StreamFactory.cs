@@ -219,6 +219,8 @@ namespace AlreLor.InputOutput
 
 							fileStream = reader.OpenEntryStream();
 						}
+						else
+							throw new FileNotFoundException("The archive holds no such file entry.", entryPath);
 
 						break;
 					}

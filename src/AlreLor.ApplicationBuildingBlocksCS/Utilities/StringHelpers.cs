@@ -108,11 +108,10 @@ namespace AlreLor.Utilities
         /// <param name="oldValue">Old Value</param>
         /// <param name="newValue">New Value</param>
         /// <returns>string</returns>
-        public static string CaseInsenstiveReplace(string input, string newValue, string oldValue)
+        public static string CaseInsenstiveReplace(string input, string oldValue, string newValue)
         {
 
-            // The second argument is the replacement and the third is the pattern, and that
-            // pattern is a regular expression, so characters such as '.' or '(' act as regex
+            // The pattern is a regular expression, so characters such as '.' or '(' act as regex
             // syntax.
             Regex regEx = new Regex(oldValue, RegexOptions.IgnoreCase | RegexOptions.Multiline);
             // Every match is replaced, and $ tokens in the replacement are expanded by

@@ -168,6 +168,13 @@ Public Class FileDataSourcesStorageSercive
         Try
             ' Connections that are not SqlDataConnection fail this cast and nothing is saved.
             Dim connectionParameters = DirectCast(connection, SqlDataConnection).CreateDataConnectionParameters()
+            If Not saveCredentials Then
+                ' The password is left out of the stored connection string.
+                Dim builder As New Data.Common.DbConnectionStringBuilder() With {.ConnectionString = DirectCast(connection, SqlDataConnection).ConnectionString}
+                builder.Remove("Password")
+                builder.Remove("Pwd")
+                connectionParameters = New DevExpress.DataAccess.ConnectionParameters.CustomStringConnectionParameters(builder.ConnectionString)
+            End If
             Dim dsconfig = New SqlDataSource(connectionName, connectionParameters)
             Dim connectionString As String = dsconfig.SaveToXml().ToString()
             connectionString = Cryptography.Symmetric.QuickEncrypt(connectionString)

@@ -119,8 +119,8 @@ Namespace DataSourceClasses
                                     co = [Enum].Parse(GetType(QuerySplittersEnum), restOfLine.Substring(CommentString.Length).Trim.ToUpper)
                                 Else
                                     ' The trailing comment of a separator line becomes the first
-                                    ' text of the next split.
-                                    sb.Append(restOfLine)
+                                    ' line of the next split.
+                                    sb.AppendLine(restOfLine)
                                 End If
 
                             End If

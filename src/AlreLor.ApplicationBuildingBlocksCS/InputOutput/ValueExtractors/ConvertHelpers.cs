@@ -1,6 +1,6 @@
 /*
- * Culture-aware converters for the field types the extractors use. Empty text gives the field's
- * null value (CustomNullHandling), so empty columns of typed fields read as null.
+ * Culture-aware converters for the field types the extractors use. They take empty text
+ * themselves (CustomNullHandling) and give null, so empty columns of typed fields read as null.
  */
 using System;
 using System.Globalization;

@@ -239,10 +239,10 @@ namespace AlreLor.InputOutput.ValueExtractors
                 }
                 else
                 {
-                    // With a converter, empty text goes to the null value only when the converter
-                    // reports CustomNullHandling; otherwise the converter itself receives the
-                    // empty or null text.
-                    if (this.Converter.CustomNullHandling && string.IsNullOrEmpty(extractedString))
+                    // With a converter, empty text goes to the null value unless the converter
+                    // reports CustomNullHandling; then the converter itself receives the empty or
+                    // null text.
+                    if (!this.Converter.CustomNullHandling && string.IsNullOrEmpty(extractedString))
                         return GetNullValue();
                     else
                         return Converter.StringToField(extractedString);

@@ -213,8 +213,8 @@ Namespace SyntaxEditor.Languages
             ' Tooltip markup ignores line breaks, so CRLF becomes <br />. Trim first removes the
             ' trailing break from the last AppendLine.
             Dim s As String = sb.ToString().Trim().Replace(vbCrLf, "<br />")
-            ' Only IP, URL and path tokens get a smart tag, and for them the built markup is
-            ' returned. The Tag keeps the raw token text and that markup together.
+            ' Only IP, URL and path tokens get a smart tag. The Tag keeps the raw token text and
+            ' the built markup together.
             If Not String.IsNullOrEmpty(s) AndAlso textStream.Token.Key.IsIn({
                                                                                "IpAddress",
                                                                                "UrlToken",
@@ -227,6 +227,8 @@ Namespace SyntaxEditor.Languages
                 syntaxEditor.IntelliPrompt.SmartTag.Add(tag, textStream.Token.TextRange)
                 Return s
             End If
+            ' Other tokens with special info (dates, numbers, GUIDs) show the built markup too.
+            If Not String.IsNullOrEmpty(s) Then Return s
             Return GetQuickInfoForKeyword(syntaxEditor, tokenText)
         End Function
 
@@ -727,10 +729,10 @@ Namespace SyntaxEditor.Languages
             Return False
         End Function
 
-        Private Shared m_CodeComletionTablesCache As AlreLor.Utilities.LockingConcurrentDictionary(Of ucLplTextEditor.Language, DataTable) = Nothing
+        Private m_CodeComletionTablesCache As AlreLor.Utilities.LockingConcurrentDictionary(Of ucLplTextEditor.Language, DataTable) = Nothing
         Protected Overridable Function LoadCodeComletionTable() As DataTable
-            ' The cache is created on the first call and holds one table per Language value,
-            ' shared by all instances.
+            ' The cache is created on the first call and holds one table per Language value for
+            ' this instance, whose lexer the tables without a resource are built from.
             If m_CodeComletionTablesCache Is Nothing Then m_CodeComletionTablesCache = New AlreLor.Utilities.LockingConcurrentDictionary(Of ucLplTextEditor.Language, DataTable)(Function(x)
                                                                                                                                                                                    Dim t As New DataTable
 

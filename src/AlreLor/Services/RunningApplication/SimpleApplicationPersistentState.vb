@@ -95,7 +95,8 @@ Namespace Services.RunningApplication
 
 		''' <summary>
 		''' A missing or Nothing value is replaced by New T, stored and saved, so reading creates
-		''' the key. If the cast fails, New T is returned without being stored.
+		''' the key. If the cast fails, or the file cannot be read or decrypted, New T is returned
+		''' without being stored, and the file is kept.
 		''' </summary>
 		Public Function GetValue(Of T As New)(key As String) As T Implements IApplicationState.GetValue
 			If (StateObjects Is Nothing) Then
@@ -108,7 +109,7 @@ Namespace Services.RunningApplication
 						fileContent = Cryptography.Symmetric.QuickDecrypt(fileContent)
 						StateObjects = CType(SerializationHelpers.CreateObject(GetType(ConcurrentDictionary(Of String, Object)), fileContent), ConcurrentDictionary(Of String, Object))
 					Catch ex As Exception
-						StateObjects = New ConcurrentDictionary(Of String, Object)
+						Return New T
 					End Try
 				End If
 			End If
