@@ -132,12 +132,15 @@ Public Class RegexInputFormat
         Try
             Return ParseLine(_reader.GetNextLine())
         Catch ex As Exception
-            ' With IgnoreErrors the exception is swallowed and False is returned, which ends
-            ' reading as if the input were exhausted.
             If Not IgnoreErrors Then
                 System.Windows.Forms.MessageBox.Show($"Record read error in line {_reader.CurrentLineNum} of file {_reader.CurrentFilename}: {ex.Message}", "Regular Expression Input Format Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Throw
             End If
+            ' With IgnoreErrors a line whose field failed still gives its record, with that field
+            ' and the ones after it NULL. A file that could not be opened (line number 0) is
+            ' skipped.
+            If _reader.CurrentLineNum = 0 Then Return ReadRecord()
+            Return True
         End Try
     End Function
 
@@ -196,7 +199,9 @@ Public Class RegexInputFormat
                                         ' field fails.
                                         value = DateTime.ParseExact(data, _fields(i).Format, Nothing)
                                     Else
-                                        DateTime.TryParse(data, value)
+                                        ' Text that is not a date leaves the field Nothing.
+                                        Dim timestamp As DateTime
+                                        If DateTime.TryParse(data, timestamp) Then value = timestamp
                                     End If
                                 Case FieldType.String
                                     value = data

@@ -410,9 +410,9 @@ Public Class RegularExpressionEnhanced
                             value = Date.ParseExact(valueText, Me._fields(fieldIndex).Format, Me.m_CultureInfo)
                         Else
                             ' TryParse never throws, so an unparsable date without a Format is
-                            ' not counted as invalid. On failure the out argument receives the
-                            ' default DateTime.
-                            DateTime.TryParse(valueText, Me.m_CultureInfo, Globalization.DateTimeStyles.None, value)
+                            ' not counted as invalid. On failure the field stays Nothing.
+                            Dim timestamp As DateTime
+                            If DateTime.TryParse(valueText, Me.m_CultureInfo, Globalization.DateTimeStyles.None, timestamp) Then value = timestamp
                         End If
                 End Select
             Catch ex As Exception

@@ -146,12 +146,16 @@ Public Class TextFileFullInput
                 Return ParseTextFile()
             End If
         Catch ex As Exception
-            ' With IgnoreErrors the exception is swallowed and False is returned, which ends
-            ' reading.
             If Not IgnoreErrors Then
                 System.Windows.Forms.MessageBox.Show($"Record read error in line {_reader.CurrentLineNum} of file {_reader.CurrentFilename}: {ex.Message}", "Regular Expression Input Format Error", MessageBoxButtons.OK, MessageBoxIcon.Error)
                 Throw
             End If
+            ' With IgnoreErrors a file that could not be read is skipped. A file whose field
+            ' failed still gives its record, with that field and the ones after it NULL, and the
+            ' next read goes on with the next file.
+            If _currTextContent Is Nothing Then Return ReadRecord()
+            _currTextContent = Nothing
+            Return True
         End Try
     End Function
 
@@ -210,7 +214,9 @@ Public Class TextFileFullInput
                                     If Not String.IsNullOrEmpty(_fields(fieldIndex).Format) Then
                                         value = DateTime.ParseExact(data, _fields(fieldIndex).Format, Nothing)
                                     Else
-                                        DateTime.TryParse(data, value)
+                                        ' Text that is not a date leaves the field Nothing.
+                                        Dim timestamp As DateTime
+                                        If DateTime.TryParse(data, timestamp) Then value = timestamp
                                     End If
 
                                 Case FieldType.String

@@ -2005,7 +2005,7 @@ Public Class DataGridControl
                 rhandles.Value.Remove(Me.ActiveView.GetDataSourceRowIndex(rhandle))
             Next
         Else
-            ToggleRowColor(Me.ActiveView.GetDataSourceRowIndex(rhandle), Drawing.Color.Transparent)
+            ToggleRowColor(rhandle, Drawing.Color.Transparent)
         End If
         RefreshView()
     End Sub

@@ -489,6 +489,13 @@ Public Class ucDatasetGridView
                     If sheetname.Length > 31 Then
                         sheetname = sheetname.Substring(0, 31)
                     End If
+                    ' Sheet names must also be unique (ignoring case): a name already taken gets
+                    ' " (2)", " (3)" and so on, cutting the name to keep within 31 characters.
+                    Dim baseSheetname As String = sheetname, nameNumber As Integer = 1
+                    While workbook.Worksheets.Any(Function(ws) String.Equals(ws.Name, sheetname, StringComparison.OrdinalIgnoreCase))
+                        nameNumber += 1
+                        sheetname = Strings.Left(baseSheetname, 31 - $" ({nameNumber})".Length) & $" ({nameNumber})"
+                    End While
                     Dim worksheet As Worksheet = workbook.Worksheets.Add(sheetname)
                     Dim sroucews As Worksheet = workbookTmp.Worksheets(0)
                     worksheet.CopyFrom(sroucews)
@@ -572,6 +579,11 @@ Public Class ucDatasetGridView
                 If sheetname.Length > 31 Then
                     sheetname = sheetname.Substring(0, 31)
                 End If
+                Dim baseSheetname As String = sheetname, nameNumber As Integer = 1
+                While workbook.Worksheets.Any(Function(ws) String.Equals(ws.Name, sheetname, StringComparison.OrdinalIgnoreCase))
+                    nameNumber += 1
+                    sheetname = Strings.Left(baseSheetname, 31 - $" ({nameNumber})".Length) & $" ({nameNumber})"
+                End While
                 workbook.Worksheets.Add(sheetname).CopyFrom(workbooktmp.Worksheets(0))
                 workbooktmp.Dispose()
 

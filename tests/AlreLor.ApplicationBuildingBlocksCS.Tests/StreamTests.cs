@@ -50,6 +50,9 @@ namespace AlreLor.ApplicationBuildingBlocksCS.Tests
                 var enc = Path.Combine(tmp.Path, "d.txt.encrypted");
                 File.WriteAllBytes(enc, cipher);
                 Assert.Equal(text, StreamFactory.ReadAllText(enc));
+
+                // A stdout: address reads what the program prints; its query holds the arguments.
+                Assert.Equal("two words\n", StreamFactory.ReadAllText("stdout:///bin/echo?two words"));
             }
         }
 

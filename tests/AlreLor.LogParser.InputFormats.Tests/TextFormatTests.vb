@@ -74,4 +74,61 @@ Public Class TextFormatTests
         Assert.Equal(New Object() {"info", "error"}, Column(dt, "level"))
         Assert.Equal(40L, dt.Rows(1)("ms"))
     End Sub
+
+    ''' <summary>Writes a regex config and returns its path with a backslash, so the formats use it as given.</summary>
+    Private Shared Function WriteRegexConfig(dir As String, regex As String, ParamArray fields As String()) As String
+        IO.File.WriteAllText(Path.Combine(dir, "regex.xml"), New XElement("config", New XElement("regex", regex),
+                             New XElement("fields", fields.Select(Function(f) New XElement("field", New XAttribute("name", f.Split(":"c)(0)), New XAttribute("type", f.Split(":"c)(1)))))).ToString())
+        Return dir & "\regex.xml"
+    End Function
+
+    <Fact>
+    Public Sub RegexFormats_DateWithoutFormatThatDoesNotParseIsNull()
+        Dim log = WriteFile("a.log", "soon started" & vbLf)
+        Dim lines As New AlreLor.LogParser.InputFormats.RegexInputFormat With {.ConfigFile = WriteRegexConfig(Path.GetDirectoryName(log), "^(?<when>\S+)\s(?<msg>.*)$", "when:Timestamp", "msg:String")}
+        lines.OpenInput(log)
+        Assert.True(lines.ReadRecord())
+        Assert.Equal("started", lines.GetValue(4))
+        Assert.Null(lines.GetValue(3))
+        Dim files As New AlreLor.LogParser.InputFormats.TextFileFullInput With {.ConfigFile = lines.ConfigFile}
+        files.OpenInput(log)
+        Assert.True(files.ReadRecord())
+        Assert.Null(files.GetValue(2))
+
+        Dim enhanced As New AlreLor.LogParser.InputFormats.RegularExpressionEnhanced With {.LineRegularExpression = "^(?<when>\S+)\s(?<msg>.*)$"}
+        enhanced.DataFields = New List(Of AlreLor.LogParser.InputFormats.DataFieldConfiguration) From {
+            New AlreLor.LogParser.InputFormats.DataFieldConfiguration With {.name = "when", .type = AlreLor.LogParser.InputFormats.configFieldsFieldType.Timestamp},
+            New AlreLor.LogParser.InputFormats.DataFieldConfiguration With {.name = "msg", .type = AlreLor.LogParser.InputFormats.configFieldsFieldType.String}}
+        enhanced.OpenInput(log)
+        Assert.True(enhanced.ReadRecord())
+        Assert.Equal("started", enhanced.GetValue(4))
+        Assert.Null(enhanced.GetValue(3))
+    End Sub
+
+    <Fact>
+    Public Sub RegexFormats_IgnoredErrorsKeepTheRecordAndGoOnReading()
+        Dim first = WriteFile("a.txt", "many" & vbLf & "5" & vbLf)
+        Dim dir = Path.GetDirectoryName(first)
+        Dim missing = Path.Combine(dir, "missing.txt")
+        ' A record per line: the file that can't be read is skipped, the field that fails is NULL.
+        Dim lines As New AlreLor.LogParser.InputFormats.RegexInputFormat With {.ConfigFile = WriteRegexConfig(dir, "^(?<count>\w+)$", "count:Integer"), .IgnoreErrors = True}
+        lines.OpenInput(missing & ";" & first)
+        Assert.True(lines.ReadRecord())
+        Assert.Null(lines.GetValue(3))
+        Assert.True(lines.ReadRecord())
+        Assert.Equal(5, lines.GetValue(3))
+
+        ' A record per file, likewise.
+        Dim second = Path.Combine(dir, "b.txt")
+        IO.File.WriteAllText(second, "count=5")
+        Dim files As New AlreLor.LogParser.InputFormats.TextFileFullInput With {.ConfigFile = WriteRegexConfig(dir, "count=(\w+)", "count:Integer"), .IgnoreErrors = True}
+        files.OpenInput(first & ";" & missing & ";" & second)
+        Assert.True(files.ReadRecord())
+        Assert.Equal(first, files.GetValue(0))
+        Assert.Null(files.GetValue(2))
+        Assert.True(files.ReadRecord())
+        Assert.Equal(second, files.GetValue(0))
+        Assert.Equal(5, files.GetValue(2))
+        Assert.False(files.ReadRecord())
+    End Sub
 End Class

@@ -150,6 +150,10 @@ Public Class GridToolsTests
         Run(grid, Cmd.ClearBookmarks)
         Assert.False(grid.IsRowBookamrked(view, 4))
         Assert.Empty(grid.BookmarkRowColors)
+        ' On a sorted grid the row handle is taken to its data row once.
+        view.Columns("Id").SortOrder = DevExpress.Data.ColumnSortOrder.Descending
+        grid.ToggleBookmark(0)
+        Assert.Equal({5}, grid.BookmarkRowColors(System.Drawing.Color.Transparent).ToArray())
     End Sub
 
     <Fact>
@@ -284,6 +288,14 @@ Public Class GridToolsTests
         Assert.StartsWith("%PDF", File.ReadAllText(Path.Combine(dir, "all.pdf")))
         ' One page per table, its caption on top.
         Assert.Equal(2, System.Text.RegularExpressions.Regex.Matches(File.ReadAllText(Path.Combine(dir, "all.pdf")), "/Type\s*/Page[^s]").Count)
+        ' Tables whose names differ only in case get a sheet each.
+        udg = ShowDatasetView(Events("Events"), Events("events"))
+        For Each ext In {"xlsx", "xls"}
+            PresetFileDialogs.NextFile = Path.Combine(dir, "same." & ext)
+            udg.ExecuteToolbarCommand(Cmd.SaveAs.ToString())
+        Next
+        Assert.Equal({7, 7}, SheetRows(Path.Combine(dir, "same.xlsx")))
+        Assert.Equal({7, 7}, XlsSheetRows(Path.Combine(dir, "same.xls")).ToArray())
     End Sub
 
     <Fact>

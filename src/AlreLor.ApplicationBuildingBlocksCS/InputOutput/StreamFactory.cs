@@ -406,7 +406,7 @@ namespace AlreLor.InputOutput
 				}
 			};
 
-			p.StartInfo.Arguments = uri.Query.Length > 0 ? uri.Query.Substring(1) : null;
+			p.StartInfo.Arguments = uri.Query.Length > 0 ? Uri.UnescapeDataString(uri.Query.Substring(1)) : null;
 
 			p.StartInfo.FileName = process;
 			p.Start();

@@ -91,9 +91,10 @@ namespace DevExpress.Spreadsheet
         public Worksheet this[string name] => _list.FirstOrDefault(w => string.Equals(w.Name, name, StringComparison.OrdinalIgnoreCase));
         public Worksheet ActiveWorksheet { get => _active ?? _list.FirstOrDefault(); set => _active = value; }
         public Worksheet Add() => Add(null);
-        /// <summary>Adds an empty sheet; the name is made unique as Excel needs.</summary>
+        /// <summary>Adds an empty sheet; a name already in the workbook (ignoring case) is refused, as Excel needs unique names.</summary>
         public Worksheet Add(string name)
         {
+            if (!string.IsNullOrWhiteSpace(name) && this[name] != null) throw new ArgumentException("A worksheet with this name already exists: " + name, nameof(name));
             string n = string.IsNullOrWhiteSpace(name) ? "Sheet" + (_list.Count + 1) : name;
             string b = n; int i = 2;
             while (this[n] != null) n = b + " (" + i++ + ")";
